@@ -1,5 +1,5 @@
-Imports HMapSkTools
-Imports HMapSkTools.FzgTools
+Imports TORTERIO.HMapSkNET.HMapSkTools
+Imports TORTERIO.HMapSkNET.HMapSkTools.FzgTools
 Imports HMapSkNET_UC
 Imports Autodesk.AutoCAD.EditorInput
 Imports System.Windows.Forms

@@ -11,6 +11,7 @@ Public Class F_DrivePerKey
 
 		If Not HMapSKProj Is Nothing Then
 			Try
+				pSKProj = HMapSKProj
 				UC_HMapSKDrivePerKey.myInit()
 				ret = (Me.ShowDialog() = Windows.Forms.DialogResult.OK)
 				My.Settings.Save()
@@ -53,6 +54,36 @@ Public Class F_DrivePerKey
 			e.Handled = True
 			e.SuppressKeyPress = True
 		End If
+	End Sub
+
+	''' <summary>
+	''' Fahrauftrag ausführen: Achse 1 knickt die Zugachse an der aktuellen QuickDraw-Position und fährt
+	''' vor/zurück (PLineDriveEdit), jede weitere Achse erhält ab dort eine Lenkwinkelkorrektur
+	''' (setNewPosLW). Ziffernblock 8 (ToCntr) fährt ohne Lenkung geradeaus vor.
+	''' </summary>
+	Private Sub DoDrive(aDriveDir() As UC_HMapSKLWStrg2.DriveDir, ToCntr As Boolean)
+		If pSKProj Is Nothing Then Exit Sub
+		Dim Winkel As Double = UC_HMapSKDrivePerKey.LenkWinkelAenderung
+		Dim Schritte As Integer = UC_HMapSKDrivePerKey.ForwardSteps
+		If ToCntr Then
+			pSKProj.PLineDriveEdit(New UC_HMapSKLWStrg2.DriveDir(False, False, True, False, 0, Nothing), Winkel, Schritte)
+			Exit Sub
+		End If
+		For Each Drive As UC_HMapSKLWStrg2.DriveDir In aDriveDir
+			If Drive Is Nothing OrElse Drive.Value = UC_HMapSKLWStrg2.DriveDir.DriveToInt.NoDrive Then Continue For
+			If Drive.AchsID = 0 Then
+				pSKProj.PLineDriveEdit(Drive, Winkel, Schritte)
+			ElseIf (Drive.Value And (UC_HMapSKLWStrg2.DriveDir.DriveToInt.DriveLeft Or UC_HMapSKLWStrg2.DriveDir.DriveToInt.DriveRight)) <> 0 Then
+				' links positiv, rechts negativ (wie PLineDriveEdit), Grad in Bogenmaß
+				Dim DeltaLW As Double = Winkel / 180 * Math.PI
+				If (Drive.Value And UC_HMapSKLWStrg2.DriveDir.DriveToInt.DriveLeft) = 0 Then DeltaLW = -DeltaLW
+				If pSKProj.setNewPosLW(Drive.AchsID, AppLoad.HMapSkMainUI.HScroll_QuickDraw.Value, DeltaLW, True) Then
+					pSKProj.setUpdateNeeded_ALIGNMENT()
+					pSKProj.setUpdateNeeded_QDFZG()
+					pSKProj.updateProjectMain()
+				End If
+			End If
+		Next
 	End Sub
 
 	Private Sub F_DrivePerKey_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp

@@ -1,8 +1,8 @@
 Imports System.Math
-Imports TORTERIOAcTools2
+Imports TORTERIO.HMapSkNET.TORTERIOAcTools2
 Imports TORTERIOAcTools2.DB_Ent
 Imports TORTERIOAcTools2.Layers
-Imports TORTERIOAcTools2.Blocks
+Imports TORTERIO.HMapSkNET.TORTERIOAcTools2.Blocks
 Imports TORTERIOEntFilter
 Imports TORTERIOAcTools2.DB_Achsen
 Imports Autodesk.AutoCAD.DatabaseServices
@@ -11,7 +11,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports TORTERIO.TORTERIOTools
-Imports HMapSkTools
+Imports TORTERIO.HMapSkNET.HMapSkTools
 
 Partial Public Class HMapSkProject
 

@@ -5,7 +5,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Runtime
 Imports TORTERIO.TORTERIOTools
 
-Imports HMapSkTools.AlignmentTools
+Imports TORTERIO.HMapSkNET.HMapSkTools.AlignmentTools
 
 Partial Public Class HMapSkProject
 

@@ -1,5 +1,5 @@
 Imports Autodesk.AutoCAD.ApplicationServices
-Imports system = Autodesk.AutoCAD.Runtime
+Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.Colors
@@ -7,7 +7,7 @@ Imports Autodesk.AutoCAD.EditorInput
 
 Imports TORTERIO.HMapSkNET.HMapSkDatenLeser.AchsElementReader
 Imports TORTERIO.HMapSkNET.HMapSkDatenLeser
-Imports TORTERIOAcTools2.Blocks
+Imports TORTERIO.HMapSkNET.TORTERIOAcTools2.Blocks
 Imports TORTERIOAcTools2.Layout
 
 Partial Public Class HMapSkProject

@@ -1,6 +1,6 @@
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.DatabaseServices
-Imports TORTERIO.HMapSkTools
+Imports TORTERIO.HMapSkNET.HMapSkTools
 Imports TORTERIO.SKAddInGlobals
 
 

@@ -6,7 +6,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
-Imports HMapSkTools
+Imports TORTERIO.HMapSkNET.HMapSkTools
 Imports TORTERIO_RegUpdate
 Imports HMapSkNET_UC
 

@@ -1175,7 +1175,7 @@ Public Class TORTERIOAcTools2
     ''' it before returning.
     ''' </summary>
     Public Class Selection
-        Public Shared Function getSelectionSet_ByObjectType(ByVal Editor As Autodesk.AutoCAD.EditorInput.Editor, ByVal ObjectName As String, ByVal LayerName As String, ByVal ModelSpaceOnly As Boolean, ByVal SelectManual As Boolean, ByVal MsgText As String) As Autodesk.AutoCAD.EditorInput.SelectionSet
+        Public Shared Function getSelectionSet_ByObjectType(ByVal Editor As Autodesk.AutoCAD.EditorInput.Editor, ByVal ObjectName As String, ByVal LayerName As String, Optional ByVal ModelSpaceOnly As Boolean = True, Optional ByVal SelectManual As Boolean = False, Optional ByVal MsgText As String = "") As Autodesk.AutoCAD.EditorInput.SelectionSet
 
             getSelectionSet_ByObjectType = Nothing
             Try
@@ -1529,7 +1529,7 @@ Public Class TORTERIOAcTools2
             End Try
         End Function
 
-        Public Shared Function getSelectionSet_ByEEDAppName(ByVal AcadDocED As Autodesk.AutoCAD.EditorInput.Editor, ByVal EEDAppName As String, ByVal SelectManual As Boolean, ByVal MsgText As String, ByVal ModelSpaceOnly As Boolean) As Autodesk.AutoCAD.EditorInput.SelectionSet
+        Public Shared Function getSelectionSet_ByEEDAppName(ByVal AcadDocED As Autodesk.AutoCAD.EditorInput.Editor, ByVal EEDAppName As String, Optional ByVal SelectManual As Boolean = False, Optional ByVal MsgText As String = "", Optional ByVal ModelSpaceOnly As Boolean = True) As Autodesk.AutoCAD.EditorInput.SelectionSet
 
             getSelectionSet_ByEEDAppName = Nothing
             Try
@@ -1703,7 +1703,7 @@ Public Class TORTERIOAcTools2
         ''' The caller must supply the transaction and commit it. An existing layer with this name,
         ''' matched ignoring case as a fallback, is returned unchanged instead of being copied.
         ''' </summary>
-        Public Shared Function createLayerCopy(ByVal TrAct As Transaction, ByVal AcadDocDB As Database, ByVal LayerName As String, ByVal SourceLayerID As ObjectId, ByVal EnsureVisible As Boolean) As ObjectId
+        Public Shared Function createLayerCopy(ByVal TrAct As Transaction, ByVal AcadDocDB As Database, ByVal LayerName As String, ByVal SourceLayerID As ObjectId, Optional ByVal EnsureVisible As Boolean = True) As ObjectId
 
             On Error Resume Next
             Dim NewLayerId As ObjectId

@@ -48,6 +48,15 @@ Public Class UC_HMapSKDrivePerKey
     End Property
 
 
+    ''' <summary>
+    ''' Lädt die Tasten jeder Achse aus den Einstellungen (Achse 1 = Teil 0 der "|||"-Liste).
+    ''' </summary>
+    Public Sub myInit()
+        For Each LWStrgUC As UC_HMapSKLWStrg2 In PAN_LWStrg.Controls
+            LWStrgUC.myinit(LWStrgUC.AchsNummer - 1)
+        Next
+    End Sub
+
     Public Function myKeyDown(ByVal Key As String) As Boolean
         Dim RetVal As Boolean = False
         'Wenn KeyDefine AN ist, hier übergehen, da alle Tasten gelten.

@@ -1,0 +1,654 @@
+' Stand-in for the CAD program's API (stubs/README.md): BlockTableRecord, BlockReference and its AttributeCollection,
+' DBText, AttributeDefinition, AttributeReference (data and drawing-file fields; their geometry is in EntityGeometry.vb).
+Imports Autodesk.AutoCAD.Geometry
+
+Namespace Autodesk.AutoCAD.DatabaseServices
+
+    Partial Public Class BlockTableRecord
+        Inherits SymbolTableRecord
+        Implements IEnumerable
+
+        Public Const ModelSpace As String = "*Model_Space"
+        Public Const PaperSpace As String = "*Paper_Space"
+
+        Friend ReadOnly Entities As New List(Of ObjectId)
+        Private _origin As Point3d
+
+        Public Sub New()
+        End Sub
+
+        Public Property Origin As Point3d
+            Get
+                Return _origin
+            End Get
+            Set(value As Point3d)
+                NoteModify()
+                _origin = value
+            End Set
+        End Property
+
+        Public Function AppendEntity(entity As Entity) As ObjectId
+            If entity Is Nothing Then Throw New ArgumentNullException(NameOf(entity))
+            If Database Is Nothing Then Throw New InvalidOperationException("eNotInDatabase")
+            If entity.Database IsNot Nothing Then Throw New InvalidOperationException("eAlreadyInDb")
+            NoteModify()
+            Database.AddObject(entity, ObjectId)
+            Entities.Add(entity.ObjectId)
+            Return entity.ObjectId
+        End Function
+
+        ' the entities of this block (not erased), for the stand-in's own use
+        Friend Function GetEntities() As List(Of Entity)
+            Return Entities.Where(Function(i) Not i.IsErased).Select(Function(i) CType(i.Obj, Entity)).ToList()
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Entities.Where(Function(i) Not i.IsErased).ToList().GetEnumerator()
+        End Function
+
+        Public ReadOnly Property IsLayout As Boolean
+            Get
+                Return Name.StartsWith("*Model_Space", StringComparison.OrdinalIgnoreCase) OrElse Name.StartsWith("*Paper_Space", StringComparison.OrdinalIgnoreCase)
+            End Get
+        End Property
+        Public ReadOnly Property IsAnonymous As Boolean
+            Get
+                Return Name.StartsWith("*") AndAlso Not IsLayout
+            End Get
+        End Property
+        Public ReadOnly Property HasAttributeDefinitions As Boolean
+            Get
+                Return GetEntities().Any(Function(e) TypeOf e Is AttributeDefinition)
+            End Get
+        End Property
+        Public ReadOnly Property IsDynamicBlock As Boolean
+            Get
+                Return DynamicParameters.Count > 0
+            End Get
+        End Property
+
+        Friend Function NextAnonymousName(db As Database) As String
+            Dim n = 1
+            Dim bt = CType(db.BlockTableId.Obj, BlockTable)
+            While bt.Find("*U" & n).IsValid
+                n += 1
+            End While
+            Return "*U" & n
+        End Function
+
+        Public Function GetBlockReferenceIds(directOnly As Boolean, forceValidity As Boolean) As ObjectIdCollection
+            Dim res As New ObjectIdCollection()
+            If Database Is Nothing Then Return res
+            For Each o In Database.Objects.Values.ToList()
+                Dim br = TryCast(o, BlockReference)
+                If br Is Nothing OrElse br.IsErased OrElse br.BlockTableRecord <> ObjectId Then Continue For
+                ' only references that sit in a block (not temporary copies)
+                If br.OwnerId.IsNull OrElse br.OwnerId.IsErased Then Continue For
+                res.Add(br.ObjectId)
+            Next
+            Return res
+        End Function
+
+        ' the anonymous blocks made for references of this dynamic block whose properties were changed
+        Public Function GetAnonymousBlockIds() As ObjectIdCollection
+            Dim res As New ObjectIdCollection()
+            If Database Is Nothing Then Return res
+            For Each oid In CType(Database.BlockTableId.Obj, BlockTable).Records
+                Dim b = CType(oid.Obj, BlockTableRecord)
+                If Not b.IsErased AndAlso b.IsAnonymous AndAlso b.DynamicMasterId = ObjectId Then res.Add(oid)
+            Next
+            Return res
+        End Function
+
+        ' the dynamic block this anonymous block represents (from its AcDbBlockRepBTag xdata), or Null
+        Friend ReadOnly Property DynamicMasterId As ObjectId
+            Get
+                Dim rb = GetXDataForApplication(BlockReference.RepTagApp)
+                If rb Is Nothing OrElse Database Is Nothing Then Return ObjectId.Null
+                For Each tv In rb.AsArray()
+                    If tv.TypeCode = CShort(DxfCode.ExtendedDataHandle) Then
+                        Dim id As ObjectId
+                        If Database.TryGetObjectId(New Handle(Convert.ToInt64(CStr(tv.Value), 16)), id) Then Return id
+                    End If
+                Next
+                Return ObjectId.Null
+            End Get
+        End Property
+
+        Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
+            MyBase.DwgOutFields(w)
+            w.Write("origin", _origin)
+            w.Write("ent.n", Entities.Count)
+            For i = 0 To Entities.Count - 1
+                w.Write("ent." & i, Entities(i))
+            Next
+            DynOutFields(w)
+        End Sub
+        Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
+            MyBase.DwgInFields(r)
+            _origin = r.ReadPoint3d("origin")
+            Entities.Clear()
+            For i = 0 To r.ReadInt("ent.n") - 1
+                Dim id = r.ReadObjectId("ent." & i)
+                If Not id.IsNull AndAlso id.Database IsNot Nothing Then Entities.Add(id)
+            Next
+            DynInFields(r)
+        End Sub
+    End Class
+
+    Public Enum TextHorizontalMode
+        TextLeft = 0
+        TextCenter = 1
+        TextRight = 2
+        TextAlign = 3
+        TextMid = 4
+        TextFit = 5
+    End Enum
+
+    Public Enum TextVerticalMode
+        TextBase = 0
+        TextBottom = 1
+        TextVerticalMid = 2
+        TextTop = 3
+    End Enum
+
+    Public Enum AttachmentPoint
+        TopLeft = 1
+        TopCenter = 2
+        TopRight = 3
+        MiddleLeft = 4
+        MiddleCenter = 5
+        MiddleRight = 6
+        BottomLeft = 7
+        BottomCenter = 8
+        BottomRight = 9
+        BaseLeft = 10
+        BaseCenter = 11
+        BaseRight = 12
+        BaseAlign = 13
+        BottomAlign = 14
+        MiddleAlign = 15
+        TopAlign = 16
+        BaseFit = 17
+        BottomFit = 18
+        MiddleFit = 19
+        TopFit = 20
+        BaseMid = 21
+        BottomMid = 22
+        MiddleMid = 23
+        TopMid = 24
+    End Enum
+
+    Partial Public Class DBText
+        Inherits Entity
+
+        Private _text As String = ""
+        Private _pos As Point3d
+        Private _align As Point3d
+        Private _height As Double = 0.2
+        Private _rot As Double
+        Private _h As TextHorizontalMode = TextHorizontalMode.TextLeft
+        Private _v As TextVerticalMode = TextVerticalMode.TextBase
+        Private _width As Double = 1.0
+        Private _oblique As Double
+        Private _normal As Vector3d = Vector3d.ZAxis
+        Private _style As String = "Standard"
+
+        Public Sub New()
+        End Sub
+
+        Public Property TextString As String
+            Get
+                Return _text
+            End Get
+            Set(value As String)
+                NoteModify()
+                _text = If(value, "")
+            End Set
+        End Property
+        Public Property Position As Point3d
+            Get
+                Return _pos
+            End Get
+            Set(value As Point3d)
+                NoteModify()
+                _pos = value
+            End Set
+        End Property
+        ' the point that places justified text; left/baseline text keeps it at Position
+        Public Property AlignmentPoint As Point3d
+            Get
+                Return If(IsLeftBase, _pos, _align)
+            End Get
+            Set(value As Point3d)
+                NoteModify()
+                _align = value
+            End Set
+        End Property
+        Private ReadOnly Property IsLeftBase As Boolean
+            Get
+                Return _h = TextHorizontalMode.TextLeft AndAlso _v = TextVerticalMode.TextBase
+            End Get
+        End Property
+        Public Property Height As Double
+            Get
+                Return _height
+            End Get
+            Set(value As Double)
+                If value <= 0 Then Throw New ArgumentException("eInvalidInput: text height")
+                NoteModify()
+                _height = value
+            End Set
+        End Property
+        Public Property Rotation As Double
+            Get
+                Return _rot
+            End Get
+            Set(value As Double)
+                NoteModify()
+                _rot = value
+            End Set
+        End Property
+        Public Property HorizontalMode As TextHorizontalMode
+            Get
+                Return _h
+            End Get
+            Set(value As TextHorizontalMode)
+                NoteModify()
+                If IsLeftBase Then _align = _pos
+                _h = value
+            End Set
+        End Property
+        Public Property VerticalMode As TextVerticalMode
+            Get
+                Return _v
+            End Get
+            Set(value As TextVerticalMode)
+                NoteModify()
+                If IsLeftBase Then _align = _pos
+                _v = value
+            End Set
+        End Property
+        Public Property Justify As AttachmentPoint
+            Get
+                Select Case _h
+                    Case TextHorizontalMode.TextAlign : Return AttachmentPoint.BaseAlign
+                    Case TextHorizontalMode.TextFit : Return AttachmentPoint.BaseFit
+                    Case TextHorizontalMode.TextMid : Return AttachmentPoint.MiddleMid
+                End Select
+                Dim col = If(_h = TextHorizontalMode.TextLeft, 0, If(_h = TextHorizontalMode.TextCenter, 1, 2))
+                Select Case _v
+                    Case TextVerticalMode.TextTop : Return CType(1 + col, AttachmentPoint)
+                    Case TextVerticalMode.TextVerticalMid : Return CType(4 + col, AttachmentPoint)
+                    Case TextVerticalMode.TextBottom : Return CType(7 + col, AttachmentPoint)
+                    Case Else : Return CType(10 + col, AttachmentPoint)
+                End Select
+            End Get
+            Set(value As AttachmentPoint)
+                Dim v = CInt(value)
+                If v <= 12 Then
+                    Dim col = (v - 1) Mod 3
+                    HorizontalMode = CType(col, TextHorizontalMode)
+                    VerticalMode = If(v <= 3, TextVerticalMode.TextTop, If(v <= 6, TextVerticalMode.TextVerticalMid, If(v <= 9, TextVerticalMode.TextBottom, TextVerticalMode.TextBase)))
+                Else
+                    Select Case value
+                        Case AttachmentPoint.BaseAlign : HorizontalMode = TextHorizontalMode.TextAlign : VerticalMode = TextVerticalMode.TextBase
+                        Case AttachmentPoint.BaseFit : HorizontalMode = TextHorizontalMode.TextFit : VerticalMode = TextVerticalMode.TextBase
+                        Case Else : HorizontalMode = TextHorizontalMode.TextMid : VerticalMode = TextVerticalMode.TextBase
+                    End Select
+                End If
+            End Set
+        End Property
+        Public Property WidthFactor As Double
+            Get
+                Return _width
+            End Get
+            Set(value As Double)
+                NoteModify()
+                _width = value
+            End Set
+        End Property
+        Public Property Oblique As Double
+            Get
+                Return _oblique
+            End Get
+            Set(value As Double)
+                NoteModify()
+                _oblique = value
+            End Set
+        End Property
+        Public Property Normal As Vector3d
+            Get
+                Return _normal
+            End Get
+            Set(value As Vector3d)
+                NoteModify()
+                _normal = value
+            End Set
+        End Property
+        Public Property TextStyleName As String
+            Get
+                Return _style
+            End Get
+            Set(value As String)
+                NoteModify()
+                _style = value
+            End Set
+        End Property
+        ' text is placed when it is written; nothing is left to recompute
+        Public Sub AdjustAlignment(db As Database)
+        End Sub
+
+        Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
+            MyBase.DwgOutFields(w)
+            w.Write("text", _text)
+            w.Write("position", _pos)
+            w.Write("alignment", _align)
+            w.Write("height", _height)
+            w.Write("rotation", _rot)
+            w.Write("hmode", CInt(_h))
+            w.Write("vmode", CInt(_v))
+            w.Write("widthfactor", _width)
+            w.Write("oblique", _oblique)
+            w.Write("normal", _normal)
+            w.Write("style", _style)
+        End Sub
+        Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
+            MyBase.DwgInFields(r)
+            _text = r.ReadString("text")
+            _pos = r.ReadPoint3d("position")
+            _align = r.ReadPoint3d("alignment")
+            _height = If(r.Has("height"), r.ReadDouble("height"), 0.2)
+            _rot = r.ReadDouble("rotation")
+            _h = CType(r.ReadInt("hmode"), TextHorizontalMode)
+            _v = CType(r.ReadInt("vmode"), TextVerticalMode)
+            _width = If(r.Has("widthfactor"), r.ReadDouble("widthfactor"), 1.0)
+            _oblique = r.ReadDouble("oblique")
+            _normal = r.ReadVector3d("normal")
+            _style = If(r.Has("style"), r.ReadString("style"), "Standard")
+        End Sub
+    End Class
+
+    Partial Public MustInherit Class Dimension
+        Inherits Entity
+        Private _textPos As Point3d
+        Private _text As String = ""
+        Public Property TextPosition As Point3d
+            Get
+                Return _textPos
+            End Get
+            Set(value As Point3d)
+                NoteModify()
+                _textPos = value
+            End Set
+        End Property
+        Public Property DimensionText As String
+            Get
+                Return _text
+            End Get
+            Set(value As String)
+                NoteModify()
+                _text = If(value, "")
+            End Set
+        End Property
+        Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
+            MyBase.DwgOutFields(w)
+            w.Write("textposition", _textPos)
+            w.Write("dimtext", _text)
+        End Sub
+        Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
+            MyBase.DwgInFields(r)
+            _textPos = r.ReadPoint3d("textposition")
+            _text = r.ReadString("dimtext")
+        End Sub
+    End Class
+
+    Partial Public Class AttributeDefinition
+        Inherits DBText
+        Private _tag As String = ""
+        Public Property Prompt As String = ""
+        Public Property Invisible As Boolean
+        Public Property Constant As Boolean
+        Public Property Preset As Boolean
+        Public Property Verifiable As Boolean
+        Public Property LockPositionInBlock As Boolean
+
+        Public Sub New()
+        End Sub
+        Public Sub New(position As Point3d, text As String, tag As String, prompt As String, style As ObjectId)
+            Me.Position = position
+            TextString = text
+            Me.Tag = tag
+            Me.Prompt = prompt
+        End Sub
+        Public Property Tag As String
+            Get
+                Return _tag
+            End Get
+            Set(value As String)
+                If String.IsNullOrEmpty(value) OrElse value.Contains(" ") Then Throw New ArgumentException("eInvalidInput: attribute tag '" & value & "'")
+                NoteModify()
+                _tag = value.ToUpperInvariant()
+            End Set
+        End Property
+        Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
+            MyBase.DwgOutFields(w)
+            w.Write("tag", _tag)
+            w.Write("prompt", Prompt)
+            w.Write("invisible", Invisible)
+            w.Write("constant", Constant)
+            w.Write("preset", Preset)
+            w.Write("verify", Verifiable)
+            w.Write("lockpos", LockPositionInBlock)
+        End Sub
+        Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
+            MyBase.DwgInFields(r)
+            _tag = r.ReadString("tag")
+            Prompt = r.ReadString("prompt")
+            Invisible = r.ReadBool("invisible")
+            Constant = r.ReadBool("constant")
+            Preset = r.ReadBool("preset")
+            Verifiable = r.ReadBool("verify")
+            LockPositionInBlock = r.ReadBool("lockpos")
+        End Sub
+    End Class
+
+    Partial Public Class AttributeReference
+        Inherits DBText
+        Private _tag As String = ""
+        Public Property Invisible As Boolean
+        Public Property LockPositionInBlock As Boolean
+        Friend IsConstant As Boolean
+
+        Public Sub New()
+        End Sub
+        Public Property Tag As String
+            Get
+                Return _tag
+            End Get
+            Set(value As String)
+                NoteModify()
+                _tag = If(value, "").ToUpperInvariant()
+            End Set
+        End Property
+        ' takes over the definition's text, tag and flags and places it with the block's transform
+        Public Sub SetAttributeFromBlock(attDef As AttributeDefinition, blockTransform As Matrix3d)
+            Dim f As New DwgFiler()
+            attDef.DwgOutFields(f)
+            f.Values.Remove("xdict")
+            f.Values.Remove("erased")
+            DwgInFields(f)
+            _tag = attDef.Tag
+            Invisible = attDef.Invisible
+            IsConstant = attDef.Constant
+            LockPositionInBlock = attDef.LockPositionInBlock
+            TransformBy(blockTransform)
+        End Sub
+        Public Sub SetAttributeFromBlock(blockTransform As Matrix3d)
+            TransformBy(blockTransform)
+        End Sub
+        Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
+            MyBase.DwgOutFields(w)
+            w.Write("tag", _tag)
+            w.Write("invisible", Invisible)
+            w.Write("lockpos", LockPositionInBlock)
+            w.Write("constant", IsConstant)
+        End Sub
+        Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
+            MyBase.DwgInFields(r)
+            _tag = r.ReadString("tag")
+            Invisible = r.ReadBool("invisible")
+            LockPositionInBlock = r.ReadBool("lockpos")
+            IsConstant = r.ReadBool("constant")
+        End Sub
+    End Class
+
+    Partial Public Class AttributeCollection
+        Implements IEnumerable
+        Private ReadOnly _owner As BlockReference
+        Friend Sub New(owner As BlockReference)
+            _owner = owner
+        End Sub
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _owner.AttIds.Count
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(index As Integer) As ObjectId
+            Get
+                Return _owner.AttIds(index)
+            End Get
+        End Property
+        Public Function AppendAttribute(att As AttributeReference) As ObjectId
+            If _owner.Database Is Nothing Then Throw New InvalidOperationException("eNotInDatabase: append the block reference first")
+            If att.Database IsNot Nothing Then Throw New InvalidOperationException("eAlreadyInDb")
+            _owner.NoteModify()
+            _owner.Database.AddObject(att, _owner.ObjectId)
+            _owner.AttIds.Add(att.ObjectId)
+            Return att.ObjectId
+        End Function
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _owner.AttIds.ToList().GetEnumerator()
+        End Function
+    End Class
+
+    Partial Public Class BlockReference
+        Inherits Entity
+
+        Friend Const RepTagApp As String = "AcDbBlockRepBTag"
+        Private _pos As Point3d
+        Private _rot As Double
+        Private _scale As New Scale3d(1, 1, 1)
+        Private _normal As Vector3d = Vector3d.ZAxis
+        Private _btr As ObjectId
+        Friend ReadOnly AttIds As New List(Of ObjectId)
+
+        Friend Sub New()
+        End Sub
+        Public Sub New(position As Point3d, blockTableRecord As ObjectId)
+            _pos = position
+            _btr = blockTableRecord
+        End Sub
+
+        Public Property Position As Point3d
+            Get
+                Return _pos
+            End Get
+            Set(value As Point3d)
+                NoteModify()
+                _pos = value
+            End Set
+        End Property
+        Public Property Rotation As Double
+            Get
+                Return _rot
+            End Get
+            Set(value As Double)
+                NoteModify()
+                _rot = value
+            End Set
+        End Property
+        Public Property ScaleFactors As Scale3d
+            Get
+                Return _scale
+            End Get
+            Set(value As Scale3d)
+                NoteModify()
+                _scale = value
+            End Set
+        End Property
+        Public Property Normal As Vector3d
+            Get
+                Return _normal
+            End Get
+            Set(value As Vector3d)
+                NoteModify()
+                _normal = value
+            End Set
+        End Property
+        Public Property BlockTableRecord As ObjectId
+            Get
+                Return _btr
+            End Get
+            Set(value As ObjectId)
+                NoteModify()
+                _btr = value
+            End Set
+        End Property
+        Public ReadOnly Property Name As String
+            Get
+                Dim b = TryCast(_btr.Obj, BlockTableRecord)
+                Return If(b Is Nothing, "", b.Name)
+            End Get
+        End Property
+        Public ReadOnly Property AttributeCollection As AttributeCollection
+            Get
+                Return New AttributeCollection(Me)
+            End Get
+        End Property
+
+        ' the copy refers to the same block; attributes stay with the original
+        Public Overrides Function Clone() As Object
+            Dim c = CType(MyBase.Clone(), BlockReference)
+            c.AttIds.Clear()
+            Return c
+        End Function
+
+        Public Overrides Sub [Erase](eraseIt As Boolean)
+            MyBase.Erase(eraseIt)
+            For Each oid In AttIds
+                If oid.Obj IsNot Nothing AndAlso oid.Database IsNot Nothing Then oid.Obj.Erase(eraseIt)
+            Next
+        End Sub
+
+        Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
+            MyBase.DwgOutFields(w)
+            w.Write("block", _btr)
+            w.Write("position", _pos)
+            w.Write("rotation", _rot)
+            w.Write("scale", New Point3d(_scale.X, _scale.Y, _scale.Z))
+            w.Write("normal", _normal)
+            w.Write("att.n", AttIds.Count)
+            For i = 0 To AttIds.Count - 1
+                w.Write("att." & i, AttIds(i))
+            Next
+            DynOutFields(w)
+        End Sub
+        Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
+            MyBase.DwgInFields(r)
+            _btr = r.ReadObjectId("block")
+            _pos = r.ReadPoint3d("position")
+            _rot = r.ReadDouble("rotation")
+            Dim s = If(r.Has("scale"), r.ReadPoint3d("scale"), New Point3d(1, 1, 1))
+            _scale = New Scale3d(s.X, s.Y, s.Z)
+            _normal = r.ReadVector3d("normal")
+            AttIds.Clear()
+            For i = 0 To r.ReadInt("att.n") - 1
+                Dim id = r.ReadObjectId("att." & i)
+                If Not id.IsNull AndAlso id.Database IsNot Nothing Then AttIds.Add(id)
+            Next
+            DynInFields(r)
+        End Sub
+    End Class
+
+End Namespace

@@ -1,0 +1,33 @@
+Imports Autodesk.AutoCAD.ApplicationServices
+Imports TORTERIO.HMapSkNET
+
+' Starts the plug-in on the host example behind the licence check, as AppInitialize.Initialize does after
+' "If isRegistered Then": the apps folder into the settings, then InitializeValues_UserInterface.
+Friend Module HostSession
+    Public ReadOnly RepoRoot As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."))
+    Public ReadOnly AppsPath As String = IO.Path.Combine(RepoRoot, "build", "apps") & IO.Path.DirectorySeparatorChar
+    Private pRegistered As Boolean = False
+
+    Public ReadOnly Property Settings As TORTERIO.HMapSkNET.My.MySettings
+        Get
+            Return TORTERIO.HMapSkNET.My.MySettings.Default
+        End Get
+    End Property
+
+    ''' Opens a copy of the drawing (a new one when Nothing) and starts the plug-in's user interface on it.
+    Public Function Start(Optional drawing As String = Nothing) As Document
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "HMapSkTests_" & Guid.NewGuid().ToString("N") & ".dwg")
+        If drawing IsNot Nothing Then IO.File.Copy(IO.Path.Combine(RepoRoot, drawing), path)
+        Dim doc = AcadHost.OpenDrawing(path)
+        If Not pRegistered Then AcadHost.RegisterCommands(GetType(AppLoad).Assembly) : pRegistered = True
+        Settings.TORTERIOAcadAppsPath = AppsPath
+        AppLoad.AppInitialize.InitializeValues_UserInterface()
+        Return doc
+    End Function
+
+    ''' Runs a command from the host's command line with the answers to its prompts.
+    Public Sub Run(command As String, ParamArray answers As String())
+        AcadHost.Feed(answers)
+        AcadHost.RunCommand(command)
+    End Sub
+End Module
