@@ -1096,9 +1096,9 @@ Public Class AppLoad
 				Dim LWPosEnd As Int32 = Int(Val(HMapSkMainUI.TXT_FzgPosEnd.Text))
 				Dim LWPosStep As Int32 = Int(Val(HMapSkMainUI.TXT_FzgPosStepSize.Text))
 
-				' An invalid range or step is reduced to the start position alone, instead of
-				' switching to a separate single-position call.
-				If LWPosEnd <= LWPosStart OrElse LWPosStep <= 0 Then LWPosEnd = LWPosStart
+				' An invalid range or step is reduced to the start position alone (one step of 1),
+				' instead of switching to a separate single-position call.
+				If LWPosEnd <= LWPosStart OrElse LWPosStep <= 0 Then LWPosEnd = LWPosStart : LWPosStep = 1
 
 				HMapSkProject.HMapSkProjectCurrentShared.drawFzgLWUeberschreitungen(trans, Doc, bt, FzgLayerID, HMapSkProject.HMapSkProjectCurrentShared.Alignment_getCurrent(), LWPosStart, LWPosEnd, LWPosStep, HMapSkProject.HMapSkProjectCurrentShared.pProjGlobalInfo.AchseSegDist)
 				trans.Commit()

@@ -571,7 +571,7 @@ Partial Public Class HMapSkProject
     ''' Both bounds start at 0.0, so the minimum is at most 0 and the maximum at least 0. Values
     ''' come from getLw on FzSp, and Spur only sets how many positions are read.
     ''' </summary>
-    Friend Function getLwMinMaxUsed(Spur As SortedList(Of Double, HMapSkTools.AlignmentTools.cAlignment.AlignmentPnt), ByVal LwMinUsed As Double, ByVal LwMaxUsed As Double) As Boolean
+    Friend Function getLwMinMaxUsed(Spur As SortedList(Of Double, HMapSkTools.AlignmentTools.cAlignment.AlignmentPnt), ByRef LwMinUsed As Double, ByRef LwMaxUsed As Double) As Boolean
         Dim Result As Boolean = False
         LwMinUsed = 0.0
         LwMaxUsed = 0.0

@@ -579,7 +579,7 @@ Partial Public Class HMapSkProject
 #Region "getBowlRoomGraph"
 
 
-    Public Function getLzProfilePoints(ByVal BasePnt As Point3d, ByVal MinLZ As Double) As Point3dCollection
+    Public Function getLzProfilePoints(ByVal BasePnt As Point3d, ByRef MinLZ As Double) As Point3dCollection
         'calc bowlRoom line as Point-collection
         'Pnt(0)... as starting point of collection
         'Pnt.Y ... LZ in meter (determinated by support of DistWindow and LW

@@ -18,9 +18,9 @@ Public Class UC_HMapSKMainUI
             If listVEintr.GetUpperBound(0) < 1 Then
             Else
                 For Idx = 0 To listVEintr.GetUpperBound(0) Step 2
-                    COMB_AnfahrtSichtHinten.Items.Add(listVEintr(Idx) & "km/h (" & listVEintr(Idx + 1) & "m)")
+                    COMB_AnfahrtSichtVorne.Items.Add(listVEintr(Idx) & "km/h (" & listVEintr(Idx + 1) & "m)")
                 Next
-                COMB_AnfahrtSichtHinten.SelectedIndex = 0
+                COMB_AnfahrtSichtVorne.SelectedIndex = 0
             End If
         End If
 
@@ -30,9 +30,9 @@ Public Class UC_HMapSKMainUI
             If listVEintr.GetUpperBound(0) < 1 Then
             Else
                 For Idx = 0 To listVEintr.GetUpperBound(0) Step 2
-                    COMB_AnfahrtSichtVorne.Items.Add(listVEintr(Idx) & "km/h (" & listVEintr(Idx + 1) & "m)")
+                    COMB_AnfahrtSichtHinten.Items.Add(listVEintr(Idx) & "km/h (" & listVEintr(Idx + 1) & "m)")
                 Next
-                COMB_AnfahrtSichtVorne.SelectedIndex = 0
+                COMB_AnfahrtSichtHinten.SelectedIndex = 0
             End If
         End If
 

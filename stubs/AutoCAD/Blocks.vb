@@ -189,10 +189,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private _rot As Double
         Private _h As TextHorizontalMode = TextHorizontalMode.TextLeft
         Private _v As TextVerticalMode = TextVerticalMode.TextBase
-        Private _width As Double = 1.0
-        Private _oblique As Double
-        Private _normal As Vector3d = Vector3d.ZAxis
-        Private _style As String = "Standard"
 
         Public Sub New()
         End Sub
@@ -299,45 +295,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 End If
             End Set
         End Property
-        Public Property WidthFactor As Double
-            Get
-                Return _width
-            End Get
-            Set(value As Double)
-                NoteModify()
-                _width = value
-            End Set
-        End Property
-        Public Property Oblique As Double
-            Get
-                Return _oblique
-            End Get
-            Set(value As Double)
-                NoteModify()
-                _oblique = value
-            End Set
-        End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify()
-                _normal = value
-            End Set
-        End Property
-        Public Property TextStyleName As String
-            Get
-                Return _style
-            End Get
-            Set(value As String)
-                NoteModify()
-                _style = value
-            End Set
-        End Property
-        ' text is placed when it is written; nothing is left to recompute
-        Public Sub AdjustAlignment(db As Database)
-        End Sub
 
         Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
             MyBase.DwgOutFields(w)
@@ -348,10 +305,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             w.Write("rotation", _rot)
             w.Write("hmode", CInt(_h))
             w.Write("vmode", CInt(_v))
-            w.Write("widthfactor", _width)
-            w.Write("oblique", _oblique)
-            w.Write("normal", _normal)
-            w.Write("style", _style)
         End Sub
         Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
             MyBase.DwgInFields(r)
@@ -362,17 +315,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _rot = r.ReadDouble("rotation")
             _h = CType(r.ReadInt("hmode"), TextHorizontalMode)
             _v = CType(r.ReadInt("vmode"), TextVerticalMode)
-            _width = If(r.Has("widthfactor"), r.ReadDouble("widthfactor"), 1.0)
-            _oblique = r.ReadDouble("oblique")
-            _normal = r.ReadVector3d("normal")
-            _style = If(r.Has("style"), r.ReadString("style"), "Standard")
         End Sub
     End Class
 
     Partial Public MustInherit Class Dimension
         Inherits Entity
         Private _textPos As Point3d
-        Private _text As String = ""
         Public Property TextPosition As Point3d
             Get
                 Return _textPos
@@ -382,44 +330,23 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 _textPos = value
             End Set
         End Property
-        Public Property DimensionText As String
-            Get
-                Return _text
-            End Get
-            Set(value As String)
-                NoteModify()
-                _text = If(value, "")
-            End Set
-        End Property
         Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
             MyBase.DwgOutFields(w)
             w.Write("textposition", _textPos)
-            w.Write("dimtext", _text)
         End Sub
         Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
             MyBase.DwgInFields(r)
             _textPos = r.ReadPoint3d("textposition")
-            _text = r.ReadString("dimtext")
         End Sub
     End Class
 
     Partial Public Class AttributeDefinition
         Inherits DBText
         Private _tag As String = ""
-        Public Property Prompt As String = ""
         Public Property Invisible As Boolean
         Public Property Constant As Boolean
-        Public Property Preset As Boolean
-        Public Property Verifiable As Boolean
-        Public Property LockPositionInBlock As Boolean
 
         Public Sub New()
-        End Sub
-        Public Sub New(position As Point3d, text As String, tag As String, prompt As String, style As ObjectId)
-            Me.Position = position
-            TextString = text
-            Me.Tag = tag
-            Me.Prompt = prompt
         End Sub
         Public Property Tag As String
             Get
@@ -434,22 +361,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
             MyBase.DwgOutFields(w)
             w.Write("tag", _tag)
-            w.Write("prompt", Prompt)
             w.Write("invisible", Invisible)
             w.Write("constant", Constant)
-            w.Write("preset", Preset)
-            w.Write("verify", Verifiable)
-            w.Write("lockpos", LockPositionInBlock)
         End Sub
         Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
             MyBase.DwgInFields(r)
             _tag = r.ReadString("tag")
-            Prompt = r.ReadString("prompt")
             Invisible = r.ReadBool("invisible")
             Constant = r.ReadBool("constant")
-            Preset = r.ReadBool("preset")
-            Verifiable = r.ReadBool("verify")
-            LockPositionInBlock = r.ReadBool("lockpos")
         End Sub
     End Class
 
@@ -457,7 +376,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits DBText
         Private _tag As String = ""
         Public Property Invisible As Boolean
-        Public Property LockPositionInBlock As Boolean
         Friend IsConstant As Boolean
 
         Public Sub New()
@@ -481,7 +399,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _tag = attDef.Tag
             Invisible = attDef.Invisible
             IsConstant = attDef.Constant
-            LockPositionInBlock = attDef.LockPositionInBlock
             TransformBy(blockTransform)
         End Sub
         Public Sub SetAttributeFromBlock(blockTransform As Matrix3d)
@@ -491,14 +408,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             MyBase.DwgOutFields(w)
             w.Write("tag", _tag)
             w.Write("invisible", Invisible)
-            w.Write("lockpos", LockPositionInBlock)
             w.Write("constant", IsConstant)
         End Sub
         Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
             MyBase.DwgInFields(r)
             _tag = r.ReadString("tag")
             Invisible = r.ReadBool("invisible")
-            LockPositionInBlock = r.ReadBool("lockpos")
             IsConstant = r.ReadBool("constant")
         End Sub
     End Class

@@ -33,7 +33,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public DefaultState As String = ""
         Public Hidden As New Dictionary(Of String, List(Of ObjectId))(StringComparer.OrdinalIgnoreCase)
 
-        Friend Function EndPoint(dist As Double, ang As Double) As Point3d
+        Public Function EndPoint(dist As Double, ang As Double) As Point3d
             Return New Point3d(BasePoint.X + dist * Math.Cos(ang), BasePoint.Y + dist * Math.Sin(ang), BasePoint.Z)
         End Function
     End Class

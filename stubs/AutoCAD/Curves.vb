@@ -78,8 +78,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return 0.000000001 * Math.Max(1, Math.Abs(segs(segs.Count - 1).Pb))
         End Function
         ' the piece holding the parameter and the fraction on it
-        Private Function Locate(param As Double, ByRef t As Double) As Seg
-            Dim segs = GetSegs()
+        Private Function Locate(param As Double, ByRef t As Double, Optional segs As List(Of Seg) = Nothing) As Seg
+            If segs Is Nothing Then segs = GetSegs()
             If segs.Count = 0 Then Throw New InvalidOperationException("eDegenerateGeometry")
             Dim eps = ParEps(segs)
             If param < segs(0).Pa - eps OrElse param > segs(segs.Count - 1).Pb + eps Then Throw New ArgumentException("eInvalidInput: parameter out of range")
@@ -122,9 +122,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Public Overridable Function GetDistanceAtParameter(value As Double) As Double
             Dim t As Double
-            Dim s = Locate(value, t)
+            Dim segs = GetSegs()
+            Dim s = Locate(value, t, segs)
             Dim sum = 0.0
-            For Each x In GetSegs()
+            For Each x In segs
                 If x Is s Then Exit For
                 sum += x.Length
             Next

@@ -40,41 +40,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         OpenTryForReadShare = 4
     End Enum
 
-    Partial Public Structure IdPair
-        Private ReadOnly _k As ObjectId
-        Private ReadOnly _v As ObjectId
-        Public Sub New(key As ObjectId, value As ObjectId, isCloned As Boolean, isPrimary As Boolean, isOwnerXlated As Boolean)
-            _k = key : _v = value
-        End Sub
-        Public ReadOnly Property Key As ObjectId
-            Get
-                Return _k
-            End Get
-        End Property
-        Public ReadOnly Property Value As ObjectId
-            Get
-                Return _v
-            End Get
-        End Property
-    End Structure
 
     ' source object -> its copy, filled by WblockCloneObjects and Insert
     Partial Public Class IdMapping
-        Implements IEnumerable, IDisposable
+        Implements IDisposable
         Friend ReadOnly Map As New Dictionary(Of ObjectId, ObjectId)
         Public Sub New()
         End Sub
-        Default Public ReadOnly Property Item(key As ObjectId) As IdPair
-            Get
-                Return New IdPair(key, Map(key), True, True, True)
-            End Get
-        End Property
-        Public Function Contains(key As ObjectId) As Boolean
-            Return Map.ContainsKey(key)
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Map.Select(Function(kv) New IdPair(kv.Key, kv.Value, True, True, True)).ToList().GetEnumerator()
-        End Function
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
@@ -91,11 +63,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property MachineRegistryProductRootKey As String
             Get
                 Return "SOFTWARE\Autodesk\AutoCAD\R24.0\ACAD-5101:409"
-            End Get
-        End Property
-        Public ReadOnly Property UserRegistryProductRootKey As String
-            Get
-                Return MachineRegistryProductRootKey
             End Get
         End Property
     End Class

@@ -32,11 +32,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return If(_db Is Nothing, ObjectId.Null, New ObjectId(Me))
             End Get
         End Property
-        Public ReadOnly Property Id As ObjectId
-            Get
-                Return ObjectId
-            End Get
-        End Property
         Public ReadOnly Property Handle As Handle
             Get
                 Return _handle
@@ -55,11 +50,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property IsWriteEnabled As Boolean
             Get
                 Return _db Is Nothing OrElse _writeOpen
-            End Get
-        End Property
-        Public ReadOnly Property IsReadEnabled As Boolean
-            Get
-                Return True
             End Get
         End Property
         Public ReadOnly Property IsNewObject As Boolean

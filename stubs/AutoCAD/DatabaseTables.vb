@@ -16,11 +16,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Enum
 
     Partial Public Class Database
-        Friend _blockTable, _layerTable, _linetypeTable, _textStyleTable, _regAppTable, _viewTable, _nod As ObjectId
+        Friend _blockTable, _layerTable, _linetypeTable, _textStyleTable, _regAppTable, _nod As ObjectId
         Friend Clayer_Name As String = "0"
         Private _ucsx As Vector3d = Vector3d.XAxis
-        Private _ucsy As Vector3d = Vector3d.YAxis
-        Private _filename As String = ""
 
         Private Sub BuildDefaults()
             _blockTable = AddObject(New BlockTable(), ObjectId.Null)
@@ -28,7 +26,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _linetypeTable = AddObject(New LinetypeTable(), ObjectId.Null)
             _textStyleTable = AddObject(New TextStyleTable(), ObjectId.Null)
             _regAppTable = AddObject(New RegAppTable(), ObjectId.Null)
-            _viewTable = AddObject(New ViewTable(), ObjectId.Null)
             _nod = AddObject(New DBDictionary(), ObjectId.Null)
             Dim bt = CType(_blockTable.Obj, BlockTable)
             bt.Add(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace})
@@ -50,7 +47,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 If TypeOf o Is LinetypeTable AndAlso _linetypeTable.IsNull Then _linetypeTable = o.ObjectId
                 If TypeOf o Is TextStyleTable AndAlso _textStyleTable.IsNull Then _textStyleTable = o.ObjectId
                 If TypeOf o Is RegAppTable AndAlso _regAppTable.IsNull Then _regAppTable = o.ObjectId
-                If TypeOf o Is ViewTable AndAlso _viewTable.IsNull Then _viewTable = o.ObjectId
                 If TypeOf o Is DBDictionary AndAlso _nod.IsNull Then _nod = o.ObjectId
             Next
             ' a file without some table still gets an empty one
@@ -59,7 +55,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If _linetypeTable.IsNull Then _linetypeTable = AddObject(New LinetypeTable(), ObjectId.Null)
             If _textStyleTable.IsNull Then _textStyleTable = AddObject(New TextStyleTable(), ObjectId.Null)
             If _regAppTable.IsNull Then _regAppTable = AddObject(New RegAppTable(), ObjectId.Null)
-            If _viewTable.IsNull Then _viewTable = AddObject(New ViewTable(), ObjectId.Null)
             If _nod.IsNull Then _nod = AddObject(New DBDictionary(), ObjectId.Null)
             Dim bt = CType(_blockTable.Obj, BlockTable)
             If Not bt.Has(BlockTableRecord.ModelSpace) Then bt.Add(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace})
@@ -94,11 +89,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return _regAppTable
             End Get
         End Property
-        Public ReadOnly Property ViewTableId As ObjectId
-            Get
-                Return _viewTable
-            End Get
-        End Property
         Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
             Get
                 Return _nod
@@ -119,13 +109,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Clayer_Name = r.Name
             End Set
         End Property
-        Public Property Textstyle As ObjectId
-            Get
-                Return FindRecordId(_textStyleTable, "Standard")
-            End Get
-            Set(value As ObjectId)
-            End Set
-        End Property
         Public Property Ucsxdir As Vector3d
             Get
                 Return _ucsx
@@ -133,19 +116,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Set(value As Vector3d)
                 _ucsx = value
             End Set
-        End Property
-        Public Property Ucsydir As Vector3d
-            Get
-                Return _ucsy
-            End Get
-            Set(value As Vector3d)
-                _ucsy = value
-            End Set
-        End Property
-        Public ReadOnly Property Filename As String
-            Get
-                Return _filename
-            End Get
         End Property
 
         Friend Function FindRecordId(tableId As ObjectId, name As String) As ObjectId
@@ -171,23 +141,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Objects.Clear()
             NextHandle = 1
             _blockTable = ObjectId.Null : _layerTable = ObjectId.Null : _linetypeTable = ObjectId.Null
-            _textStyleTable = ObjectId.Null : _regAppTable = ObjectId.Null : _viewTable = ObjectId.Null : _nod = ObjectId.Null
+            _textStyleTable = ObjectId.Null : _regAppTable = ObjectId.Null : _nod = ObjectId.Null
             DwgFile.Read(Me, lines)
-            _filename = fileName
         End Sub
         ' the whole file is read at once, so there is no open file to release
         Public Sub CloseInput(closeFile As Boolean)
         End Sub
         Public Sub SaveAs(fileName As String, version As DwgVersion)
             System.IO.File.WriteAllLines(fileName, DwgFile.Write(Me))
-            _filename = fileName
-        End Sub
-        Public Sub SaveAs(fileName As String, bBakAndRename As Boolean, version As DwgVersion, security As Object)
-            SaveAs(fileName, version)
-        End Sub
-        Public Sub Save()
-            If _filename = "" Then Throw New InvalidOperationException("eNoFileName")
-            SaveAs(_filename, DwgVersion.Current)
         End Sub
 
         ' ---- copying between databases ----
@@ -260,7 +221,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             ElseIf TypeOf o Is RegAppTableRecord Then
                 t = _regAppTable
             Else
-                t = _viewTable
+                Throw New ArgumentException("eWrongObjectType: " & o.GetType().Name & " has no table")
             End If
             Return CType(t.Obj, SymbolTable)
         End Function

@@ -20,9 +20,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Stack.Add(t)
             Return t
         End Function
-        Public Function StartOpenCloseTransaction() As Transaction
-            Return StartTransaction()
-        End Function
         Public ReadOnly Property TopTransaction As Transaction
             Get
                 Return If(Stack.Count = 0, Nothing, Stack(Stack.Count - 1))
@@ -45,8 +42,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         ' no drawing view in the stand-in: nothing is queued for display, so there is nothing to flush
         Public Sub FlushGraphics()
-        End Sub
-        Public Sub QueueForGraphicsFlush()
         End Sub
     End Class
 

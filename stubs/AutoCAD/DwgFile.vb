@@ -18,8 +18,8 @@
 '   names), dyn.<i>.base (p3), dyn.<i>.dist, dyn.<i>.ang (defaults), dyn.<i>.tags (attribute tags moved, comma list);
 '   for Visibility dyn.<i>.states (comma list), dyn.<i>.default, dyn.<i>.hidden.<state>.n/.<j> (ids hidden in that state).
 '   BlockReference: block (id), position, rotation, scale (p3), normal, att.n/att.<i>, dyn.n/dyn.<i>.name/dyn.<i> (values).
-'   DBText/AttributeDefinition/AttributeReference: text, position, alignment, height, rotation, hmode, vmode, widthfactor,
-'   oblique, normal, style, tag, prompt, invisible, constant. DBDictionary: entry.n/entry.<i>.key/entry.<i>.
+'   DBText/AttributeDefinition/AttributeReference: text, position, alignment, height, rotation, hmode, vmode,
+'   tag, invisible, constant. DBDictionary: entry.n/entry.<i>.key/entry.<i>.
 '   Xrecord: data.n/data.<i>.code/data.<i>. Curves and other entities: see their DwgOutFields.
 ' A file read as a block (Database.Insert) gives its *Model_Space, including its dynamic parameters, to the new block.
 ' Erased objects are not written. The first root BlockTable, LayerTable, ... and DBDictionary are the drawing's tables.

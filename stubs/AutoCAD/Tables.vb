@@ -120,11 +120,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Sub New()
         End Sub
     End Class
-    Partial Public Class ViewTable
-        Inherits SymbolTable
-        Friend Sub New()
-        End Sub
-    End Class
 
     Partial Public Class RegAppTableRecord
         Inherits SymbolTableRecord
@@ -150,7 +145,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
-    ' a view: the editor's current view is handed out as a record that is not in the database
+    ' a view: the editor hands out its current view as a record that is not in the database
     Partial Public Class ViewTableRecord
         Inherits SymbolTableRecord
         Public Property CenterPoint As Point2d

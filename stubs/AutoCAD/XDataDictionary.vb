@@ -4,7 +4,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Partial Public Class DBDictionary
         Inherits DBObject
-        Implements IEnumerable
 
         Friend ReadOnly Entries As New List(Of KeyValuePair(Of String, ObjectId))
 
@@ -19,9 +18,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Public Function Contains(key As String) As Boolean
             Return IndexOf(key) >= 0
-        End Function
-        Public Function Contains(id As ObjectId) As Boolean
-            Return Entries.Any(Function(e) e.Value = id AndAlso Not id.IsErased)
         End Function
         Public Function GetAt(key As String) As ObjectId
             Dim i = IndexOf(key)
@@ -52,20 +48,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             NoteModify()
             Entries.RemoveAt(i)
         End Sub
-        Public Sub Remove(id As ObjectId)
-            Dim i = Entries.FindIndex(Function(e) e.Value = id)
-            If i < 0 Then Throw New ArgumentException("eKeyNotFound")
-            NoteModify()
-            Entries.RemoveAt(i)
-        End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Entries.Where(Function(e) Not e.Value.IsErased).Count()
-            End Get
-        End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Entries.Where(Function(e) Not e.Value.IsErased).Select(Function(e) New DBDictionaryEntry(e.Key, e.Value)).ToList().GetEnumerator()
-        End Function
 
         Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
             MyBase.DwgOutFields(w)
@@ -84,24 +66,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
         End Sub
     End Class
-
-    Partial Public Structure DBDictionaryEntry
-        Private ReadOnly _k As String
-        Private ReadOnly _v As ObjectId
-        Public Sub New(key As String, value As ObjectId)
-            _k = key : _v = value
-        End Sub
-        Public ReadOnly Property Key As String
-            Get
-                Return _k
-            End Get
-        End Property
-        Public ReadOnly Property Value As ObjectId
-            Get
-                Return _v
-            End Get
-        End Property
-    End Structure
 
     Partial Public Class Xrecord
         Inherits DBObject

@@ -30,4 +30,22 @@ Friend Module HostSession
         AcadHost.Feed(answers)
         AcadHost.RunCommand(command)
     End Sub
+
+    ''' Clicks a palette button as the user does (its Click event runs the plug-in's handler).
+    Public Sub Click(button As Button)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(button, {EventArgs.Empty})
+    End Sub
+
+    ''' What the action prints to the host's command line.
+    Public Function Capture(action As Action) As String
+        Dim old = Console.Out
+        Dim sw As New IO.StringWriter
+        Console.SetOut(sw)
+        Try
+            action()
+        Finally
+            Console.SetOut(old)
+        End Try
+        Return sw.ToString()
+    End Function
 End Module
