@@ -126,6 +126,7 @@ Public Class AcadHost
                 Return If(IO.File.Exists(f), Assembly.LoadFrom(f), Nothing)
             End Function
         Dim res As New LoadResult With {.Assembly = Assembly.LoadFrom(IO.Path.GetFullPath(path)), .Initialized = True}
+        PrepareSettings(res.Assembly)
         For Each t In LoadableTypes(res.Assembly).Where(Function(x) GetType(IExtensionApplication).IsAssignableFrom(x) AndAlso Not x.IsAbstract AndAlso Not x.IsInterface)
             Dim app = CType(Activator.CreateInstance(t), IExtensionApplication)
             Try
@@ -142,6 +143,19 @@ Public Class AcadHost
         System.Windows.Forms.Application.DoEvents()
         Return res
     End Function
+
+    ' Mono's settings provider writes a setting that still holds its default value as an empty value on Save,
+    ' so the next start would read empty names. Assigning each setting of the plug-in once makes Save write it.
+    Public Shared Sub PrepareSettings(asm As Assembly)
+        For Each t In LoadableTypes(asm).Where(Function(x) GetType(System.Configuration.ApplicationSettingsBase).IsAssignableFrom(x))
+            Dim p = t.GetProperty("Default", BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static)
+            Dim s = TryCast(p?.GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
+            If s Is Nothing Then Continue For
+            For Each sp As System.Configuration.SettingsProperty In s.Properties
+                s(sp.Name) = s(sp.Name)
+            Next
+        Next
+    End Sub
 
     ' Registers every [CommandMethod] (public, instance or shared) of the assembly; returns how many.
     Public Shared Function RegisterCommands(asm As Assembly) As Integer

@@ -19,7 +19,11 @@ Friend Module HostSession
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "HMapSkTests_" & Guid.NewGuid().ToString("N") & ".dwg")
         If drawing IsNot Nothing Then IO.File.Copy(IO.Path.Combine(RepoRoot, drawing), path)
         Dim doc = AcadHost.OpenDrawing(path)
-        If Not pRegistered Then AcadHost.RegisterCommands(GetType(AppLoad).Assembly) : pRegistered = True
+        If Not pRegistered Then
+            AcadHost.PrepareSettings(GetType(AppLoad).Assembly)
+            AcadHost.RegisterCommands(GetType(AppLoad).Assembly)
+            pRegistered = True
+        End If
         Settings.TORTERIOAcadAppsPath = AppsPath
         AppLoad.AppInitialize.InitializeValues_UserInterface()
         Return doc
@@ -47,5 +51,17 @@ Friend Module HostSession
             Console.SetOut(old)
         End Try
         Return sw.ToString()
+    End Function
+
+    ''' The sample drawing with a project set up as a user does it: palette loaded, project-info block inserted
+    ''' at (-20,20), its alignment reference set to the alignment (handle 62) and its vehicle reference to the
+    ''' towing vehicle (handle 64); the project is then recalculated.
+    Public Function StartProject() As Document
+        Dim doc = Start("samples/Sample.dwg")
+        Run("HMapSKLoad")
+        Run("HMapSK_ProjInfoBlockInsert", "-20,20")
+        Run("HMapSK_ProjInfoSetAchseVerweis", "62")
+        Run("HMapSK_ProjInfoSetFzgVerweis", "64")
+        Return doc
     End Function
 End Module
