@@ -65,6 +65,8 @@ Public Class F_DrivePerKey
 		If pSKProj Is Nothing Then Exit Sub
 		Dim Winkel As Double = UC_HMapSKDrivePerKey.LenkWinkelAenderung
 		Dim Schritte As Integer = UC_HMapSKDrivePerKey.ForwardSteps
+		' Position vor dem Fahren: alle Achsen lenken an derselben Station, an der Achse 1 knickt
+		Dim Pos As Integer = AppLoad.HMapSkMainUI.HScroll_QuickDraw.Value
 		If ToCntr Then
 			pSKProj.PLineDriveEdit(New UC_HMapSKLWStrg2.DriveDir(False, False, True, False, 0, Nothing), Winkel, Schritte)
 			Exit Sub
@@ -77,7 +79,7 @@ Public Class F_DrivePerKey
 				' links positiv, rechts negativ (wie PLineDriveEdit), Grad in Bogenmaß
 				Dim DeltaLW As Double = Winkel / 180 * Math.PI
 				If (Drive.Value And UC_HMapSKLWStrg2.DriveDir.DriveToInt.DriveLeft) = 0 Then DeltaLW = -DeltaLW
-				If pSKProj.setNewPosLW(Drive.AchsID, AppLoad.HMapSkMainUI.HScroll_QuickDraw.Value, DeltaLW, True) Then
+				If pSKProj.setNewPosLW(Drive.AchsID, Pos, DeltaLW, True) Then
 					pSKProj.setUpdateNeeded_ALIGNMENT()
 					pSKProj.setUpdateNeeded_QDFZG()
 					pSKProj.updateProjectMain()

@@ -542,10 +542,11 @@ Partial Public Class HMapSkProject
 
                 Dim p As Polyline = p1
                 ' Vertex 0 of the second polyline is skipped because it coincides with the last
-                ' vertex of the first at the split point. Appended vertices get bulge 0 and width
-                ' 0.
+                ' vertex of the first at the split point, which takes its bulge. Appended vertices
+                ' keep their bulges (arcs stay arcs) and get width 0.
+                p.SetBulgeAt(p1.NumberOfVertices - 1, p2.GetBulgeAt(0))
                 For i2 As Integer = 1 To p2.NumberOfVertices - 1
-                    p.AddVertexAt(p1.NumberOfVertices, p2.GetPoint2dAt(i2), 0.0, 0.0, 0.0)
+                    p.AddVertexAt(p1.NumberOfVertices, p2.GetPoint2dAt(i2), p2.GetBulgeAt(i2), 0.0, 0.0)
                 Next i2
 
                 JoinedCurve = p
@@ -621,6 +622,7 @@ Partial Public Class HMapSkProject
             Dim currPosInd2 As Integer = 0
             'smoothing calculation over position on curve with a sliding window mean
             'each point is assigned the mean of all points within a window symmetric about the corresponding point
+            Dim RawLz As Point3d() = BowlCol.Cast(Of Point3d).ToArray()
             For i As Integer = 0 To AlignmentPtsIL.Count - 3
 
                 ' The window is clamped at both ends, so the divisor shrinks there. With half
@@ -634,7 +636,7 @@ Partial Public Class HMapSkProject
                 For j As Integer = currPosInd1 To currPosInd2
                     If j <> i Then
                         'only the middle element has the full weight for moving average
-                        BowlCol(i) = New Point3d(BowlCol(i).X, BowlCol(i).Y + BowlCol(j).Y, 0)
+                        BowlCol(i) = New Point3d(BowlCol(i).X, BowlCol(i).Y + RawLz(j).Y, 0)
                     End If
                 Next
 

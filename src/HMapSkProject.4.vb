@@ -32,7 +32,7 @@ Partial Public Class HMapSkProject
         Dim CurveObjIDs As New Autodesk.AutoCAD.DatabaseServices.DBObjectCollection
         Dim isFirstCurve As Boolean = True
         Dim CurveLayerObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
-        Dim FzgPointsToDrawCurves_Array As String() = FzgPointsToDrawCurves.Split(";"c)
+        Dim FzgPointsToDrawCurves_Array As String() = FzgPointsToDrawCurves.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
         For iInt = FzgPointsToDrawCurves_Array.GetLowerBound(0) To FzgPointsToDrawCurves_Array.GetUpperBound(0)
             Try
                 ' isFirstCurve is cleared only after createLayer returns. If it throws, the Catch
@@ -160,10 +160,10 @@ Partial Public Class HMapSkProject
 
         Dim SpurPoints As Global.System.Collections.Generic.SortedList(Of Double, HMapSkTools.AlignmentTools.cAlignment.AlignmentPnt) = Alignment.getAlignmentPoints(TrAct)
 
-        ' SpNr is clamped to 0..Count-1. For example, with 50 track points an SpNr of 60 becomes
-        ' 49.
+        ' SpNr is clamped to 0..Count-2, the positions calcFzgOnTrack fills (the last track point
+        ' has no segment after it). For example, with 50 track points an SpNr of 60 becomes 48.
         If SpNr < 0 Then SpNr = 0
-        If SpNr > SpurPoints.Count - 1 Then SpNr = SpurPoints.Count - 1
+        If SpNr > SpurPoints.Count - 2 Then SpNr = SpurPoints.Count - 2
         AppLoad.LW = getLw(SpNr)
         AppLoad.SpurPos = SpNr * SpurSegDist
         AppLoad.SpurSegDist = SpurSegDist

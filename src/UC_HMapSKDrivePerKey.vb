@@ -49,10 +49,12 @@ Public Class UC_HMapSKDrivePerKey
 
 
     ''' <summary>
-    ''' Lädt die Tasten jeder Achse aus den Einstellungen (Achse 1 = Teil 0 der "|||"-Liste).
+    ''' Lädt die Tasten jeder Achse aus den Einstellungen (Achse 1 = Teil 0 der "|||"-Liste) und
+    ''' stellt den Tastendefinitionsmodus wie CHK_KeysDefineEnable ein (Designer: KeyDefineOn = True).
     ''' </summary>
     Public Sub myInit()
         For Each LWStrgUC As UC_HMapSKLWStrg2 In PAN_LWStrg.Controls
+            LWStrgUC.KeyDefineOn = CHK_KeysDefineEnable.Checked
             LWStrgUC.myinit(LWStrgUC.AchsNummer - 1)
         Next
     End Sub
