@@ -414,24 +414,19 @@ Public Class AppLoad
 			If Not HMapSkProject.HMapSkProjectCurrentShared.AllObjIDs.Contains(e.DBObject.ObjectId) Then Exit Sub
 
 			Dim UpdateRequired As Boolean = False
-			If HMapSkProject.HMapSkProjectCurrentShared.Alignment_isValid = True Then
-				If HMapSkProject.HMapSkProjectCurrentShared.Alignment_getCurrent.ObjID = e.DBObject.ObjectId Then
-					HMapSkProject.HMapSkProjectCurrentShared.Alignment_clear()
-					HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_ALIGNMENT()
-					UpdateRequired = True
-				End If
+			' The erased object is already erased here, so the alignment or vehicle chain that held
+			' it no longer counts as valid: that is the one to clear.
+			If Not HMapSkProject.HMapSkProjectCurrentShared.Alignment_isValid Then
+				HMapSkProject.HMapSkProjectCurrentShared.Alignment_clear()
+				HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_ALIGNMENT()
+				UpdateRequired = True
 			End If
 
 
-			If HMapSkProject.HMapSkProjectCurrentShared.FzgList_isValid Then
-				For Each Fzg As cFZG In HMapSkProject.HMapSkProjectCurrentShared.FzgList_getCurrent.Values
-					If Fzg.ObjID = e.DBObject.ObjectId Then
-						HMapSkProject.HMapSkProjectCurrentShared.FzgList_clear()
-						HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_FZG()
-						UpdateRequired = True
-						Exit For
-					End If
-				Next
+			If Not HMapSkProject.HMapSkProjectCurrentShared.FzgList_isValid Then
+				HMapSkProject.HMapSkProjectCurrentShared.FzgList_clear()
+				HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_FZG()
+				UpdateRequired = True
 			End If
 
 			If UpdateRequired AndAlso Not pEventHandlerActivated Then

@@ -20,7 +20,7 @@ Friend Module HostSession
         If drawing IsNot Nothing Then IO.File.Copy(IO.Path.Combine(RepoRoot, drawing), path)
         Dim doc = AcadHost.OpenDrawing(path)
         If Not pRegistered Then
-            AcadHost.PrepareSettings(GetType(AppLoad).Assembly)
+            ResetSettings()
             AcadHost.RegisterCommands(GetType(AppLoad).Assembly)
             pRegistered = True
         End If
@@ -64,4 +64,12 @@ Friend Module HostSession
         Run("HMapSK_ProjInfoSetFzgVerweis", "64")
         Return doc
     End Function
+
+    ' Every setting back to its default value, whatever an earlier run saved on this machine (assigning them
+    ' also lets Mono's Save write them, as AcadHost.PrepareSettings does for the host).
+    Private Sub ResetSettings()
+        For Each p As System.Configuration.SettingsProperty In Settings.Properties
+            Settings(p.Name) = New System.Configuration.SettingsPropertyValue(p) With {.SerializedValue = p.DefaultValue}.PropertyValue
+        Next
+    End Sub
 End Module
