@@ -39,7 +39,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
 
         Public Shared Event Idle As EventHandler
         Public Shared Event BeginQuit As EventHandler
-        Public Shared Event SystemVariableChanged As EventHandler
 
         ' Called by the host when it has nothing to do (after each command).
         Public Shared Sub RaiseIdle()
@@ -68,12 +67,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
             Dim old As Object = Nothing
             If Not _sysVars.TryGetValue(name, old) Then Throw New ArgumentException("eInvalidInput: unknown system variable " & name)
             _sysVars(name) = Convert.ChangeType(value, old.GetType(), Globalization.CultureInfo.InvariantCulture)
-            RaiseEvent SystemVariableChanged(Nothing, EventArgs.Empty)
         End Sub
 
-        Public Shared Sub ShowAlertDialog(message As String)
-            Console.WriteLine("** " & message)
-        End Sub
     End Class
 
 End Namespace
@@ -106,12 +101,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Friend Sub New()
         End Sub
 
-        Public Event DocumentCreated As DocumentCollectionEventHandler
-        Public Event DocumentToBeDeactivated As DocumentCollectionEventHandler
         Public Event DocumentBecameCurrent As DocumentCollectionEventHandler
-        Public Event DocumentActivated As DocumentCollectionEventHandler
-        Public Event DocumentToBeDestroyed As DocumentCollectionEventHandler
-        Public Event DocumentDestroyed As EventHandler
 
         Public ReadOnly Property Count As Integer
             Get
@@ -123,7 +113,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Return _docs.ToList().GetEnumerator()
         End Function
 
-        ' Setting it makes the document current: DocumentToBeDeactivated, DocumentBecameCurrent, DocumentActivated.
+        ' Setting it makes the document current: DocumentBecameCurrent.
         Public Property MdiActiveDocument As Document
             Get
                 Return _active
@@ -131,43 +121,34 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Set(value As Document)
                 If value Is _active Then Return
                 If value IsNot Nothing AndAlso Not _docs.Contains(value) Then Throw New ArgumentException("the document is not open")
-                If _active IsNot Nothing Then RaiseEvent DocumentToBeDeactivated(Me, New DocumentCollectionEventArgs(_active))
                 _active = value
                 If value IsNot Nothing Then
                     HostApplicationServices.WorkingDatabase = value.Database
                     RaiseEvent DocumentBecameCurrent(Me, New DocumentCollectionEventArgs(value))
-                    RaiseEvent DocumentActivated(Me, New DocumentCollectionEventArgs(value))
                 End If
             End Set
         End Property
 
         ' Opens a drawing file as a new document and makes it current.
-        Public Function Open(fileName As String, Optional forReadOnly As Boolean = False, Optional password As String = Nothing) As Document
+        Public Function Open(fileName As String) As Document
             Dim db As New Database(False, True)
-            db.ReadDwgFile(fileName, If(forReadOnly, IO.FileShare.Read, IO.FileShare.ReadWrite), True, If(password, ""))
-            Return AddDocument(New Document(db, fileName, forReadOnly))
+            db.ReadDwgFile(fileName, IO.FileShare.ReadWrite, True, "")
+            Return AddDocument(New Document(db, fileName))
         End Function
 
         ' A new empty drawing (named DrawingN.dwg in the working folder) made current.
-        Public Function Add(Optional templateFileName As String = Nothing) As Document
-            Dim db As Database
-            If String.IsNullOrEmpty(templateFileName) Then
-                db = New Database(True, False)
-            Else
-                db = New Database(False, True)
-                db.ReadDwgFile(templateFileName, IO.FileShare.Read, True, "")
-            End If
+        Public Function Add() As Document
+            Dim db As New Database(True, False)
             Dim n = 1
             While _docs.Any(Function(d) IO.Path.GetFileName(d.Name).Equals("Drawing" & n & ".dwg", StringComparison.OrdinalIgnoreCase))
                 n += 1
             End While
-            Return AddDocument(New Document(db, IO.Path.Combine(Environment.CurrentDirectory, "Drawing" & n & ".dwg"), False))
+            Return AddDocument(New Document(db, IO.Path.Combine(Environment.CurrentDirectory, "Drawing" & n & ".dwg")))
         End Function
 
         ' Adds a document for a database that is already loaded and makes it current.
         Public Function AddDocument(doc As Document) As Document
             _docs.Add(doc)
-            RaiseEvent DocumentCreated(Me, New DocumentCollectionEventArgs(doc))
             MdiActiveDocument = doc
             Return doc
         End Function
@@ -175,14 +156,12 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         ' Closes the document without saving; the next open document becomes current.
         Public Sub CloseDocument(doc As Document)
             If Not _docs.Contains(doc) Then Return
-            RaiseEvent DocumentToBeDestroyed(Me, New DocumentCollectionEventArgs(doc))
             _docs.Remove(doc)
             If doc Is _active Then
                 _active = Nothing
                 If _docs.Count > 0 Then MdiActiveDocument = _docs(_docs.Count - 1)
             End If
             doc.Database.Dispose()
-            RaiseEvent DocumentDestroyed(Me, EventArgs.Empty)
         End Sub
     End Class
 

@@ -6,16 +6,14 @@ Namespace Autodesk.AutoCAD.ApplicationServices
     Partial Public Class Document
         Private ReadOnly _db As Database
         Private ReadOnly _name As String
-        Private ReadOnly _readOnly As Boolean
         Private _editor As Autodesk.AutoCAD.EditorInput.Editor
         Private _window As Autodesk.AutoCAD.Windows.Window
         Private _com As Autodesk.AutoCAD.Interop.AcadDocument
         Private _lockCount As Integer
 
-        Public Sub New(db As Database, name As String, Optional isReadOnly As Boolean = False)
+        Public Sub New(db As Database, name As String)
             _db = db
             _name = name
-            _readOnly = isReadOnly
         End Sub
 
         Public ReadOnly Property Database As Database
@@ -28,12 +26,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public ReadOnly Property Name As String
             Get
                 Return _name
-            End Get
-        End Property
-
-        Public ReadOnly Property IsReadOnly As Boolean
-            Get
-                Return _readOnly
             End Get
         End Property
 

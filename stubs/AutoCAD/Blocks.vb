@@ -37,10 +37,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return entity.ObjectId
         End Function
 
-        ' the entities of this block (not erased), for the stand-in's own use
-        Friend Function GetEntities() As List(Of Entity)
-            Return Entities.Where(Function(i) Not i.IsErased).Select(Function(i) CType(i.Obj, Entity)).ToList()
-        End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Entities.Where(Function(i) Not i.IsErased).ToList().GetEnumerator()
@@ -54,11 +50,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property IsAnonymous As Boolean
             Get
                 Return Name.StartsWith("*") AndAlso Not IsLayout
-            End Get
-        End Property
-        Public ReadOnly Property HasAttributeDefinitions As Boolean
-            Get
-                Return GetEntities().Any(Function(e) TypeOf e Is AttributeDefinition)
             End Get
         End Property
         Public ReadOnly Property IsDynamicBlock As Boolean
@@ -89,16 +80,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return res
         End Function
 
-        ' the anonymous blocks made for references of this dynamic block whose properties were changed
-        Public Function GetAnonymousBlockIds() As ObjectIdCollection
-            Dim res As New ObjectIdCollection()
-            If Database Is Nothing Then Return res
-            For Each oid In CType(Database.BlockTableId.Obj, BlockTable).Records
-                Dim b = CType(oid.Obj, BlockTableRecord)
-                If Not b.IsErased AndAlso b.IsAnonymous AndAlso b.DynamicMasterId = ObjectId Then res.Add(oid)
-            Next
-            Return res
-        End Function
 
         ' the dynamic block this anonymous block represents (from its AcDbBlockRepBTag xdata), or Null
         Friend ReadOnly Property DynamicMasterId As ObjectId
@@ -141,7 +122,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         TextCenter = 1
         TextRight = 2
         TextAlign = 3
-        TextMid = 4
         TextFit = 5
     End Enum
 
@@ -152,32 +132,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         TextTop = 3
     End Enum
 
-    Public Enum AttachmentPoint
-        TopLeft = 1
-        TopCenter = 2
-        TopRight = 3
-        MiddleLeft = 4
-        MiddleCenter = 5
-        MiddleRight = 6
-        BottomLeft = 7
-        BottomCenter = 8
-        BottomRight = 9
-        BaseLeft = 10
-        BaseCenter = 11
-        BaseRight = 12
-        BaseAlign = 13
-        BottomAlign = 14
-        MiddleAlign = 15
-        TopAlign = 16
-        BaseFit = 17
-        BottomFit = 18
-        MiddleFit = 19
-        TopFit = 20
-        BaseMid = 21
-        BottomMid = 22
-        MiddleMid = 23
-        TopMid = 24
-    End Enum
 
     Partial Public Class DBText
         Inherits Entity
@@ -263,36 +217,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 NoteModify()
                 If IsLeftBase Then _align = _pos
                 _v = value
-            End Set
-        End Property
-        Public Property Justify As AttachmentPoint
-            Get
-                Select Case _h
-                    Case TextHorizontalMode.TextAlign : Return AttachmentPoint.BaseAlign
-                    Case TextHorizontalMode.TextFit : Return AttachmentPoint.BaseFit
-                    Case TextHorizontalMode.TextMid : Return AttachmentPoint.MiddleMid
-                End Select
-                Dim col = If(_h = TextHorizontalMode.TextLeft, 0, If(_h = TextHorizontalMode.TextCenter, 1, 2))
-                Select Case _v
-                    Case TextVerticalMode.TextTop : Return CType(1 + col, AttachmentPoint)
-                    Case TextVerticalMode.TextVerticalMid : Return CType(4 + col, AttachmentPoint)
-                    Case TextVerticalMode.TextBottom : Return CType(7 + col, AttachmentPoint)
-                    Case Else : Return CType(10 + col, AttachmentPoint)
-                End Select
-            End Get
-            Set(value As AttachmentPoint)
-                Dim v = CInt(value)
-                If v <= 12 Then
-                    Dim col = (v - 1) Mod 3
-                    HorizontalMode = CType(col, TextHorizontalMode)
-                    VerticalMode = If(v <= 3, TextVerticalMode.TextTop, If(v <= 6, TextVerticalMode.TextVerticalMid, If(v <= 9, TextVerticalMode.TextBottom, TextVerticalMode.TextBase)))
-                Else
-                    Select Case value
-                        Case AttachmentPoint.BaseAlign : HorizontalMode = TextHorizontalMode.TextAlign : VerticalMode = TextVerticalMode.TextBase
-                        Case AttachmentPoint.BaseFit : HorizontalMode = TextHorizontalMode.TextFit : VerticalMode = TextVerticalMode.TextBase
-                        Case Else : HorizontalMode = TextHorizontalMode.TextMid : VerticalMode = TextVerticalMode.TextBase
-                    End Select
-                End If
             End Set
         End Property
 
@@ -391,11 +315,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         ' takes over the definition's text, tag and flags and places it with the block's transform
         Public Sub SetAttributeFromBlock(attDef As AttributeDefinition, blockTransform As Matrix3d)
-            Dim f As New DwgFiler()
-            attDef.DwgOutFields(f)
-            f.Values.Remove("xdict")
-            f.Values.Remove("erased")
-            DwgInFields(f)
+            CopyFieldsFrom(attDef)
             _tag = attDef.Tag
             Invisible = attDef.Invisible
             IsConstant = attDef.Constant
@@ -490,15 +410,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Set(value As Scale3d)
                 NoteModify()
                 _scale = value
-            End Set
-        End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify()
-                _normal = value
             End Set
         End Property
         Public Property BlockTableRecord As ObjectId

@@ -6,12 +6,6 @@ Imports Autodesk.AutoCAD.Geometry
 
 Namespace Autodesk.AutoCAD.DatabaseServices
 
-    Public Enum DynamicBlockReferencePropertyUnitsType
-        NoUnits = 0
-        Angular = 1
-        Distance = 2
-        Area = 3
-    End Enum
 
     ' The definition data of one parameter (the stand-in's own type).
     ' Kind "Visibility": one property PropertyName (string) with the values States; Hidden(state) lists the
@@ -277,24 +271,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return _part = 2
             End Get
         End Property
-        Public ReadOnly Property UnitsType As DynamicBlockReferencePropertyUnitsType
-            Get
-                Select Case _part
-                    Case 0 : Return DynamicBlockReferencePropertyUnitsType.Distance
-                    Case 1 : Return DynamicBlockReferencePropertyUnitsType.Angular
-                    Case Else : Return DynamicBlockReferencePropertyUnitsType.NoUnits
-                End Select
-            End Get
-        End Property
-        Public ReadOnly Property Description As String
-            Get
-                Return PropertyName
-            End Get
-        End Property
-        Public Function GetAllowedValues() As Object()
-            If _part = 3 Then Return _p.States.Cast(Of Object)().ToArray()
-            Return New Object() {}
-        End Function
         Public Property Value As Object
             Get
                 Select Case _part

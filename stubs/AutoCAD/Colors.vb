@@ -39,50 +39,10 @@ Namespace Autodesk.AutoCAD.Colors
             Return New Color(ColorMethod.ByColor, NearestAci(red, green, blue), red, green, blue)
         End Function
 
-        Public ReadOnly Property ColorMethod As ColorMethod
-            Get
-                Return _method
-            End Get
-        End Property
         ' For a true colour the nearest index colour, as the CAD program reports it.
         Public ReadOnly Property ColorIndex As Short
             Get
                 Return _index
-            End Get
-        End Property
-        Public ReadOnly Property Red As Byte
-            Get
-                Return _r
-            End Get
-        End Property
-        Public ReadOnly Property Green As Byte
-            Get
-                Return _g
-            End Get
-        End Property
-        Public ReadOnly Property Blue As Byte
-            Get
-                Return _b
-            End Get
-        End Property
-        Public ReadOnly Property IsByLayer As Boolean
-            Get
-                Return _method = ColorMethod.ByLayer
-            End Get
-        End Property
-        Public ReadOnly Property IsByBlock As Boolean
-            Get
-                Return _method = ColorMethod.ByBlock
-            End Get
-        End Property
-        Public ReadOnly Property IsByAci As Boolean
-            Get
-                Return _method = ColorMethod.ByAci
-            End Get
-        End Property
-        Public ReadOnly Property ColorValue As System.Drawing.Color
-            Get
-                Return System.Drawing.Color.FromArgb(_r, _g, _b)
             End Get
         End Property
 

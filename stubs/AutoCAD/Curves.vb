@@ -1,14 +1,11 @@
 ' Stand-in for the CAD program's API (stubs/README.md): Curve and the curve entities Line, Arc, Circle, Polyline, Polyline2d
-' (evaluation by parameter and distance, closest point, derivative, splitting, area, transforms, persistence).
+' (evaluation by parameter and distance, closest point, derivative, splitting, transforms, persistence).
 Imports Autodesk.AutoCAD.Geometry
 
 Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum Poly2dType
         SimplePoly = 0
-        FitCurvePoly = 1
-        QuadSplinePoly = 2
-        CubicSplinePoly = 3
     End Enum
 
     Partial Public MustInherit Class Curve
@@ -150,9 +147,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Overridable Function GetPointAtDist(value As Double) As Point3d
             Return GetPointAtParameter(GetParameterAtDistance(value))
         End Function
-        Public Overridable Function GetDistAtPoint(point As Point3d) As Double
-            Return GetDistanceAtParameter(GetParameterAtPoint(point))
-        End Function
         Public Overridable Function GetClosestPointTo(givenPoint As Point3d, extend As Boolean) As Point3d
             Dim t, d As Double
             Dim s = Nearest(givenPoint, t, d)
@@ -176,9 +170,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End If
             Return best
         End Function
-        Public Function GetClosestPointTo(givenPoint As Point3d, direction As Vector3d, extend As Boolean) As Point3d
-            Return GetClosestPointTo(givenPoint, extend)
-        End Function
         ' first derivative with respect to the curve parameter
         Public Overridable Function GetFirstDerivative(value As Double) As Vector3d
             Dim t As Double
@@ -189,12 +180,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Overridable Function GetFirstDerivative(point As Point3d) As Vector3d
             Return GetFirstDerivative(GetParameterAtPoint(point))
         End Function
-        Public Overridable ReadOnly Property Area As Double
-            Get
-                If Not Closed Then Return 0.0
-                Return Math.Abs(SignedArea(GetSegs()))
-            End Get
-        End Property
 
         Public Overridable Function GetSplitCurves(points As Point3dCollection) As DBObjectCollection
             Dim ps As New DoubleCollection()
@@ -310,24 +295,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return _start.GetVectorTo(_end).AngleOnPlane(New Plane())
             End Get
         End Property
-        Public ReadOnly Property Delta As Vector3d
-            Get
-                Return _start.GetVectorTo(_end)
-            End Get
-        End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify() : _normal = value
-            End Set
-        End Property
         Friend Overrides Function GetSegs() As List(Of Seg)
             Return New List(Of Seg) From {Seg.MakeLine(_start, _end, 0, Length)}
         End Function
         Public Overrides Function GetFirstDerivative(value As Double) As Vector3d
-            Return Delta.GetNormal()
+            Return _start.GetVectorTo(_end).GetNormal()
         End Function
         Friend Overrides Function MakePiece(p0 As Double, p1 As Double) As Curve
             Dim l = CType(Clone(), Line)
@@ -379,27 +351,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 If value <= 0 Then Throw New ArgumentException("eInvalidInput")
                 NoteModify() : _radius = value
             End Set
-        End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify() : _normal = value.GetNormal()
-            End Set
-        End Property
-        Public Property Diameter As Double
-            Get
-                Return 2 * _radius
-            End Get
-            Set(value As Double)
-                Radius = value / 2
-            End Set
-        End Property
-        Public ReadOnly Property Circumference As Double
-            Get
-                Return 2 * Math.PI * _radius
-            End Get
         End Property
         Friend Overrides Function IsClosedCore() As Boolean
             Return True
@@ -490,24 +441,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 NoteModify() : _end = NormAng(value)
             End Set
         End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify() : _normal = value.GetNormal()
-            End Set
-        End Property
         Public ReadOnly Property TotalAngle As Double
             Get
                 Dim d = _end - _start
                 If d <= 0 Then d += 2 * Math.PI
                 Return d
-            End Get
-        End Property
-        Public ReadOnly Property Length As Double
-            Get
-                Return _radius * TotalAngle
             End Get
         End Property
         Friend Overrides Function GetSegs() As List(Of Seg)
@@ -564,8 +502,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub New()
         End Sub
-        Public Sub New(vertices As Integer)
-        End Sub
 
         Public ReadOnly Property NumberOfVertices As Integer
             Get
@@ -583,27 +519,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides Function IsClosedCore() As Boolean
             Return _closed
         End Function
-        Public Property Elevation As Double
-            Get
-                Return _elevation
-            End Get
-            Set(value As Double)
-                NoteModify() : _elevation = value
-            End Set
-        End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify() : _normal = value.GetNormal()
-            End Set
-        End Property
-        Public ReadOnly Property Length As Double
-            Get
-                Return TotalLength
-            End Get
-        End Property
         Private Sub CheckIndex(index As Integer)
             If index < 0 OrElse index >= _pts.Count Then Throw New ArgumentOutOfRangeException("index", "eInvalidIndex")
         End Sub
@@ -612,23 +527,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             NoteModify()
             _pts.Insert(index, pt) : _bulges.Insert(index, bulge) : _sw.Insert(index, startWidth) : _ew.Insert(index, endWidth)
         End Sub
-        Public Sub RemoveVertexAt(index As Integer)
-            CheckIndex(index)
-            NoteModify()
-            _pts.RemoveAt(index) : _bulges.RemoveAt(index) : _sw.RemoveAt(index) : _ew.RemoveAt(index)
-        End Sub
         Public Function GetPoint2dAt(index As Integer) As Point2d
             CheckIndex(index)
             Return _pts(index)
         End Function
-        Public Function GetPoint3dAt(index As Integer) As Point3d
-            CheckIndex(index)
-            Return New Point3d(_pts(index).X, _pts(index).Y, _elevation)
-        End Function
-        Public Sub SetPointAt(index As Integer, pt As Point2d)
-            CheckIndex(index)
-            NoteModify() : _pts(index) = pt
-        End Sub
         Public Function GetBulgeAt(index As Integer) As Double
             CheckIndex(index)
             Return _bulges(index)
@@ -636,22 +538,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub SetBulgeAt(index As Integer, bulge As Double)
             CheckIndex(index)
             NoteModify() : _bulges(index) = bulge
-        End Sub
-        Public Function GetStartWidthAt(index As Integer) As Double
-            CheckIndex(index)
-            Return _sw(index)
-        End Function
-        Public Function GetEndWidthAt(index As Integer) As Double
-            CheckIndex(index)
-            Return _ew(index)
-        End Function
-        Public Sub SetStartWidthAt(index As Integer, width As Double)
-            CheckIndex(index)
-            NoteModify() : _sw(index) = width
-        End Sub
-        Public Sub SetEndWidthAt(index As Integer, width As Double)
-            CheckIndex(index)
-            NoteModify() : _ew(index) = width
         End Sub
         Friend Overrides Function GetSegs() As List(Of Seg)
             Return SegsFromVertices(_pts, _bulges, _closed, _elevation)
@@ -664,20 +550,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         Friend Overrides Function MakePiece(p0 As Double, p1 As Double) As Curve
             Dim pl = CType(Clone(), Polyline)
-            pl.SetFromSegs(SubChain(p0, p1))
+            VerticesFromSegs(SubChain(p0, p1), pl._pts, pl._bulges)
+            pl._closed = False
+            pl._sw = pl._pts.Select(Function(p) 0.0).ToList() : pl._ew = pl._pts.Select(Function(p) 0.0).ToList()
             Return pl
         End Function
-        Friend Sub SetFromSegs(segs As List(Of Seg))
-            _pts.Clear() : _bulges.Clear() : _sw.Clear() : _ew.Clear()
-            _closed = False
-            For Each s In segs
-                _pts.Add(New Point2d(s.P0.X, s.P0.Y)) : _bulges.Add(s.Bulge) : _sw.Add(0) : _ew.Add(0)
-            Next
-            If segs.Count > 0 Then
-                Dim e = segs(segs.Count - 1).P1
-                _pts.Add(New Point2d(e.X, e.Y)) : _bulges.Add(0) : _sw.Add(0) : _ew.Add(0)
-            End If
-        End Sub
         Public Overrides Sub TransformBy(transform As Matrix3d)
             NoteModify()
             Dim mirror = transform.Det3() < 0
@@ -743,46 +620,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 _bulges.Add(If(bulges IsNot Nothing AndAlso i < bulges.Count, bulges(i), 0.0))
             Next
         End Sub
-        Public Shadows Property Closed As Boolean
-            Get
-                Return _closed
-            End Get
-            Set(value As Boolean)
-                NoteModify() : _closed = value
-            End Set
-        End Property
         Friend Overrides Function IsClosedCore() As Boolean
             Return _closed
         End Function
-        Public Property Elevation As Double
-            Get
-                Return _elevation
-            End Get
-            Set(value As Double)
-                NoteModify() : _elevation = value
-            End Set
-        End Property
-        Public Property PolyType As Poly2dType
-            Get
-                Return _type
-            End Get
-            Set(value As Poly2dType)
-                NoteModify() : _type = value
-            End Set
-        End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify() : _normal = value.GetNormal()
-            End Set
-        End Property
-        Public ReadOnly Property Length As Double
-            Get
-                Return TotalLength
-            End Get
-        End Property
         Friend Overrides Function GetSegs() As List(Of Seg)
             Return SegsFromVertices(_pts, _bulges, _closed, _elevation)
         End Function
@@ -794,12 +634,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         Friend Overrides Function MakePiece(p0 As Double, p1 As Double) As Curve
             Dim pl = CType(Clone(), Polyline2d)
-            Dim segs = SubChain(p0, p1)
-            pl._pts.Clear() : pl._bulges.Clear() : pl._closed = False
-            For Each s In segs
-                pl._pts.Add(New Point2d(s.P0.X, s.P0.Y)) : pl._bulges.Add(s.Bulge)
-            Next
-            If segs.Count > 0 Then pl._pts.Add(New Point2d(segs(segs.Count - 1).P1.X, segs(segs.Count - 1).P1.Y)) : pl._bulges.Add(0)
+            VerticesFromSegs(SubChain(p0, p1), pl._pts, pl._bulges)
+            pl._closed = False
             Return pl
         End Function
         Public Overrides Sub TransformBy(transform As Matrix3d)

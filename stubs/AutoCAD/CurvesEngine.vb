@@ -202,6 +202,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return Extents3d.FromPoints(segs.SelectMany(Function(s) s.ExtentPoints()))
         End Function
 
+        ' the vertices and bulges of an open chain of pieces (the last vertex gets bulge 0)
+        Friend Sub VerticesFromSegs(segs As List(Of Seg), pts As List(Of Point2d), bulges As List(Of Double))
+            pts.Clear() : bulges.Clear()
+            For Each s In segs
+                pts.Add(New Point2d(s.P0.X, s.P0.Y)) : bulges.Add(s.Bulge)
+            Next
+            If segs.Count > 0 Then pts.Add(New Point2d(segs(segs.Count - 1).P1.X, segs(segs.Count - 1).P1.Y)) : bulges.Add(0)
+        End Sub
         ' pieces from polyline-like vertex data (2d points at an elevation, bulges), parameters 0,1,2...
         Friend Function SegsFromVertices(pts As List(Of Point2d), bulges As List(Of Double), closed As Boolean, elevation As Double) As List(Of Seg)
             Dim res As New List(Of Seg)
@@ -301,6 +309,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 If s.Length < 0.000000000001 Then Continue For
                 l.Pts.Add(New Point2d(s.P0.X, s.P0.Y)) : l.Bulges.Add(s.Bulge)
             Next
+            Return l
+        End Function
+        ' a full circle: two half arcs
+        Friend Shared Function FullCircle(s As Seg) As PolyLoop
+            Dim l As New PolyLoop()
+            l.Pts.Add(New Point2d(s.C.X + s.R, s.C.Y)) : l.Bulges.Add(1)
+            l.Pts.Add(New Point2d(s.C.X - s.R, s.C.Y)) : l.Bulges.Add(1)
             Return l
         End Function
         Friend Sub Transform(m As Matrix3d, elevation As Double)

@@ -5,35 +5,11 @@ Imports Autodesk.AutoCAD.Geometry
 Namespace Autodesk.AutoCAD.DatabaseServices
 
     Partial Public Class NurbsData
-        Private ReadOnly _degree As Integer
-        Private ReadOnly _rational, _closed, _periodic As Boolean
-        Private ReadOnly _ctrl As Point3d()
-        Private ReadOnly _knots, _weights As Double()
+        Private ReadOnly _knots As Double()
         Private ReadOnly _cpTol, _knotTol As Double
-        Friend Sub New(degree As Integer, rational As Boolean, closed As Boolean, periodic As Boolean, ctrl As Point3d(), knots As Double(), weights As Double(), cpTol As Double, knotTol As Double)
-            _degree = degree : _rational = rational : _closed = closed : _periodic = periodic
-            _ctrl = ctrl : _knots = knots : _weights = weights : _cpTol = cpTol : _knotTol = knotTol
+        Friend Sub New(knots As Double(), cpTol As Double, knotTol As Double)
+            _knots = knots : _cpTol = cpTol : _knotTol = knotTol
         End Sub
-        Public ReadOnly Property Degree As Integer
-            Get
-                Return _degree
-            End Get
-        End Property
-        Public ReadOnly Property Rational As Boolean
-            Get
-                Return _rational
-            End Get
-        End Property
-        Public ReadOnly Property Closed As Boolean
-            Get
-                Return _closed
-            End Get
-        End Property
-        Public ReadOnly Property Periodic As Boolean
-            Get
-                Return _periodic
-            End Get
-        End Property
         Public ReadOnly Property ControlPointTolerance As Double
             Get
                 Return _cpTol
@@ -44,14 +20,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return _knotTol
             End Get
         End Property
-        Public Function GetControlPoints() As Point3dCollection
-            Return New Point3dCollection(_ctrl)
-        End Function
         Public Function GetKnots() As DoubleCollection
             Return New DoubleCollection(_knots)
-        End Function
-        Public Function GetWeights() As DoubleCollection
-            Return New DoubleCollection(_weights)
         End Function
     End Class
 
@@ -79,14 +49,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 _weights.Add(If(rational AndAlso weights IsNot Nothing AndAlso i < weights.Count, weights(i), 1.0))
             Next
             _cpTol = controlPointTolerance : _knotTol = knotTolerance
-        End Sub
-        Public Sub New(fitPoints As Point3dCollection, order As Integer, fitTolerance As Double)
-            _degree = Math.Max(1, order - 1)
-            _fit.AddRange(fitPoints)
-            Rebuild()
-        End Sub
-        Public Sub New(fitPoints As Point3dCollection, startTangent As Vector3d, endTangent As Vector3d, order As Integer, fitTolerance As Double)
-            Me.New(fitPoints, order, fitTolerance)
         End Sub
 
         Public ReadOnly Property Degree As Integer
@@ -126,16 +88,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _fit.Insert(index, point)
             Rebuild()
         End Sub
-        Public Sub SetFitPointAt(index As Integer, point As Point3d)
-            NoteModify()
-            _fit(index) = point
-            Rebuild()
-        End Sub
-        Public Sub RemoveFitPointAt(index As Integer)
-            NoteModify()
-            _fit.RemoveAt(index)
-            Rebuild()
-        End Sub
         Public ReadOnly Property NumControlPoints As Integer
             Get
                 Return _ctrl.Count
@@ -149,8 +101,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Public ReadOnly Property NurbsData As NurbsData
             Get
-                Return New NurbsData(_degree, _rational, _closed, _periodic, _ctrl.ToArray(), _knots.ToArray(),
-                                     If(_rational, _weights.ToArray(), New Double() {}), _cpTol, _knotTol)
+                Return New NurbsData(_knots.ToArray(), _cpTol, _knotTol)
             End Get
         End Property
 

@@ -6,7 +6,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Enum OpenMode
         ForRead = 0
         ForWrite = 1
-        ForNotify = 2
     End Enum
 
     Partial Public Structure Handle
@@ -70,12 +69,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return If(Obj Is Nothing, Nothing, Obj.GetRXClass())
             End Get
         End Property
-        Public Function GetObject(mode As OpenMode, Optional openErased As Boolean = False, Optional forceOpenOnLockedLayer As Boolean = False) As DBObject
-            If Obj Is Nothing OrElse Obj.Database Is Nothing Then Throw New InvalidOperationException("eNullObjectId")
-            Dim tr = Obj.Database.TransactionManager.TopTransaction
-            If tr Is Nothing Then Throw New InvalidOperationException("eNoActiveTransactions")
-            Return tr.GetObject(Me, mode, openErased, forceOpenOnLockedLayer)
-        End Function
         Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
             Return a.Obj Is b.Obj
         End Operator
@@ -135,9 +128,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Event ObjectModified As ObjectEventHandler
         Public Event ObjectErased As ObjectErasedEventHandler
 
-        Public Sub New()
-            Me.New(True, False)
-        End Sub
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
             _tm = New TransactionManager(Me)
             If buildDefaultDrawing Then BuildDefaults()

@@ -6,8 +6,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Partial Public Class DBObjectCollection
         Inherits System.Collections.ObjectModel.Collection(Of DBObject)
         Implements IDisposable
-        Public Sub New()
-        End Sub
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
@@ -15,29 +13,17 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Partial Public Class ObjectIdCollection
         Inherits System.Collections.ObjectModel.Collection(Of ObjectId)
         Implements IDisposable
-        Public Sub New()
-        End Sub
-        Public Sub New(ids As ObjectId())
-            For Each id In ids
-                Add(id)
-            Next
-        End Sub
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
     Public Enum DuplicateRecordCloning
-        NotApplicable = 0
         Ignore = 1
         Replace = 2
-        MangleName = 3
     End Enum
 
     Public Enum FileOpenMode
-        OpenForReadAndReadShare = 1
-        OpenForReadAndWriteNoShare = 2
         OpenForReadAndAllShare = 3
-        OpenTryForReadShare = 4
     End Enum
 
 

@@ -73,9 +73,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If tr Is Nothing Then Throw New InvalidOperationException("eNoActiveTransactions")
             tr.MarkWrite(Me)
         End Sub
-        Public Sub DowngradeOpen()
-            _writeOpen = False
-        End Sub
 
         Public Sub [Erase]()
             [Erase](True)
@@ -192,14 +189,18 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         ' a copy of this object that is not in any database
         Public Overridable Function Clone() As Object
-            Dim f As New DwgFiler()
-            DwgOutFields(f)
             Dim c = CType(Activator.CreateInstance(Me.GetType(), True), DBObject)
-            c.DwgInFields(f)
-            c._erased = False
-            c._xdict = ObjectId.Null
+            c.CopyFieldsFrom(Me)
             Return c
         End Function
+        ' takes over the fields of other, but not its erased flag and extension dictionary
+        Friend Sub CopyFieldsFrom(other As DBObject)
+            Dim f As New DwgFiler()
+            other.DwgOutFields(f)
+            f.Values.Remove("xdict")
+            f.Values.Remove("erased")
+            DwgInFields(f)
+        End Sub
 
         Protected Friend Overridable Sub DwgOutFields(w As DwgFiler)
             If _erased Then w.Write("erased", True)
@@ -242,30 +243,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ByLineWeightDefault = -3
         ByBlock = -2
         ByLayer = -1
-        LineWeight000 = 0
-        LineWeight005 = 5
-        LineWeight009 = 9
-        LineWeight013 = 13
-        LineWeight015 = 15
-        LineWeight018 = 18
-        LineWeight020 = 20
-        LineWeight025 = 25
-        LineWeight030 = 30
-        LineWeight035 = 35
-        LineWeight040 = 40
-        LineWeight050 = 50
-        LineWeight053 = 53
-        LineWeight060 = 60
-        LineWeight070 = 70
-        LineWeight080 = 80
-        LineWeight090 = 90
-        LineWeight100 = 100
-        LineWeight106 = 106
-        LineWeight120 = 120
-        LineWeight140 = 140
-        LineWeight158 = 158
-        LineWeight200 = 200
-        LineWeight211 = 211
     End Enum
 
     Partial Public MustInherit Class Entity
@@ -323,16 +300,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 _linetype = value
             End Set
         End Property
-        Public Property LinetypeId As ObjectId
-            Get
-                Dim db = If(Database, HostApplicationServices.WorkingDatabase)
-                If db Is Nothing Then Return ObjectId.Null
-                Return db.FindRecordId(db.LinetypeTableId, _linetype)
-            End Get
-            Set(value As ObjectId)
-                _linetype = CType(value.Obj, SymbolTableRecord).Name
-            End Set
-        End Property
         Public Property LineWeight As LineWeight
             Get
                 Return _lineWeight
@@ -368,18 +335,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ' the stand-in has no drawing view: there is nothing to redraw
         Public Sub Draw()
         End Sub
-        Public ReadOnly Property BlockId As ObjectId
-            Get
-                Return OwnerId
-            End Get
-        End Property
-        Public ReadOnly Property BlockName As String
-            Get
-                Dim o = OwnerId
-                If o.IsNull OrElse Not TypeOf o.Obj Is BlockTableRecord Then Return ""
-                Return CType(o.Obj, BlockTableRecord).Name
-            End Get
-        End Property
 
         Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
             MyBase.DwgOutFields(w)

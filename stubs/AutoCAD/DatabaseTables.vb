@@ -6,13 +6,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum DwgVersion
         Current = 0
-        AC1015 = 23
-        AC1018 = 25
-        AC1021 = 27
-        AC1024 = 29
-        AC1027 = 31
-        AC1032 = 33
-        Newest = 33
     End Enum
 
     Partial Public Class Database
@@ -74,24 +67,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return _layerTable
             End Get
         End Property
-        Public ReadOnly Property LinetypeTableId As ObjectId
-            Get
-                Return _linetypeTable
-            End Get
-        End Property
-        Public ReadOnly Property TextStyleTableId As ObjectId
-            Get
-                Return _textStyleTable
-            End Get
-        End Property
         Public ReadOnly Property RegAppTableId As ObjectId
             Get
                 Return _regAppTable
-            End Get
-        End Property
-        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
-            Get
-                Return _nod
             End Get
         End Property
         Public ReadOnly Property CurrentSpaceId As ObjectId

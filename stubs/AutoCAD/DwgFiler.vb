@@ -6,7 +6,7 @@
 ' rollback restores the object from the snapshot alone.
 ' API: Write(key, value) for Double, Integer, Long, Short, Boolean, String, Point3d, Point2d, Vector3d, ObjectId,
 ' Colors.Color (files store these types; other types only survive snapshots and clones);
-' ReadDouble/ReadInt/ReadLong/ReadBool/ReadString/ReadPoint3d/ReadPoint2d/ReadVector3d/ReadObjectId(key); Has(key);
+' ReadDouble/ReadInt/ReadBool/ReadString/ReadPoint3d/ReadPoint2d/ReadVector3d/ReadObjectId(key); Has(key);
 ' Values(key) for the raw value. Lists: Write(key & ".n", count) and the items under key & "." & i.
 Imports Autodesk.AutoCAD.Geometry
 
@@ -32,9 +32,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Public Function ReadInt(key As String) As Integer
             Dim v = GetV(key) : Return If(v Is Nothing, 0, CInt(v))
-        End Function
-        Public Function ReadLong(key As String) As Long
-            Dim v = GetV(key) : Return If(v Is Nothing, 0L, CLng(v))
         End Function
         Public Function ReadBool(key As String) As Boolean
             Dim v = GetV(key) : Return If(v Is Nothing, False, CBool(v))

@@ -8,7 +8,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Enum PromptStatus
         None = 5000
-        Modeless = 5027
         Other = 5028
         OK = 5100
         Keyword = -5005
@@ -37,15 +36,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Sub
         Public ReadOnly Property ObjectId As ObjectId
         Public ReadOnly Property PickedPoint As Point3d
-    End Class
-
-    Partial Public Class PromptPointResult
-        Inherits PromptResult
-        Friend Sub New(status As PromptStatus, p As Point3d, Optional text As String = Nothing)
-            MyBase.New(status, text)
-            Value = p
-        End Sub
-        Public ReadOnly Property Value As Point3d
     End Class
 
     Partial Public Class PromptSelectionResult
@@ -79,23 +69,10 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub AddAllowedClass(type As Type, exactMatch As Boolean)
             AllowedClasses.Add(New KeyValuePair(Of Type, Boolean)(type, exactMatch))
         End Sub
-        Public Sub RemoveAllowedClass(type As Type)
-            AllowedClasses.RemoveAll(Function(k) k.Key Is type)
-        End Sub
-    End Class
-
-    Partial Public Class PromptPointOptions
-        Inherits PromptOptions
-        Public Sub New(message As String)
-            MyBase.New(message)
-        End Sub
-        Public Property AllowNone As Boolean
     End Class
 
     Partial Public Class PromptSelectionOptions
         Public Property MessageForAdding As String = vbLf & "Select objects: "
-        Public Property SingleOnly As Boolean
-        Public Property RejectObjectsOnLockedLayers As Boolean
     End Class
 
     Partial Public Class SelectedObject
@@ -111,9 +88,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Friend Sub New(ids As IEnumerable(Of ObjectId))
             _items = ids.Select(Function(i) New SelectedObject(i)).ToList()
         End Sub
-        Public Shared Function FromObjectIds(ids As ObjectId()) As SelectionSet
-            Return New SelectionSet(ids)
-        End Function
         Public ReadOnly Property Count As Integer
             Get
                 Return _items.Count
@@ -139,9 +113,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub New(value As TypedValue())
             _values = If(value, New TypedValue() {})
         End Sub
-        Public Function GetFilter() As TypedValue()
-            Return _values
-        End Function
 
         Friend Function Matches(ent As Entity) As Boolean
             Dim i = 0
@@ -231,7 +202,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Partial Public NotInheritable Class Editor
         Private ReadOnly _doc As Document
         Private _view As ViewTableRecord
-        Private _lastPoint As Point3d
 
         Friend Sub New(doc As Document)
             _doc = doc
@@ -266,7 +236,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                 Console.WriteLine("*Cancel*")
                 Return Nothing
             End If
-            Console.WriteLine(If(HostInput.Echo, line, ""))
+            Console.WriteLine(line)
             Return line.Trim()
         End Function
 
@@ -294,29 +264,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                     WriteMessage(vbLf & "The object is on a locked layer.")
                     Continue Do
                 End If
-                _lastPoint = picked
                 Return New PromptEntityResult(PromptStatus.OK, ent.ObjectId, picked)
-            Loop
-        End Function
-
-        Public Function GetPoint(message As String) As PromptPointResult
-            Return GetPoint(New PromptPointOptions(message))
-        End Function
-
-        Public Function GetPoint(options As PromptPointOptions) As PromptPointResult
-            Do
-                Dim t = Ask(options.Message)
-                If t Is Nothing Then Return New PromptPointResult(PromptStatus.Cancel, Point3d.Origin)
-                If t = "" Then
-                    If options.AllowNone Then Return New PromptPointResult(PromptStatus.None, Point3d.Origin)
-                    Continue Do
-                End If
-                Dim p As Point3d
-                If HostInput.TryParsePoint(t, p) Then
-                    _lastPoint = p
-                    Return New PromptPointResult(PromptStatus.OK, p)
-                End If
-                WriteMessage(vbLf & "Point or option keyword required.")
             Loop
         End Function
 
@@ -354,7 +302,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                         Dim e = PickOne(tok, p)
                         If e Is Nothing Then WriteMessage(vbLf & "*Invalid selection*: " & tok) Else found.Add(e)
                 End Select
-                If options.SingleOnly AndAlso found.Count > 0 Then Exit For
             Next
             found = found.Distinct().Where(Function(e) filter Is Nothing OrElse filter.Matches(e)).ToList()
             WriteMessage(vbLf & found.Count & " found" & vbLf)
@@ -388,14 +335,11 @@ Namespace Autodesk.AutoCAD.EditorInput
             System.Windows.Forms.Application.DoEvents()
         End Sub
 
-        Public Sub Regen()
-            System.Windows.Forms.Application.DoEvents()
-        End Sub
 
         ' ---- helpers (also used by the selection filter) ----
 
         Private Shared Function CopyView(v As ViewTableRecord) As ViewTableRecord
-            Return New ViewTableRecord With {.CenterPoint = v.CenterPoint, .Height = v.Height, .Width = v.Width, .Target = v.Target, .ViewDirection = v.ViewDirection}
+            Return New ViewTableRecord With {.CenterPoint = v.CenterPoint}
         End Function
 
         Friend Shared Function DxfNameOf(ent As DBObject) As String
@@ -496,7 +440,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
 
         Private Function ExtentsView() As ViewTableRecord
-            Dim v As New ViewTableRecord With {.CenterPoint = New Point2d(0, 0), .Height = 100, .Width = 160}
+            Dim v As New ViewTableRecord With {.CenterPoint = New Point2d(0, 0)}
             Dim minX = Double.MaxValue, minY = Double.MaxValue, maxX = Double.MinValue, maxY = Double.MinValue
             For Each e In SpaceEntities(_doc.Database, False)
                 Try
@@ -508,8 +452,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             Next
             If minX <= maxX Then
                 v.CenterPoint = New Point2d((minX + maxX) / 2, (minY + maxY) / 2)
-                v.Height = Math.Max(maxY - minY, 1.0) * 1.1
-                v.Width = Math.Max(maxX - minX, v.Height * 1.6) * 1.1
             End If
             Return v
         End Function

@@ -14,8 +14,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         ' Where lines come from when the queue is empty (the host: standard input or the script); Nothing = no more.
         Public Shared Property LineSource As Func(Of String)
-        ' Print each answer after its prompt, as typed on the command line.
-        Public Shared Property Echo As Boolean = True
 
         Public Shared Sub Feed(ParamArray lines As String())
             For Each l In lines
@@ -46,16 +44,7 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return Nothing
         End Function
 
-        Public Shared ReadOnly Property WaitingLines As Integer
-            Get
-                Return _lines.Count
-            End Get
-        End Property
 
-        Public Shared Sub Clear()
-            _lines.Clear()
-            _commands.Clear()
-        End Sub
 
         ' Text sent to the command line (AcadDocument.SendCommand): it runs after the current command.
         Public Shared Sub PostCommand(text As String)

@@ -1,4 +1,4 @@
-' Stand-in for the CAD program's API (stubs/README.md): the geometric members of Entity (TransformBy, GetTransformedCopy,
+' Stand-in for the CAD program's API (stubs/README.md): the geometric members of Entity (TransformBy,
 ' GeometricExtents, Bounds, IntersectWith, Explode) and of BlockReference (BlockTransform, Explode) and DBText/attributes.
 Imports Autodesk.AutoCAD.Geometry
 
@@ -21,11 +21,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Overridable Sub TransformBy(transform As Matrix3d)
             Throw New InvalidOperationException("eNotApplicable: " & Me.GetType().Name & " cannot be transformed")
         End Sub
-        Public Overridable Function GetTransformedCopy(transform As Matrix3d) As Entity
-            Dim c = CType(Clone(), Entity)
-            c.TransformBy(transform)
-            Return c
-        End Function
 
         Public Overridable ReadOnly Property GeometricExtents As Extents3d
             Get
@@ -52,15 +47,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             For Each p In IntersectPoints(entityPointer, intersectType)
                 points.Add(p)
             Next
-        End Sub
-        Public Sub IntersectWith(entityPointer As Entity, intersectType As Intersect, points As Point3dCollection, thisGraphicSystemMarker As Long, otherGraphicSystemMarker As Long)
-            IntersectWith(entityPointer, intersectType, points, IntPtr.Zero, IntPtr.Zero)
-        End Sub
-        Public Sub IntersectWith(entityPointer As Entity, intersectType As Intersect, projectionPlane As Plane, points As Point3dCollection, thisGraphicSystemMarker As IntPtr, otherGraphicSystemMarker As IntPtr)
-            IntersectWith(entityPointer, intersectType, points, thisGraphicSystemMarker, otherGraphicSystemMarker)
-        End Sub
-        Public Sub IntersectWith(entityPointer As Entity, intersectType As Intersect, projectionPlane As Plane, points As Point3dCollection, thisGraphicSystemMarker As Long, otherGraphicSystemMarker As Long)
-            IntersectWith(entityPointer, intersectType, points, IntPtr.Zero, IntPtr.Zero)
         End Sub
 
         Friend Function IntersectPoints(other As Entity, intersectType As Intersect) As List(Of Point3d)

@@ -37,9 +37,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Sub New(x As Double, y As Double)
             _x = x : _y = y
         End Sub
-        Public Sub New(xy As Double())
-            _x = xy(0) : _y = xy(1)
-        End Sub
         Public ReadOnly Property X As Double
             Get
                 Return _x
@@ -64,44 +61,20 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function Add(v As Vector2d) As Point2d
             Return New Point2d(_x + v.X, _y + v.Y)
         End Function
-        Public Function Subtract(v As Vector2d) As Point2d
-            Return New Point2d(_x - v.X, _y - v.Y)
-        End Function
-        Public Function GetAsVector() As Vector2d
-            Return New Vector2d(_x, _y)
-        End Function
-        Public Function IsEqualTo(p As Point2d) As Boolean
-            Return IsEqualTo(p, Tolerance.Global)
-        End Function
-        Public Function IsEqualTo(p As Point2d, tol As Tolerance) As Boolean
-            Return DistanceTo(p) <= tol.EqualPoint
-        End Function
-        Public Function ToArray() As Double()
-            Return New Double() {_x, _y}
-        End Function
-        Public Function Convert3d(plane As Plane) As Point3d
-            Return plane.PointAt(_x, _y)
-        End Function
         Public Shared Operator +(p As Point2d, v As Vector2d) As Point2d
             Return p.Add(v)
         End Operator
         Public Shared Operator -(p As Point2d, v As Vector2d) As Point2d
-            Return p.Subtract(v)
+            Return New Point2d(p._x - v.X, p._y - v.Y)
         End Operator
         Public Shared Operator -(a As Point2d, b As Point2d) As Vector2d
             Return b.GetVectorTo(a)
         End Operator
-        Public Shared Operator *(p As Point2d, d As Double) As Point2d
-            Return New Point2d(p._x * d, p._y * d)
-        End Operator
-        Public Shared Operator /(p As Point2d, d As Double) As Point2d
-            Return New Point2d(p._x / d, p._y / d)
-        End Operator
         Public Shared Operator =(a As Point2d, b As Point2d) As Boolean
-            Return a.IsEqualTo(b)
+            Return a.DistanceTo(b) <= Tolerance.Global.EqualPoint
         End Operator
         Public Shared Operator <>(a As Point2d, b As Point2d) As Boolean
-            Return Not a.IsEqualTo(b)
+            Return Not a = b
         End Operator
         Public Overrides Function Equals(o As Object) As Boolean
             Return TypeOf o Is Point2d AndAlso CType(o, Point2d)._x = _x AndAlso CType(o, Point2d)._y = _y
@@ -148,26 +121,8 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function DotProduct(v As Vector2d) As Double
             Return _x * v._x + _y * v._y
         End Function
-        Public Function GetAngleTo(v As Vector2d) As Double
-            Return Math.Abs(Math.Atan2(_x * v._y - _y * v._x, DotProduct(v)))
-        End Function
-        Public Shared Operator +(a As Vector2d, b As Vector2d) As Vector2d
-            Return New Vector2d(a._x + b._x, a._y + b._y)
-        End Operator
-        Public Shared Operator -(a As Vector2d, b As Vector2d) As Vector2d
-            Return New Vector2d(a._x - b._x, a._y - b._y)
-        End Operator
-        Public Shared Operator -(a As Vector2d) As Vector2d
-            Return New Vector2d(-a._x, -a._y)
-        End Operator
         Public Shared Operator *(a As Vector2d, d As Double) As Vector2d
             Return New Vector2d(a._x * d, a._y * d)
-        End Operator
-        Public Shared Operator *(d As Double, a As Vector2d) As Vector2d
-            Return New Vector2d(a._x * d, a._y * d)
-        End Operator
-        Public Shared Operator /(a As Vector2d, d As Double) As Vector2d
-            Return New Vector2d(a._x / d, a._y / d)
         End Operator
         Public Overrides Function ToString() As String
             Return "(" & Num(_x) & "," & Num(_y) & ")"
@@ -212,32 +167,17 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function Add(v As Vector3d) As Point3d
             Return New Point3d(_x + v.X, _y + v.Y, _z + v.Z)
         End Function
-        Public Function Subtract(v As Vector3d) As Point3d
-            Return New Point3d(_x - v.X, _y - v.Y, _z - v.Z)
-        End Function
         Public Function GetAsVector() As Vector3d
             Return New Vector3d(_x, _y, _z)
         End Function
         Public Function TransformBy(m As Matrix3d) As Point3d
             Return m.Apply(Me)
         End Function
-        Public Function RotateBy(angle As Double, axis As Vector3d, center As Point3d) As Point3d
-            Return TransformBy(Matrix3d.Rotation(angle, axis, center))
-        End Function
-        Public Function ScaleBy(factor As Double, center As Point3d) As Point3d
-            Return TransformBy(Matrix3d.Scaling(factor, center))
-        End Function
         ' the point's coordinates in the plane's own 2d system (projected onto the plane)
         Public Function Convert2d(plane As Plane) As Point2d
             Dim cs = plane.GetCoordinateSystem()
             Dim v = cs.Origin.GetVectorTo(Me)
             Return New Point2d(v.DotProduct(cs.Xaxis), v.DotProduct(cs.Yaxis))
-        End Function
-        Public Function IsEqualTo(p As Point3d) As Boolean
-            Return IsEqualTo(p, Tolerance.Global)
-        End Function
-        Public Function IsEqualTo(p As Point3d, tol As Tolerance) As Boolean
-            Return DistanceTo(p) <= tol.EqualPoint
         End Function
         Public Function ToArray() As Double()
             Return New Double() {_x, _y, _z}
@@ -246,28 +186,19 @@ Namespace Autodesk.AutoCAD.Geometry
             Return p.Add(v)
         End Operator
         Public Shared Operator -(p As Point3d, v As Vector3d) As Point3d
-            Return p.Subtract(v)
+            Return New Point3d(p._x - v.X, p._y - v.Y, p._z - v.Z)
         End Operator
         Public Shared Operator -(a As Point3d, b As Point3d) As Vector3d
             Return b.GetVectorTo(a)
-        End Operator
-        Public Shared Operator *(p As Point3d, d As Double) As Point3d
-            Return New Point3d(p._x * d, p._y * d, p._z * d)
-        End Operator
-        Public Shared Operator *(d As Double, p As Point3d) As Point3d
-            Return New Point3d(p._x * d, p._y * d, p._z * d)
-        End Operator
-        Public Shared Operator *(m As Matrix3d, p As Point3d) As Point3d
-            Return m.Apply(p)
         End Operator
         Public Shared Operator /(p As Point3d, d As Double) As Point3d
             Return New Point3d(p._x / d, p._y / d, p._z / d)
         End Operator
         Public Shared Operator =(a As Point3d, b As Point3d) As Boolean
-            Return a.IsEqualTo(b)
+            Return a.DistanceTo(b) <= Tolerance.Global.EqualPoint
         End Operator
         Public Shared Operator <>(a As Point3d, b As Point3d) As Boolean
-            Return Not a.IsEqualTo(b)
+            Return Not a = b
         End Operator
         Public Overrides Function Equals(o As Object) As Boolean
             If Not TypeOf o Is Point3d Then Return False
@@ -286,10 +217,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Private _x, _y, _z As Double
         Public Sub New(x As Double, y As Double, z As Double)
             _x = x : _y = y : _z = z
-        End Sub
-        Public Sub New(xyz As Double())
-            _x = xyz(0) : _y = xyz(1)
-            If xyz.Length > 2 Then _z = xyz(2)
         End Sub
         Public ReadOnly Property X As Double
             Get
@@ -321,19 +248,9 @@ Namespace Autodesk.AutoCAD.Geometry
                 Return New Vector3d(0, 0, 1)
             End Get
         End Property
-        Public Shared ReadOnly Property Zero As Vector3d
-            Get
-                Return New Vector3d(0, 0, 0)
-            End Get
-        End Property
         Public ReadOnly Property Length As Double
             Get
                 Return Math.Sqrt(_x * _x + _y * _y + _z * _z)
-            End Get
-        End Property
-        Public ReadOnly Property LengthSqrd As Double
-            Get
-                Return _x * _x + _y * _y + _z * _z
             End Get
         End Property
         Public Function IsZeroLength() As Boolean
@@ -353,29 +270,9 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function Negate() As Vector3d
             Return New Vector3d(-_x, -_y, -_z)
         End Function
-        Public Function MultiplyBy(d As Double) As Vector3d
-            Return New Vector3d(_x * d, _y * d, _z * d)
-        End Function
-        Public Function DivideBy(d As Double) As Vector3d
-            Return New Vector3d(_x / d, _y / d, _z / d)
-        End Function
-        Public Function Add(v As Vector3d) As Vector3d
-            Return Me + v
-        End Function
-        Public Function Subtract(v As Vector3d) As Vector3d
-            Return Me - v
-        End Function
         ' angle 0 .. pi between the vectors
         Public Function GetAngleTo(v As Vector3d) As Double
             Return Math.Atan2(CrossProduct(v).Length, DotProduct(v))
-        End Function
-        ' angle 0 .. 2 pi, counterclockwise about the reference vector
-        Public Function GetAngleTo(v As Vector3d, reference As Vector3d) As Double
-            Dim c = CrossProduct(v)
-            Dim a = Math.Atan2(c.Length, DotProduct(v))
-            If c.DotProduct(reference) < 0 Then a = 2 * Math.PI - a
-            If a >= 2 * Math.PI Then a -= 2 * Math.PI
-            Return a
         End Function
         ' angle of the vector projected onto the plane, from the plane's X axis, 0 .. 2 pi
         Public Function AngleOnPlane(plane As Plane) As Double
@@ -387,35 +284,9 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function TransformBy(m As Matrix3d) As Vector3d
             Return m.ApplyVector(Me)
         End Function
-        Public Function RotateBy(angle As Double, axis As Vector3d) As Vector3d
-            Return TransformBy(Matrix3d.Rotation(angle, axis, Point3d.Origin))
-        End Function
         Public Function Convert2d(plane As Plane) As Vector2d
             Dim cs = plane.GetCoordinateSystem()
             Return New Vector2d(DotProduct(cs.Xaxis), DotProduct(cs.Yaxis))
-        End Function
-        Public Function IsParallelTo(v As Vector3d) As Boolean
-            Return CrossProduct(v).Length <= Tolerance.Global.EqualVector * Math.Max(1, Length * v.Length)
-        End Function
-        Public Function IsPerpendicularTo(v As Vector3d) As Boolean
-            Return Math.Abs(GetNormal().DotProduct(v.GetNormal())) <= Tolerance.Global.EqualVector
-        End Function
-        ' a vector perpendicular to this one (the arbitrary axis rule of the drawing format)
-        Public Function GetPerpendicularVector() As Vector3d
-            Dim n = GetNormal()
-            If Math.Abs(n._x) < 1.0 / 64 AndAlso Math.Abs(n._y) < 1.0 / 64 Then
-                Return Vector3d.YAxis.CrossProduct(n).GetNormal()
-            End If
-            Return Vector3d.ZAxis.CrossProduct(n).GetNormal()
-        End Function
-        Public Function IsEqualTo(v As Vector3d) As Boolean
-            Return IsEqualTo(v, Tolerance.Global)
-        End Function
-        Public Function IsEqualTo(v As Vector3d, tol As Tolerance) As Boolean
-            Return (Me - v).Length <= tol.EqualVector
-        End Function
-        Public Function ToArray() As Double()
-            Return New Double() {_x, _y, _z}
         End Function
         Public Shared Operator +(a As Vector3d, b As Vector3d) As Vector3d
             Return New Vector3d(a._x + b._x, a._y + b._y, a._z + b._z)
@@ -427,22 +298,16 @@ Namespace Autodesk.AutoCAD.Geometry
             Return a.Negate()
         End Operator
         Public Shared Operator *(a As Vector3d, d As Double) As Vector3d
-            Return a.MultiplyBy(d)
-        End Operator
-        Public Shared Operator *(d As Double, a As Vector3d) As Vector3d
-            Return a.MultiplyBy(d)
-        End Operator
-        Public Shared Operator *(m As Matrix3d, v As Vector3d) As Vector3d
-            Return m.ApplyVector(v)
+            Return New Vector3d(a._x * d, a._y * d, a._z * d)
         End Operator
         Public Shared Operator /(a As Vector3d, d As Double) As Vector3d
-            Return a.DivideBy(d)
+            Return New Vector3d(a._x / d, a._y / d, a._z / d)
         End Operator
         Public Shared Operator =(a As Vector3d, b As Vector3d) As Boolean
-            Return a.IsEqualTo(b)
+            Return (a - b).Length <= Tolerance.Global.EqualVector
         End Operator
         Public Shared Operator <>(a As Vector3d, b As Vector3d) As Boolean
-            Return Not a.IsEqualTo(b)
+            Return Not a = b
         End Operator
         Public Overrides Function Equals(o As Object) As Boolean
             If Not TypeOf o Is Vector3d Then Return False
@@ -459,9 +324,9 @@ Namespace Autodesk.AutoCAD.Geometry
 
     Partial Public Structure CoordinateSystem3d
         Private _o As Point3d
-        Private _x, _y, _z As Vector3d
+        Private _x, _y As Vector3d
         Public Sub New(origin As Point3d, xAxis As Vector3d, yAxis As Vector3d)
-            _o = origin : _x = xAxis : _y = yAxis : _z = xAxis.CrossProduct(yAxis)
+            _o = origin : _x = xAxis : _y = yAxis
         End Sub
         Public ReadOnly Property Origin As Point3d
             Get
@@ -476,11 +341,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public ReadOnly Property Yaxis As Vector3d
             Get
                 Return _y
-            End Get
-        End Property
-        Public ReadOnly Property Zaxis As Vector3d
-            Get
-                Return _z
             End Get
         End Property
     End Structure
@@ -500,22 +360,6 @@ Namespace Autodesk.AutoCAD.Geometry
         End Property
         Private Shared Function IdentityArray() As Double()
             Return New Double() {1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1}
-        End Function
-        Default Public ReadOnly Property Item(row As Integer, column As Integer) As Double
-            Get
-                Return M(row * 4 + column)
-            End Get
-        End Property
-        Public Function ElementAt(row As Integer, column As Integer) As Double
-            Return M(row * 4 + column)
-        End Function
-        Public Shared ReadOnly Property Identity As Matrix3d
-            Get
-                Return New Matrix3d(IdentityArray())
-            End Get
-        End Property
-        Public Function ToArray() As Double()
-            Return CType(M.Clone(), Double())
         End Function
 
         Friend Function Apply(p As Point3d) As Point3d
@@ -551,54 +395,7 @@ Namespace Autodesk.AutoCAD.Geometry
                                  0, 0, 0, 1}
             Return Displacement(center.GetAsVector()) * New Matrix3d(r) * Displacement(center.GetAsVector().Negate())
         End Function
-        Public Shared Function Scaling(scaleAll As Double, center As Point3d) As Matrix3d
-            Dim a = IdentityArray()
-            a(0) = scaleAll : a(5) = scaleAll : a(10) = scaleAll
-            Return Displacement(center.GetAsVector()) * New Matrix3d(a) * Displacement(center.GetAsVector().Negate())
-        End Function
-        Public Shared Function Mirroring(plane As Plane) As Matrix3d
-            Dim n = plane.Normal.GetNormal()
-            Dim a As Double() = {1 - 2 * n.X * n.X, -2 * n.X * n.Y, -2 * n.X * n.Z, 0,
-                                 -2 * n.X * n.Y, 1 - 2 * n.Y * n.Y, -2 * n.Y * n.Z, 0,
-                                 -2 * n.X * n.Z, -2 * n.Y * n.Z, 1 - 2 * n.Z * n.Z, 0,
-                                 0, 0, 0, 1}
-            Dim o = plane.PointOnPlane.GetAsVector()
-            Return Displacement(o) * New Matrix3d(a) * Displacement(o.Negate())
-        End Function
-        ' maps the coordinate system (fromOrigin, fromX, fromY, fromZ) onto (toOrigin, toX, toY, toZ)
-        Public Shared Function AlignCoordinateSystem(fromOrigin As Point3d, fromXAxis As Vector3d, fromYAxis As Vector3d, fromZAxis As Vector3d,
-                                                     toOrigin As Point3d, toXAxis As Vector3d, toYAxis As Vector3d, toZAxis As Vector3d) As Matrix3d
-            Dim f = FromAxes(fromOrigin, fromXAxis, fromYAxis, fromZAxis)
-            Dim t = FromAxes(toOrigin, toXAxis, toYAxis, toZAxis)
-            Return t * f.Inverse()
-        End Function
-        Private Shared Function FromAxes(o As Point3d, x As Vector3d, y As Vector3d, z As Vector3d) As Matrix3d
-            Return New Matrix3d(New Double() {x.X, y.X, z.X, o.X, x.Y, y.Y, z.Y, o.Y, x.Z, y.Z, z.Z, o.Z, 0, 0, 0, 1})
-        End Function
-        Public Shared Function PlaneToWorld(normal As Vector3d) As Matrix3d
-            Return PlaneToWorld(New Plane(Point3d.Origin, normal))
-        End Function
-        Public Shared Function PlaneToWorld(plane As Plane) As Matrix3d
-            Dim cs = plane.GetCoordinateSystem()
-            Return FromAxes(cs.Origin, cs.Xaxis, cs.Yaxis, cs.Zaxis)
-        End Function
-        Public Shared Function WorldToPlane(normal As Vector3d) As Matrix3d
-            Return PlaneToWorld(normal).Inverse()
-        End Function
-        Public Shared Function WorldToPlane(plane As Plane) As Matrix3d
-            Return PlaneToWorld(plane).Inverse()
-        End Function
 
-        Public ReadOnly Property CoordinateSystem3d As CoordinateSystem3d
-            Get
-                Return New CoordinateSystem3d(Apply(Point3d.Origin), ApplyVector(Vector3d.XAxis), ApplyVector(Vector3d.YAxis))
-            End Get
-        End Property
-        Public ReadOnly Property Translation As Vector3d
-            Get
-                Return New Vector3d(M(3), M(7), M(11))
-            End Get
-        End Property
         ' the largest scaling along the three axes
         Public Function GetScale() As Double
             Return Math.Max(ApplyVector(Vector3d.XAxis).Length, Math.Max(ApplyVector(Vector3d.YAxis).Length, ApplyVector(Vector3d.ZAxis).Length))
@@ -609,21 +406,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Return Math.Abs(y.Length - s) < 0.000000001 * Math.Max(1, s) AndAlso Math.Abs(z.Length - s) < 0.000000001 * Math.Max(1, s) _
                 AndAlso Math.Abs(x.DotProduct(y)) < 0.000000001 * Math.Max(1, s * s) AndAlso Math.Abs(y.DotProduct(z)) < 0.000000001 * Math.Max(1, s * s) _
                 AndAlso Math.Abs(x.DotProduct(z)) < 0.000000001 * Math.Max(1, s * s)
-        End Function
-        Public Function Transpose() As Matrix3d
-            Dim a = M, r(15) As Double
-            For i = 0 To 3
-                For j = 0 To 3
-                    r(j * 4 + i) = a(i * 4 + j)
-                Next
-            Next
-            Return New Matrix3d(r)
-        End Function
-        Public Function PreMultiplyBy(left As Matrix3d) As Matrix3d
-            Return left * Me
-        End Function
-        Public Function PostMultiplyBy(right As Matrix3d) As Matrix3d
-            Return Me * right
         End Function
         Public Function Inverse() As Matrix3d
             Dim a(3, 7) As Double
@@ -707,19 +489,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Sub New(origin As Point3d, normal As Vector3d)
             _origin = origin : _normal = normal.GetNormal()
         End Sub
-        Public Sub New(origin As Point3d, uAxis As Vector3d, vAxis As Vector3d)
-            _origin = origin : _normal = uAxis.CrossProduct(vAxis).GetNormal()
-        End Sub
-        Public ReadOnly Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-        End Property
-        Public ReadOnly Property PointOnPlane As Point3d
-            Get
-                Return _origin
-            End Get
-        End Property
         ' origin and axes; the X axis follows the arbitrary axis rule for the normal
         Public Function GetCoordinateSystem() As CoordinateSystem3d
             Dim n = _normal
@@ -731,20 +500,10 @@ Namespace Autodesk.AutoCAD.Geometry
             End If
             Return New CoordinateSystem3d(_origin, x, n.CrossProduct(x).GetNormal())
         End Function
-        Friend Function PointAt(u As Double, v As Double) As Point3d
-            Dim cs = GetCoordinateSystem()
-            Return cs.Origin + cs.Xaxis * u + cs.Yaxis * v
-        End Function
-        Public Function DistanceTo(p As Point3d) As Double
-            Return Math.Abs(_origin.GetVectorTo(p).DotProduct(_normal))
-        End Function
     End Class
 
     Partial Public Structure Scale3d
         Private _x, _y, _z As Double
-        Public Sub New(factor As Double)
-            _x = factor : _y = factor : _z = factor
-        End Sub
         Public Sub New(x As Double, y As Double, z As Double)
             _x = x : _y = y : _z = z
         End Sub
@@ -763,14 +522,6 @@ Namespace Autodesk.AutoCAD.Geometry
                 Return _z
             End Get
         End Property
-        Public ReadOnly Property IsProportional As Boolean
-            Get
-                Return _x = _y AndAlso _y = _z
-            End Get
-        End Property
-        Public Function ToArray() As Double()
-            Return New Double() {_x, _y, _z}
-        End Function
         Public Function GetMatrix() As Matrix3d
             Return New Matrix3d(New Double() {_x, 0, 0, 0, 0, _y, 0, 0, 0, 0, _z, 0, 0, 0, 0, 1})
         End Function
@@ -797,9 +548,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Sub AddPoint(p As Point3d)
             _min = New Point3d(Math.Min(_min.X, p.X), Math.Min(_min.Y, p.Y), Math.Min(_min.Z, p.Z))
             _max = New Point3d(Math.Max(_max.X, p.X), Math.Max(_max.Y, p.Y), Math.Max(_max.Z, p.Z))
-        End Sub
-        Public Sub AddExtents(e As Extents3d)
-            AddPoint(e.MinPoint) : AddPoint(e.MaxPoint)
         End Sub
         Public Sub TransformBy(m As Matrix3d)
             Dim a = _min, b = _max
@@ -830,29 +578,8 @@ Namespace Autodesk.AutoCAD.Geometry
         Inherits System.Collections.ObjectModel.Collection(Of Point3d)
         Public Sub New()
         End Sub
-        Public Sub New(points As Point3d())
-            For Each p In points
-                Add(p)
-            Next
-        End Sub
-        Public Function ToArray() As Point3d()
-            Return Me.Items.ToArray()
-        End Function
     End Class
 
-    Partial Public Class Point2dCollection
-        Inherits System.Collections.ObjectModel.Collection(Of Point2d)
-        Public Sub New()
-        End Sub
-        Public Sub New(points As Point2d())
-            For Each p In points
-                Add(p)
-            Next
-        End Sub
-        Public Function ToArray() As Point2d()
-            Return Me.Items.ToArray()
-        End Function
-    End Class
 
     Partial Public Class DoubleCollection
         Inherits System.Collections.ObjectModel.Collection(Of Double)
@@ -863,9 +590,6 @@ Namespace Autodesk.AutoCAD.Geometry
                 Add(d)
             Next
         End Sub
-        Public Function ToArray() As Double()
-            Return Me.Items.ToArray()
-        End Function
     End Class
 
     ' An unbounded 2d line through two points
@@ -878,16 +602,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Sub New(point As Point2d, direction As Vector2d)
             _p = point : _d = direction
         End Sub
-        Public ReadOnly Property PointOnLine As Point2d
-            Get
-                Return _p
-            End Get
-        End Property
-        Public ReadOnly Property Direction As Vector2d
-            Get
-                Return _d.GetNormal()
-            End Get
-        End Property
         Public Function GetLine() As Line2d
             Return New Line2d(_p, _d)
         End Function

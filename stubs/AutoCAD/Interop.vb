@@ -119,19 +119,11 @@ Namespace Autodesk.AutoCAD.Interop
                 For Each subId As ObjectId In btr
                     Dim ad = TryCast(tr.GetObject(subId, OpenMode.ForRead), AttributeDefinition)
                     If ad Is Nothing Then Continue For
-                    Dim adObj As Object = ad
-                    Dim isConstant As Boolean = False
-                    Dim prompt As String = ad.Tag
-                    Try
-                        isConstant = adObj.Constant
-                        prompt = adObj.Prompt
-                    Catch ex As Exception
-                    End Try
-                    If isConstant Then Continue For
+                    If ad.Constant Then Continue For
                     Dim ar As New AttributeReference()
                     ar.SetAttributeFromBlock(ad, br.BlockTransform)
                     If attributeValue IsNot Nothing Then
-                        Dim v = attributeValue(ad.Tag, prompt, ad.TextString)
+                        Dim v = attributeValue(ad.Tag, ad.Tag, ad.TextString)
                         If v IsNot Nothing Then ar.TextString = v
                     End If
                     br.AttributeCollection.AppendAttribute(ar)

@@ -1,4 +1,4 @@
-' Stand-in for the CAD program's API (stubs/README.md): Region (from closed curves, boolean operations, area) and Hatch
+' Stand-in for the CAD program's API (stubs/README.md): Region (from closed curves, boolean operations) and Hatch
 ' (loops from boundary objects, SOLID and other patterns, extents). Arcs are kept as bulges; boolean operations work on
 ' fine polygons (arcs approximated by 128 chords per full turn).
 Imports Autodesk.AutoCAD.Geometry
@@ -13,33 +13,20 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum HatchStyle
         Normal = 0
-        Outer = 1
-        Ignore = 2
     End Enum
 
     Public Enum HatchObjectType
         HatchObject = 0
-        GradientObject = 1
     End Enum
 
     Public Enum HatchPatternType
-        UserDefined = 0
         PreDefined = 1
-        CustomDefined = 2
     End Enum
 
     <Flags>
     Public Enum HatchLoopTypes
-        [Default] = 0
         External = 1
-        Polyline = 2
-        Derived = 4
-        Textbox = 8
         Outermost = 16
-        NotClosed = 32
-        SelfIntersecting = 64
-        TextIsland = 128
-        Duplicate = 256
     End Enum
 
     Friend Module LoopTools
@@ -120,21 +107,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 a += p.X * q.Y - q.X * p.Y
             Next
             Return a / 2
-        End Function
-        ' area of a set of loops by nesting: outer loops add, loops inside them subtract, and so on
-        Friend Function NestedArea(loops As List(Of PolyLoop)) As Double
-            Dim polys = loops.Select(Function(l) Flatten(l.Segs(0))).ToList()
-            Dim total = 0.0
-            For i = 0 To loops.Count - 1
-                If loops(i).Pts.Count = 0 Then Continue For
-                Dim depth = 0
-                For j = 0 To loops.Count - 1
-                    If j <> i AndAlso polys(j).Count > 2 AndAlso PointInPolygons(loops(i).Pts(0), New List(Of List(Of Point2d)) From {polys(j)}) Then depth += 1
-                Next
-                Dim a = Math.Abs(SignedArea(loops(i).Segs(0)))
-                total += If(depth Mod 2 = 0, a, -a)
-            Next
-            Return Math.Abs(total)
         End Function
 
         Private Class Edge
@@ -282,6 +254,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private Function Key(p As Point2d) As String
             Return Math.Round(p.X, 6).ToString("R") & ";" & Math.Round(p.Y, 6).ToString("R")
         End Function
+        ' transforms the loops in place; returns their new elevation
+        Friend Function TransformLoops(loops As List(Of PolyLoop), transform As Matrix3d, elevation As Double) As Double
+            Dim z = New Point3d(0, 0, elevation).TransformBy(transform).Z
+            For Each l In loops
+                If l.Pts.Count > 0 Then z = New Point3d(l.Pts(0).X, l.Pts(0).Y, elevation).TransformBy(transform).Z
+                l.Transform(transform, elevation)
+            Next
+            Return z
+        End Function
     End Module
 
     Partial Public Class Region
@@ -305,13 +286,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             For Each lp In LoopsFromCurves(curves)
                 Dim pl = PolyLoop.FromSegs(lp)
                 If pl.Pts.Count < 2 AndAlso Not lp.Any(Function(s) s.IsArc) Then Continue For
-                If pl.Pts.Count = 1 Then
-                    ' a full circle: two half arcs
-                    Dim s = lp(0)
-                    pl = New PolyLoop()
-                    pl.Pts.Add(New Point2d(s.C.X + s.R, s.C.Y)) : pl.Bulges.Add(1)
-                    pl.Pts.Add(New Point2d(s.C.X - s.R, s.C.Y)) : pl.Bulges.Add(1)
-                End If
+                If pl.Pts.Count = 1 Then pl = PolyLoop.FullCircle(lp(0))
                 If SignedArea(pl.Segs(0)) < 0 Then pl = ReverseLoop(pl)
                 Dim r As New Region()
                 r._loops.Add(pl)
@@ -321,28 +296,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return res
         End Function
 
-        Public ReadOnly Property Area As Double
-            Get
-                Return Math.Abs(_loops.Sum(Function(l) SignedArea(l.Segs(_elevation))))
-            End Get
-        End Property
-        Public ReadOnly Property Perimeter As Double
-            Get
-                Return _loops.Sum(Function(l) l.Segs(_elevation).Sum(Function(s) s.Length))
-            End Get
-        End Property
         Public ReadOnly Property IsNull As Boolean
             Get
                 Return _loops.Count = 0
             End Get
-        End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify() : _normal = value.GetNormal()
-            End Set
         End Property
 
         ' unites (intersects, subtracts) the other region into this one; the other region is left empty
@@ -363,13 +320,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Overrides Sub TransformBy(transform As Matrix3d)
             NoteModify()
-            Dim z = New Point3d(0, 0, _elevation).TransformBy(transform).Z
-            For Each l In _loops
-                If l.Pts.Count > 0 Then z = New Point3d(l.Pts(0).X, l.Pts(0).Y, _elevation).TransformBy(transform).Z
-                l.Transform(transform, _elevation)
-            Next
+            _elevation = TransformLoops(_loops, transform, _elevation)
             If transform.Det3() < 0 Then _loops = _loops.Select(Function(l) ReverseLoop(l)).ToList()
-            _elevation = z
         End Sub
 
         ' the boundary as lines and arcs
@@ -451,75 +403,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 NoteModify() : _associative = value
             End Set
         End Property
-        Public ReadOnly Property PatternName As String
-            Get
-                Return _patternName
-            End Get
-        End Property
-        Public ReadOnly Property PatternType As HatchPatternType
-            Get
-                Return _patternType
-            End Get
-        End Property
-        Public ReadOnly Property IsSolidFill As Boolean
-            Get
-                Return String.Equals(_patternName, "SOLID", StringComparison.OrdinalIgnoreCase)
-            End Get
-        End Property
-        Public Property PatternScale As Double
-            Get
-                Return _patternScale
-            End Get
-            Set(value As Double)
-                If value <= 0 Then Throw New ArgumentException("eInvalidInput")
-                NoteModify() : _patternScale = value
-            End Set
-        End Property
-        Public Property PatternAngle As Double
-            Get
-                Return _patternAngle
-            End Get
-            Set(value As Double)
-                NoteModify() : _patternAngle = value
-            End Set
-        End Property
-        Public Property PatternSpace As Double
-            Get
-                Return _patternSpace
-            End Get
-            Set(value As Double)
-                NoteModify() : _patternSpace = value
-            End Set
-        End Property
-        Public Property Elevation As Double
-            Get
-                Return _elevation
-            End Get
-            Set(value As Double)
-                NoteModify() : _elevation = value
-            End Set
-        End Property
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                NoteModify() : _normal = value.GetNormal()
-            End Set
-        End Property
-        Public ReadOnly Property NumberOfLoops As Integer
-            Get
-                Return _loops.Count
-            End Get
-        End Property
-        Public Function LoopTypeAt(loopIndex As Integer) As HatchLoopTypes
-            Return CType(_loopTypes(loopIndex), HatchLoopTypes)
-        End Function
-        Public ReadOnly Property Area As Double
-            Get
-                Return NestedArea(_loops)
-            End Get
-        End Property
 
         Public Sub SetHatchPattern(patType As HatchPatternType, patName As String)
             If String.IsNullOrEmpty(patName) Then Throw New ArgumentException("eInvalidInput: pattern name")
@@ -540,20 +423,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             NoteModify()
             For Each lp In loops
                 Dim pl = PolyLoop.FromSegs(lp)
-                If pl.Pts.Count = 1 Then
-                    Dim s = lp(0)
-                    pl = New PolyLoop()
-                    pl.Pts.Add(New Point2d(s.C.X + s.R, s.C.Y)) : pl.Bulges.Add(1)
-                    pl.Pts.Add(New Point2d(s.C.X - s.R, s.C.Y)) : pl.Bulges.Add(1)
-                End If
+                If pl.Pts.Count = 1 Then pl = PolyLoop.FullCircle(lp(0))
                 If _loops.Count = 0 Then _elevation = lp(0).P0.Z
                 _loops.Add(pl) : _loopTypes.Add(CInt(loopType))
             Next
             _evaluated = False
-        End Sub
-        Public Sub RemoveLoopAt(loopIndex As Integer)
-            NoteModify()
-            _loops.RemoveAt(loopIndex) : _loopTypes.RemoveAt(loopIndex)
         End Sub
         ' computes the fill; needs a pattern and at least one loop
         Public Sub EvaluateHatch(underEstimateNumLines As Boolean)
@@ -568,12 +442,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Overrides Sub TransformBy(transform As Matrix3d)
             NoteModify()
-            Dim z = New Point3d(0, 0, _elevation).TransformBy(transform).Z
-            For Each l In _loops
-                If l.Pts.Count > 0 Then z = New Point3d(l.Pts(0).X, l.Pts(0).Y, _elevation).TransformBy(transform).Z
-                l.Transform(transform, _elevation)
-            Next
-            _elevation = z
+            _elevation = TransformLoops(_loops, transform, _elevation)
             _patternScale *= transform.GetScale()
             Dim x = transform.ApplyVector(Vector3d.XAxis)
             _patternAngle += Math.Atan2(x.Y, x.X)

@@ -24,9 +24,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim id = Find(name)
             Return Not id.IsNull AndAlso Not id.IsErased
         End Function
-        Public Function Has(id As ObjectId) As Boolean
-            Return Records.Contains(id) AndAlso Not id.IsErased
-        End Function
         Default Public ReadOnly Property Item(name As String) As ObjectId
             Get
                 Dim id = Find(name)
@@ -131,44 +128,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Partial Public Class TextStyleTableRecord
         Inherits SymbolTableRecord
-        Public Property TextSize As Double
-        Public Property FileName As String = "txt"
-        Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
-            MyBase.DwgOutFields(w)
-            w.Write("textsize", TextSize)
-            w.Write("filename", FileName)
-        End Sub
-        Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
-            MyBase.DwgInFields(r)
-            TextSize = r.ReadDouble("textsize")
-            FileName = r.ReadString("filename")
-        End Sub
     End Class
 
     ' a view: the editor hands out its current view as a record that is not in the database
     Partial Public Class ViewTableRecord
         Inherits SymbolTableRecord
         Public Property CenterPoint As Point2d
-        Public Property Height As Double = 1.0
-        Public Property Width As Double = 1.0
-        Public Property Target As Point3d
-        Public Property ViewDirection As Vector3d = New Vector3d(0, 0, 1)
-        Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
-            MyBase.DwgOutFields(w)
-            w.Write("center", CenterPoint)
-            w.Write("height", Height)
-            w.Write("width", Width)
-            w.Write("target", Target)
-            w.Write("viewdir", ViewDirection)
-        End Sub
-        Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
-            MyBase.DwgInFields(r)
-            CenterPoint = r.ReadPoint2d("center")
-            Height = r.ReadDouble("height")
-            Width = r.ReadDouble("width")
-            Target = r.ReadPoint3d("target")
-            ViewDirection = r.ReadVector3d("viewdir")
-        End Sub
     End Class
 
     Partial Public Class LayerTableRecord
@@ -180,7 +145,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Property IsOff As Boolean
         Public Property IsLocked As Boolean
         Public Property Transparency As Autodesk.AutoCAD.Colors.Transparency
-        Public Property LinetypeObjectId As ObjectId
         Public Property Color As Autodesk.AutoCAD.Colors.Color
             Get
                 If _color Is Nothing Then _color = Autodesk.AutoCAD.Colors.Color.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByAci, 7)
@@ -191,11 +155,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
         Public Sub CopyFrom(other As LayerTableRecord)
-            Dim f As New DwgFiler()
-            other.DwgOutFields(f)
-            f.Values.Remove("xdict")
-            f.Values.Remove("erased")
-            DwgInFields(f)
+            CopyFieldsFrom(other)
         End Sub
         Protected Friend Overrides Sub DwgOutFields(w As DwgFiler)
             MyBase.DwgOutFields(w)
@@ -206,7 +166,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             w.Write("off", IsOff)
             w.Write("locked", IsLocked)
             If Transparency.IsByAlpha Then w.Write("transparency", CInt(Transparency.Alpha))
-            If Not LinetypeObjectId.IsNull Then w.Write("linetype", LinetypeObjectId)
         End Sub
         Protected Friend Overrides Sub DwgInFields(r As DwgFiler)
             MyBase.DwgInFields(r)
@@ -217,7 +176,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             IsOff = r.ReadBool("off")
             IsLocked = r.ReadBool("locked")
             Transparency = If(r.Has("transparency"), New Autodesk.AutoCAD.Colors.Transparency(CByte(r.ReadInt("transparency"))), New Autodesk.AutoCAD.Colors.Transparency())
-            LinetypeObjectId = r.ReadObjectId("linetype")
         End Sub
     End Class
 

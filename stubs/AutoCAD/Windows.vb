@@ -125,18 +125,13 @@ Namespace Autodesk.AutoCAD.Windows
         Implements IEnumerable
 
         Private ReadOnly _name As String
-        Private ReadOnly _id As Guid
         Private _tabs As TabControl
         Private _dock As DockSides = DockSides.Left
         Private _dockEnabled As DockSides = DockSides.Left Or DockSides.Right
         Private _floatLocation As New System.Drawing.Point(100, 100)
 
-        Public Sub New(name As String)
-            Me.New(name, Guid.Empty)
-        End Sub
         Public Sub New(name As String, toolId As Guid)
             _name = name
-            _id = toolId
             HostForm.Text = name
         End Sub
 
@@ -155,12 +150,6 @@ Namespace Autodesk.AutoCAD.Windows
         Public ReadOnly Property Name As String
             Get
                 Return _name
-            End Get
-        End Property
-
-        Public ReadOnly Property ToolId As Guid
-            Get
-                Return _id
             End Get
         End Property
 
@@ -253,7 +242,6 @@ Namespace Autodesk.AutoCAD.Windows
             End Get
         End Property
 
-        Public Property KeepFocus As Boolean
 
         Public Overrides Sub Close()
             MyBase.Close()

@@ -7,35 +7,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Start = 0
         Text = 1
         BlockName = 2
-        AttributeTag = 2
-        ShapeName = 3
         Handle = 5
-        LinetypeName = 6
-        TextStyleName = 7
         LayerName = 8
-        XCoordinate = 10
-        YCoordinate = 20
-        ZCoordinate = 30
-        Real = 40
-        TxtSize = 40
         Angle = 50
         Color = 62
         Int16 = 70
         Int32 = 90
-        LayoutName = 410
         ExtendedDataAsciiString = 1000
         ExtendedDataRegAppName = 1001
-        ExtendedDataControlString = 1002
-        ExtendedDataLayerName = 1003
-        ExtendedDataBinaryChunk = 1004
         ExtendedDataHandle = 1005
-        ExtendedDataXCoordinate = 1010
-        ExtendedDataWorldXCoordinate = 1011
-        ExtendedDataReal = 1040
-        ExtendedDataDist = 1041
-        ExtendedDataScale = 1042
         ExtendedDataInteger16 = 1070
-        ExtendedDataInteger32 = 1071
         [Operator] = -4
     End Enum
 
@@ -45,9 +26,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub New(typeCode As Integer, value As Object)
             _code = CShort(typeCode)
             _value = value
-        End Sub
-        Public Sub New(typeCode As Integer)
-            Me.New(typeCode, Nothing)
         End Sub
         Public ReadOnly Property TypeCode As Short
             Get

@@ -35,9 +35,9 @@ Friend Module HostSession
         AcadHost.RunCommand(command)
     End Sub
 
-    ''' Clicks a palette button as the user does (its Click event runs the plug-in's handler).
-    Public Sub Click(button As Button)
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(button, {EventArgs.Empty})
+    ''' Clicks a palette button or switch as the user does (its Click event runs the plug-in's handler).
+    Public Sub Click(control As Control)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(control, {EventArgs.Empty})
     End Sub
 
     ''' What the action prints to the host's command line.

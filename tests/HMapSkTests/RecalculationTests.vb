@@ -127,7 +127,7 @@ Public Class RecalculationTests
     ' The user's click on a switch (its Click toggles it and raises CheckedChanged and CheckStateChanged).
     Private Shared Sub Check(chk As CheckBox, value As Boolean)
         If chk.Checked = value Then Return
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(chk, {EventArgs.Empty})
+        HostSession.Click(chk)
     End Sub
 
     Private Shared Function Radius(x As Double, y As Double) As Double
