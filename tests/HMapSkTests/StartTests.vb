@@ -29,6 +29,7 @@ Public Class StartTests
             p.WaitForExit()
             Assert.Contains("Error activating the license for HMapSK-Schleppkurven.", output)
             Assert.Contains("Error during activation of module HMapSK-Schleppkurven.", output)
+            Assert.DoesNotContain("HMapSK-Schleppkurven loaded", output)
             Assert.Contains("Error registering/activating HMapSK-License", output.Substring(output.IndexOf("Command: HMapSKLoad")))
         End Using
     End Sub
