@@ -1,6 +1,5 @@
 ' Stand-in for the CAD program's API (stubs/README.md): Autodesk.AutoCAD.Windows (Window, PaletteSet as a real
 ' Windows Forms window with one tab per palette, DockSides).
-Imports System.Windows.Forms
 
 Namespace Autodesk.AutoCAD.Windows
 
