@@ -155,12 +155,12 @@ Public Class AppLoad
 			Dim LastMsgID As Int64 = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
 
 			Try
-				' Both controls are created once and reused. The palette set is built only
-				' while pAppPaletteSet is Nothing.
-				If pHMapSKMainUI Is Nothing Then pHMapSKMainUI = New UC_HMapSKMainUI
-				If pHMapSKConfigUI Is Nothing Then pHMapSKConfigUI = New UC_HMapSKConfig
+				' Both controls are created once and reused until myFinalize disposes them with the
+				' palette set, which is built while pAppPaletteSet is Nothing or disposed.
+				If pHMapSKMainUI Is Nothing OrElse pHMapSKMainUI.IsDisposed Then pHMapSKMainUI = New UC_HMapSKMainUI
+				If pHMapSKConfigUI Is Nothing OrElse pHMapSKConfigUI.IsDisposed Then pHMapSKConfigUI = New UC_HMapSKConfig
 
-				If pAppPaletteSet Is Nothing Then
+				If pAppPaletteSet Is Nothing OrElse pAppPaletteSet.IsDisposed Then
 					'---Init UI
 					Try
 						' The fixed GUID lets AutoCAD keep the palette set's position and size
@@ -235,6 +235,11 @@ Public Class AppLoad
 				pHMapSKMainUI.myFinalize()
 				pHMapSKMainUI = Nothing
 			End If
+
+			'---forget the active document and its project, so the next HMapSKLoad loads them anew
+			pDocActive = Nothing
+			pDocDbActive = Nothing
+			HMapSkProject.HMapSkProjectCurrentShared = Nothing
 
 			On Error GoTo 0
 
@@ -620,7 +625,7 @@ Public Class AppLoad
 		Public Shared Sub AppLoad()
 			Dim msgCount As Int64 = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
 			If isRegistered Then
-				If pAppPaletteSet Is Nothing Then
+				If pAppPaletteSet Is Nothing OrElse pAppPaletteSet.IsDisposed Then
 					'---try to reinitialize
 					AppInitialize.InitializeValues_UserInterface()
 				End If

@@ -66,7 +66,7 @@ Public Class ProjectSetupTests
     End Function
 
     ''' The grid's row with this label, as the user finds it in the property grid.
-    Private Shared Function GridRow(grid As PropertyGrid, label As String) As GridItem
+    Friend Shared Function GridRow(grid As PropertyGrid, label As String) As GridItem
         Dim g = grid.SelectedGridItem
         While g.Parent IsNot Nothing : g = g.Parent : End While
         Return Rows(g).First(Function(r) r.Label = label)
@@ -259,7 +259,8 @@ Public Class ProjectSetupTests
         End Try
     End Sub
 
-    ' J3 in a host session of its own (an application domain), as it ends the palette for the session.
+    ' J3 in a host session of its own (an application domain); after HMapSKUnLoad a second HMapSKLoad brings the
+    ' palette back with the drawing's project.
     <Theory>
     <InlineData("HMapSKUnLoad")>
     <InlineData("BeginQuit")>
@@ -268,7 +269,7 @@ Public Class ProjectSetupTests
         Dim dom = AppDomain.CreateDomain("J3", Nothing, AppDomain.CurrentDomain.SetupInformation)
         Try
             Dim s = DirectCast(dom.CreateInstanceAndUnwrap(GetType(QuitSession).Assembly.FullName, GetType(QuitSession).FullName), QuitSession)
-            Assert.Equal("saved=True closed=True disposed=True ui disposed=True", s.Run(how))
+            Assert.Equal("saved=True closed=True disposed=True ui disposed=True" & If(how = "HMapSKUnLoad", " reloaded HMapSKMain,Einstellungen 0.5", ""), s.Run(how))
         Finally
             AppDomain.Unload(dom)
         End Try
@@ -279,8 +280,7 @@ End Class
 Public Class QuitSession
     Inherits MarshalByRefObject
     Public Function Run(how As String) As String
-        HostSession.Start("samples/Sample.dwg")
-        HostSession.Run("HMapSKLoad")
+        HostSession.StartProject()
         Dim ui = AppLoad.HMapSkMainUI, form = ui.FindForm()
         Dim value = Not HostSession.Settings.HMapSK_QuickDrawAutoPAN
         HostSession.Settings.HMapSK_QuickDrawAutoPAN = value
@@ -294,6 +294,11 @@ Public Class QuitSession
         res = "saved=" & (HostSession.Settings.HMapSK_QuickDrawAutoPAN = value) & " " & res
         HostSession.Settings.HMapSK_QuickDrawAutoPAN = Not value
         HostSession.Settings.Save()
-        Return res
+        If how <> "HMapSKUnLoad" Then Return res
+        HostSession.Run("HMapSKLoad")
+        ui = AppLoad.HMapSkMainUI
+        Dim tabs = DirectCast(ui.Parent.Parent, TabControl)
+        Return res & If(ui.FindForm().Visible, " reloaded ", " hidden ") & String.Join(",", tabs.TabPages.Cast(Of TabPage).Select(Function(p) p.Text)) &
+            " " & ProjectSetupTests.GridRow(ui.PG_HMapSKMain, "Segmentierung").Value.ToString()
     End Function
 End Class
