@@ -880,7 +880,7 @@ Public Class AppGlobal
                     ' loop ends on index 0, so the first object is also used as the last.
                     For ip As Integer = pQDObjIDs.Count - 1 To 0 Step -1
                         pFzgBlRefLast = getObjectByObjectID(pTrAct, pQDObjIDs(ip))
-                        If getBlockName(TrAct, pFzgBlRefLast, True).ToUpper.StartsWith("SK_FZ_ACHSE") = False Then Exit For
+                        If getBlockName(pTrAct, pFzgBlRefLast, True).ToUpper.StartsWith("SK_FZ_ACHSE") = False Then Exit For
                     Next
 
                     If Not pFzgBlRefFrst Is Nothing AndAlso Not pFzgBlRefLast Is Nothing Then
