@@ -217,12 +217,28 @@ Public Class AppLoad
 
 			My.Settings.Save()
 
+			'---detach event handlers
+			If pEventHandlerActive_BeginQuit Then
+				RemoveHandler Application.BeginQuit, AddressOf BeginQuit
+				RemoveHandler Application.DocumentManager.DocumentBecameCurrent, AddressOf DocumentBecameCurrent
+				pEventHandlerActive_BeginQuit = False
+			End If
+			If NewDoc_EventHandlerActive Then
+				RemoveHandler Application.Idle, AddressOf NewDoc_EventHandler
+				NewDoc_EventHandlerActive = False
+			End If
+			If pEventHandlerActivated AndAlso pDocActive IsNot Nothing Then
+				RemoveHandler pDocActive.Editor.EnteringQuiescentState, AddressOf pDocDbActive_ObjectsChanged
+				pEventHandlerActivated = False
+			End If
+
 			'---Close PaletteSet
 			If pAppPaletteSet IsNot Nothing AndAlso Not pAppPaletteSet.IsDisposed Then
 				pAppPaletteSet.Close()
-				' The palette set is disposed but the field keeps the object. Code testing
-				' pAppPaletteSet must therefore check IsDisposed as well as Nothing.
+				' The palette set is disposed and the field is cleared, so the next load
+				' builds it again.
 				pAppPaletteSet.Dispose()
+				pAppPaletteSet = Nothing
 			End If
 
 			'---clean-up UI
@@ -793,6 +809,7 @@ Public Class AppLoad
 				pInsProjInfoBlockSysVarSaved = False
 			End If
 			pInsProjInfoBlockActiveDoc = Nothing
+			pInsProjInfoBlockActive_InsertedBlRefID = ObjectId.Null
 
 			TORTERIOAcTools2.CommandLine.AcSendCommandPrompt()
 		End Sub
@@ -1283,9 +1300,11 @@ Public Class AppLoad
 				HMapSkTools.FzgOnTrack.eraseQDObjects(trans, False)
 				trans.Commit()
 				'---set UpdateMarkers for user-interface
-				HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_QDFZG()
-				HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_CURVES()
-				HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_DIAGRAMS()
+				If HMapSkProject.HMapSkProjectCurrentShared IsNot Nothing Then
+					HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_QDFZG()
+					HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_CURVES()
+					HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_DIAGRAMS()
+				End If
 			Catch ex As Exception
 				TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Löschen der QuickDraw-Elemente-", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
 			Finally
@@ -1321,13 +1340,16 @@ Public Class AppLoad
 					For Each sObj As SelectedObject In selset
 						If sObj.ObjectId.IsValid AndAlso Not sObj.ObjectId.IsErased Then
 							Dim ent As Entity = trans.GetObject(sObj.ObjectId, OpenMode.ForWrite)
-							' Only extended-data string entries (code 1000) are kept. All
-							' other xdata values, including application-name entries, are
-							' dropped.
+							' Only application-name entries (code 1001) and extended-data
+							' string entries (code 1000) are kept. All other xdata values
+							' are dropped.
 							If ent.XData IsNot Nothing AndAlso ent.XData.AsArray IsNot Nothing AndAlso ent.XData.AsArray.GetUpperBound(0) >= 0 Then
 								Dim rbNew As New ResultBuffer
 
 								For Each xDval As TypedValue In ent.XData.AsArray()
+									If xDval.TypeCode = DxfCode.ExtendedDataRegAppName Then
+										rbNew.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, xDval.Value.ToString))
+									End If
 									If xDval.TypeCode = DxfCode.ExtendedDataAsciiString Then
 										rbNew.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, xDval.Value.ToString))
 									End If
