@@ -106,11 +106,11 @@ Public Class HMapSkTools
                 Try
                     For Each EntSel As SelectedObject In CrvSelSet
                         If EntSel.ObjectId.IsValid = True AndAlso EntSel.ObjectId.IsErased = False Then
-                            Dim Crv As Curve = TrAct.GetObject(EntSel.ObjectId, OpenMode.ForRead)
+                            Dim Crv As Curve = TryCast(TrAct.GetObject(EntSel.ObjectId, OpenMode.ForRead), Curve)
                             ' The first curve starting within 0.0001 of Pos that yields a valid
                             ' cAlignment wins. The constructor registers every candidate it builds
                             ' with the current project, even candidates rejected here.
-                            If Crv.StartPoint.DistanceTo(Pos) < 0.0001 Then
+                            If Crv IsNot Nothing AndAlso Crv.StartPoint.DistanceTo(Pos) < 0.0001 Then
                                 Dim NewAlignment As New cAlignment(TrAct, Crv.ObjectId)
                                 If NewAlignment.isValidA = True Then
                                     retAlignment = NewAlignment
@@ -150,7 +150,7 @@ Public Class HMapSkTools
                     Dim Crv As Curve = TryCast(TrAct.GetObject(CurveID, OpenMode.ForRead), Curve)
                     If Crv IsNot Nothing Then
                         ObjID = CurveID
-                        HMapSkProject.HMapSkProjectCurrentShared.addObjIDs(CurveID)
+                        If HMapSkProject.HMapSkProjectCurrentShared IsNot Nothing Then HMapSkProject.HMapSkProjectCurrentShared.addObjIDs(CurveID)
                         StartPnt = Crv.StartPoint
                         EndPnt = Crv.EndPoint
                         Length = Crv.GetDistanceAtParameter(Crv.EndParam)
@@ -935,7 +935,7 @@ Public Class HMapSkTools
                     'Winkeldifferenz Fzg zu Rad
                     Dim dAng As Double = TORTERIOAcTools2.TORTERIOMath.getAngleDiff(FzgWinkel, FzgBR.Rotation)
 
-                    Dim TxtObj As New DBText
+                    Dim TxtObj As DBText
                     If ExistingRadTextID.IsValid = True AndAlso ExistingRadTextID.IsErased = False Then
                         TxtObj = TrAct.GetObject(ExistingRadTextID, OpenMode.ForWrite)
                     Else
@@ -1277,6 +1277,7 @@ Public Class HMapSkTools
                                 Dim attObj As Entity = SiObj.Clone
                                 ToBTR.AppendEntity(attObj)
                                 Tract.AddNewlyCreatedDBObject(attObj, True)
+                                If SiObj.ObjectId.IsNull Then SiObj.Dispose()
                             Next
 
                             retBlName = ToBlName
@@ -1858,6 +1859,7 @@ Public Class HMapSkTools
 
 
                     Dim TestGroupIndex As Integer = -1
+                    Dim GroupLayerID As ObjectId = LayerID
                     Dim PLine As New Polyline
                     For Each siLineItem As HMapSKSichtFeldLineItem In GroupCheckColl.Values
                         ' The first call receives the empty polyline created above, which
@@ -1865,9 +1867,12 @@ Public Class HMapSkTools
                         ' of one line gives two vertices and no hatch.
                         If TestGroupIndex <> siLineItem.GroupIndex Then
                             'hatch erstellen
-                            createHatch(TrAct, Space, LayerID, PLine)
+                            createHatch(TrAct, Space, GroupLayerID, PLine)
                             TestGroupIndex = siLineItem.GroupIndex
                             PLine = New Polyline
+                            ' With a layer suffix LayerID is Null: the hatch goes on the suffixed
+                            ' copy of the group's layer, as drawSichtFeldLinien does with the lines.
+                            If Not LayerID.IsValid Then GroupLayerID = TORTERIOAcTools2.General.createLayerCopy(TrAct, Space.Database, siLineItem.CloneLayerName & My.Settings.HMapSK_SichtFeldErgLayerSuffix, siLineItem.CloneLayerID)
 
                         End If
 
@@ -1879,7 +1884,7 @@ Public Class HMapSkTools
                     Next
 
                     'letzte Gruppe
-                    createHatch(TrAct, Space, LayerID, PLine)
+                    createHatch(TrAct, Space, GroupLayerID, PLine)
 
                     ' Finalizing releases the clone lines, which drawSichtFeldLinien then treats
                     ' as invalid.
@@ -2230,6 +2235,8 @@ Public Class HMapSkTools
                                 ' DestItems, never into the list the caller is enumerating.
                                 insertLine(tItem, Item2, MaxAngDiff, DestItems)
 
+                            Else
+                                tItem.myFinalize()
                             End If
                         End If
                     End If
