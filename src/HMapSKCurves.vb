@@ -89,10 +89,11 @@ Public Class HMapSKCurves
     Private Shared Function setEEDs(ByRef TrAct As Transaction, ByRef AcadDoc As Document, ByRef DbObjs As DBObjectCollection, ByVal EEDAppStr As String) As Boolean
         setEEDs = False
         Try
-            Dim newBuf As New ResultBuffer(New TypedValue(1001, EEDAppStr), New TypedValue(1005, HMapSKProject.ProjBlRefCOMHandle))
-            For Each DbObj As DBObject In DbObjs
-                DbObj.XData = newBuf
-            Next
+            Using newBuf As New ResultBuffer(New TypedValue(1001, EEDAppStr), New TypedValue(1005, HMapSKProject.ProjBlRefCOMHandle))
+                For Each DbObj As DBObject In DbObjs
+                    DbObj.XData = newBuf
+                Next
+            End Using
             setEEDs = True
         Catch
             setEEDs = False
