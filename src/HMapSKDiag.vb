@@ -361,7 +361,7 @@ Public Class HMapSKDiag
                         End If
 
                         ' negative Parallele zur Achse
-                        If iMinus > ya Then
+                        If iMinus >= ya Then
                             Dim loGeText As DBText = New DBText
 
                             loGeText.Height = ho
@@ -531,7 +531,7 @@ Public Class HMapSKDiag
                     Case 1 ' UCS
                         ' User coordinate system
                         ' transforming stuff to global coordinate system
-                        Mtrx = Matrix3d.Rotation(AcadDoc.Database.Ucsxdir.GetAngleTo(New Vector3d(1, 0, 0)), New Vector3d(0, 0, 1), BasePnt)
+                        Mtrx = Matrix3d.Rotation(AcadDoc.Database.Ucsxdir.AngleOnPlane(New Plane), New Vector3d(0, 0, 1), BasePnt)
                         start = True
 
                     Case 2 ' Astra / View
@@ -584,12 +584,13 @@ Public Class HMapSKDiag
             ' drawing's RegAppTable; otherwise the assignment throws and the method returns
             ' False. In that case objects before the failing one are tagged and the rest are
             ' not.
-            Dim ioResBuf As ResultBuffer = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, EEDAppStr), _
+            Using ioResBuf As ResultBuffer = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, EEDAppStr), _
                         New TypedValue(DxfCode.ExtendedDataHandle, Hex(HMapSkProject.HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value)))
 
-            For Each Dbo As DBObject In DbObjs
-                Dbo.XData = ioResBuf
-            Next
+                For Each Dbo As DBObject In DbObjs
+                    Dbo.XData = ioResBuf
+                Next
+            End Using
 
             success = True
         Catch ex As Exception
@@ -618,9 +619,10 @@ Public Class HMapSKDiag
         Try
             ' Same buffer layout as the collection overload, so delDiag-style handle matching
             ' works on this entity too.
-            Dim ioResBuf As ResultBuffer = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, EEDAppStr), _
+            Using ioResBuf As ResultBuffer = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, EEDAppStr), _
                         New TypedValue(DxfCode.ExtendedDataHandle, Hex(HMapSkProject.HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value)))
-            Ent.XData = ioResBuf
+                Ent.XData = ioResBuf
+            End Using
 
             success = True
         Catch ex As Exception
@@ -823,7 +825,7 @@ Public Class HMapSKDiag
                             bulges.Add(0.0) 'fuer Polylinie
                         Next
 
-                        If profPts.Count > 0 Then
+                        If profPts.Count > 1 Then
                             Dim tmpPoly2d As Polyline2d = New Polyline2d(Poly2dType.SimplePoly, profPts, 0, False, 0, 0, bulges)
                             tmpPoly2d.LayerId = layDiag
                             ModSp.AppendEntity(tmpPoly2d)
