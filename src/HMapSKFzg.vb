@@ -539,7 +539,7 @@ Partial Public Class HMapSKFzg
 
                             '23.03.2014 "ZugFzg-Deichsellänge ist unpassend"  (LP)-1 201-101 / LPMin-LPMax
                             If FndLp Then
-                                If aTFzg(aTFzg_c + 1).Dl < aTFzg(1 + aTFzg_c - 1).Dl AndAlso aTFzg(aTFzg_c + 1).Nr = aTFzg(1 + aTFzg_c - 1).Nr Then
+                                If Not oAP < 0 AndAlso aTFzg(aTFzg_c + 1).Dl < aTFzg(1 + aTFzg_c - 1).Dl AndAlso aTFzg(aTFzg_c + 1).AcadHandle = aTFzg(1 + aTFzg_c - 1).AcadHandle Then
                                     'Tausch der Lenkpunkt-Reihenfolge (Indizes nur Ending-belegt) 
                                     Dim oMerker As TFzg = aTFzg(aTFzg_c)
                                     aTFzg(aTFzg_c + 1 - 1) = aTFzg(aTFzg_c + 1)
@@ -1133,7 +1133,7 @@ Partial Public Class HMapSKFzg
 
         drawFzgMultiple = True
 
-        Dim TempBlockName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & HMapSKProject.ProjBlRefCOMHandle & "_" & Format(Now, "yyyyMMddhhmmss")
+        Dim TempBlockName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & HMapSKProject.ProjBlRefCOMHandle & "_" & Format(Now, "yyyyMMddHHmmss")
 
         Dim BlockDef As BlockTableRecord = createBlockDef(TrAct, AcadDoc, TempBlockName)
         If Not IsNothing(BlockDef) Then
@@ -1196,8 +1196,7 @@ Partial Public Class HMapSKFzg
                             Else
                                 ' The clone keeps the state before this union. If the union fails,
                                 ' the clone is written to model space as its own region and
-                                ' uniting starts afresh with the next region. The region that
-                                ' failed is disposed and appears in no output.
+                                ' uniting starts afresh with the region that failed.
                                 Dim JoinRegionClone As Region = JoinRegion.Clone
                                 Try
                                     JoinRegion.BooleanOperation(BooleanOperationType.BoolUnite, Reg)
@@ -1209,7 +1208,7 @@ Partial Public Class HMapSKFzg
                                     ModSp.AppendEntity(JoinRegionClone)
                                     TrAct.AddNewlyCreatedDBObject(JoinRegionClone, True)
                                     JoinRegion.Dispose()
-                                    JoinRegion = Nothing        'Neuer Startwert
+                                    JoinRegion = Reg            'Neuer Startwert
                                     JoinRegionClone = Nothing   'Immer gleichen Startobjekt nehmen wenn nächster Fehler eintritt
                                 End Try
                                 If Not IsNothing(JoinRegionClone) Then
@@ -1219,7 +1218,7 @@ Partial Public Class HMapSKFzg
 
                                 ' Regions merged into JoinRegion are disposed after use. The first
                                 ' region of each run becomes JoinRegion itself and is kept.
-                                Reg.Dispose()
+                                If Not Reg Is JoinRegion Then Reg.Dispose()
                             End If
                         Next
                         If Not IsNothing(JoinRegion) Then
@@ -1229,6 +1228,7 @@ Partial Public Class HMapSKFzg
                         End If
                     End If
                 Catch ex As Exception
+                    drawFzgMultiple = False
                 End Try
             Else        'Save More complex Entities into Block including all DXF-Data
                 '--------------------------------------------
@@ -1298,10 +1298,11 @@ Partial Public Class HMapSKFzg
                 ' slots.
                 Drw_RiRad = FzSp(FzNr - 1, SpNr).Ri     'Winkel eines vorausfahrenden Fahzeuges (zunächst) weil * Radial ist auf einem Kreis
                 Dim LwKorr As Double = 0
-                ' LwKorr is taken from the next track point. It is used only from the third
-                ' vehicle on, and only while LPCount is at least FzNr - 1.
+                ' LwKorr is taken from the next track point (the same point at the last column).
+                ' It is used only from the third vehicle on, and only while LPCount is at least
+                ' FzNr - 1.
                 If FzNr > 2 AndAlso LPCount >= FzNr - 1 Then
-                    LwKorr = -FzSp(FzNr, SpNr + 1).LwKorr     'oder anderer Lenkschritt; dort korrigieren (umgekehrt weil Zugmaschine zu letzter Nachläufer)
+                    LwKorr = -FzSp(FzNr, CInt(IIf(SpNr < FzSp.GetUpperBound(1), SpNr + 1, SpNr))).LwKorr     'oder anderer Lenkschritt; dort korrigieren (umgekehrt weil Zugmaschine zu letzter Nachläufer)
                 End If
                 Dim PA As Point3d = New Point3d(FzSp(FzNr, SpNr).XG, FzSp(FzNr, SpNr).YG, 0)     'Liegeposition des Fahrzeug(FzNr)s
                 Dim PE As Point3d = New Point3d(FzSp(FzNr, SpNr).XS, FzSp(FzNr, SpNr).YS, 0)     'Spitzenposition des Fahrzeug(FzNr)s
@@ -1524,7 +1525,7 @@ Partial Public Class HMapSKFzg
             Try
                 Dim RadBlRef As BlockReference = TrAct.GetObject(RadBlRefID, OpenMode.ForRead)
                 Dim RadLwDeg As Double = TORTERIOAcTools.getAngleDiff(FzgWinkel, RadBlRef.Rotation)
-                Dim RadLwDBText As DBText = New DBText
+                Dim RadLwDBText As DBText = Nothing
                 If ExistingRadTextID.IsValid Then
                     RadLwDBText = TrAct.GetObject(ExistingRadTextID, OpenMode.ForWrite)
                 Else
@@ -1647,7 +1648,8 @@ Partial Public Class HMapSKFzg
                                     End If
                                 Catch ex As Exception
                                     TORTERIOTools.TORTERIOMessaging.MessageAdd("Vorzeitiger Abbruch bei LW-Überschreitungen-zeichnen", "TORTERIO.HMapSkNET.HMapSKFzg.drawFzgMultiple")
-                                    BreakErr = False
+                                    BreakErr = True
+                                    drawFzgLWUeberschreitungen = False
                                 End Try
                             End If
 
@@ -1663,7 +1665,7 @@ Partial Public Class HMapSKFzg
         If drawFzgLWUeberschreitungen AndAlso Not BreakErr AndAlso oCol.Count > 0 Then
             'now we have to create one single multiBlock
             Try
-                Dim TempBlockName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & HMapSKProject.ProjBlRefCOMHandle & "_" & Format(Now, "yyyyMMddhhmmss")
+                Dim TempBlockName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & HMapSKProject.ProjBlRefCOMHandle & "_" & Format(Now, "yyyyMMddHHmmss")
                 Dim BlockDef As BlockTableRecord = createBlockDef(TrAct, AcadDoc, TempBlockName)
                 If Not IsNothing(BlockDef) Then
                     For Each acEnt As Entity In oCol
@@ -1822,6 +1824,7 @@ Partial Public Class HMapSKFzg
                             Dim oSchraffEnt As Entity = oSchraff.Clone      '.Clone: Without Clone Program and Fahrzeug-Block crashes after DistanceHatch.
                             oBlkRecNew.AppendEntity(oSchraffEnt)
                             Tract.AddNewlyCreatedDBObject(oSchraffEnt, True)
+                            If oSchraff.ObjectId.IsNull Then oSchraff.Dispose()
                         Next
                         'Return
                         createReducedBlockDef = oHuellkurvenBlkNr
