@@ -866,7 +866,7 @@ Partial Public Class HMapSKProject
                             End If
                     End Select
                 Catch ex As Exception
-                    pReturn = False
+                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Übertragung eines Attributwertes", "TORTERIO.HMapSkNET.HMapSKProject.setAttValuesFromProperties", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
                 End Try
             Next
             ' The block is updated only when at least one attribute text actually changed.
@@ -1399,14 +1399,14 @@ Partial Public Class HMapSKProject
                     ' steps by truncation, for example 2.5 / 1.0 gives 2. This needs AchseSegDist
                     ' > 0. The property setter enforces that, but values read from the attribute
                     ' are taken as they are.
-                    ReturnSteps = CInt(Int(SharedInstance.pDiagLZ_GlaettDist / SharedInstance.AchseSegDist))
+                    If SharedInstance.AchseSegDist > 0 Then ReturnSteps = CInt(Int(SharedInstance.pDiagLZ_GlaettDist / SharedInstance.AchseSegDist))
                 Case 1
                     ReturnSteps = CInt(Int(SharedInstance.pDiagLZ_GlaettDist))
             End Select
         End If
-        ' A step count larger than getSpurLength falls back to 0, which means no smoothing. While
-        ' getSpurLength is negative, any positive count is reset to 0.
-        If ReturnSteps > getSpurLength() Then
+        ' A step count larger than SpurStepMaxCount falls back to 0, which means no smoothing. While
+        ' SpurStepMaxCount is negative, any positive count is reset to 0.
+        If ReturnSteps > HMapSKLoad.SpurStepMaxCount Then
             ReturnSteps = 0
         End If
         Return ReturnSteps
@@ -1621,8 +1621,10 @@ Partial Public Class HMapSKProject
                     ' It has the same start point, which is matched against ACHSE_VERWEIS.
                     pProjPolyCOM = Nothing
                     AppGlobal.TransAction_Close(lrTA, True)
-                    UC_HMapSKMainUI.LastPolyHandle = Hex(NewAchse.Handle.Value)
-                    ReturnValue = True
+                    If NewAchse IsNot Nothing Then
+                        UC_HMapSKMainUI.LastPolyHandle = Hex(NewAchse.Handle.Value)
+                        ReturnValue = True
+                    End If
                 Else
                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Keine ZugAchse aktuell", "TORTERIO.HMapSkNET.HMapSKProject.PLineDriveEdit", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
                 End If
@@ -1635,11 +1637,11 @@ Partial Public Class HMapSKProject
             'Richtung des Debugging festhalten (für redraw Last-Pos)
             If UC_HMapSKLWStrg2.DriveDir.DriveToInt.DriveForward = (Drive.Value And UC_HMapSKLWStrg2.DriveDir.DriveToInt.DriveForward) Then
                 'Richtung Vorwärts
-                If UC_HMapSKMainUI.LastDistOnPoly + (ForwardSizeSteps * pAchseSegDist) < HMapSKLoad.SpurCountMax Then
+                If UC_HMapSKMainUI.LastDistOnPoly + (ForwardSizeSteps * pAchseSegDist) < HMapSKLoad.SpurCountMax * pAchseSegDist Then
                     ' Example: LastDistOnPoly 10, 3 steps and segment distance 0.5 give 11.5.
                     UC_HMapSKMainUI.LastDistOnPoly = UC_HMapSKMainUI.LastDistOnPoly + (ForwardSizeSteps * pAchseSegDist)
                 Else
-                    UC_HMapSKMainUI.LastDistOnPoly = HMapSKLoad.SpurCountMax
+                    UC_HMapSKMainUI.LastDistOnPoly = HMapSKLoad.SpurCountMax * pAchseSegDist
                 End If
                 ReturnValue = True
             ElseIf UC_HMapSKLWStrg2.DriveDir.DriveToInt.DriveBack = (Drive.Value And UC_HMapSKLWStrg2.DriveDir.DriveToInt.DriveBack) Then
@@ -1909,7 +1911,7 @@ Partial Public Class HMapSKProject
 
                     Catch ex As Exception
                         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Spur-/Fzgberechnung", "TORTERIO.HMapSkNET.HMapSKProject.execValuesChanged_PreFunction", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Exception, False, Nothing)
-                        pProjBlRefCOM = Nothing
+                        pProjPolyCOM = Nothing
                     End Try
 
                 End If
@@ -1946,7 +1948,7 @@ Partial Public Class HMapSKProject
                     FzgTreeView.Nodes.Clear()
                 End If
             Else
-                pProjBlRefCOM = Nothing
+                pProjPolyCOM = Nothing
 
             End If
 
@@ -1991,10 +1993,10 @@ Partial Public Class HMapSKProject
                     If tmpSelEntry.ObjectId.IsValid AndAlso Not tmpSelEntry.ObjectId.IsErased Then
                         Dim tmpHandleUcase As String = Hex(tmpSelEntry.ObjectId.Handle.Value).ToUpper
                         If tHandlesNotToInclude.IndexOf(";" & tmpHandleUcase & ";") < 0 Then
-                            Dim tmpCurveSelObj As DB.Curve = CType(TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, tmpSelEntry.ObjectId, DB.OpenMode.ForRead), DB.Curve)
+                            Dim tmpCurveSelObj As DB.Curve = TryCast(TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, tmpSelEntry.ObjectId, DB.OpenMode.ForRead), DB.Curve)
                             ' The start point is compared with a tolerance, because the attribute
                             ' position rarely equals it exactly.
-                            If tmpCurveSelObj.StartPoint.DistanceTo(Pos) < pVerweisPosTolerance Then
+                            If tmpCurveSelObj IsNot Nothing AndAlso tmpCurveSelObj.StartPoint.DistanceTo(Pos) < pVerweisPosTolerance Then
                                 pReturn = Hex(tmpSelEntry.ObjectId.Handle.Value)
                                 Exit For
                             End If
