@@ -263,6 +263,7 @@ Public Class HMapSKSichtFeldLines
                 insertLine(newItem, Item2, MaxAngDiff, DestItems)
             Else
                 'Meldung: neue Grenze zu nah an der Grenze 1 oder 2
+                newItem.myFinalize()
             End If
         End Sub
     End Class
@@ -332,7 +333,15 @@ Public Class HMapSKSichtFeldLines
                     ElseIf typename = GetType(Polyline2d).ToString Then
                         pCuttingCurves.Add(SSetObj)
                     ElseIf typename = GetType(Region).ToString Then
-                        pCuttingCurves.Add(SSetObj)
+                        Dim tmpRegParts As New DBObjectCollection
+                        CType(SSetObj, Region).Explode(tmpRegParts)
+                        For Each tmpPart As DBObject In tmpRegParts
+                            If TypeOf tmpPart Is Curve Then
+                                pCuttingCurves.Add(tmpPart)
+                            Else
+                                tmpPart.Dispose()
+                            End If
+                        Next
                     ElseIf typename = GetType(BlockReference).ToString Then
                         'nun sind die Grenzen des Blockes relevant
                         Dim tmpColl As DBObjectCollection = HMapSKFzg.getSichtFeldGrenzen(TrAct, SSetObj)
@@ -699,14 +708,16 @@ Public Class HMapSKSichtFeldLines
             Next
 
             Dim lastGroupIndex As Integer = -1
+            Dim GroupLayerID As ObjectId = LayerID
             Dim AddPLine As New Polyline
             For Each tmpItem As HMapSKSichtFeldLineItem In dictTyp2.Values
                 If lastGroupIndex <> tmpItem.GroupIndex Then
                     ' The first call gets the still empty polyline, which createHatch
                     ' discards.
-                    createHatch(TrAct, Space, LayerID, AddPLine)
+                    createHatch(TrAct, Space, GroupLayerID, AddPLine)
                     lastGroupIndex = tmpItem.GroupIndex
                     AddPLine = New Polyline
+                    If Not LayerID.IsValid Then GroupLayerID = TORTERIOAcTools.createLayerCopy(TrAct, Space.Database, tmpItem.CloneLayerName + My.Settings.HMapSK_SichtFeldErgLayerSuffix, tmpItem.CloneLayerID, True)
                 End If
                 ' Start points are prepended and end points appended. Rays S1E1, S2E2 and S3E3
                 ' give S3, S2, S1, E1, E2, E3, which the closed polyline joins back to S3 as
@@ -714,7 +725,7 @@ Public Class HMapSKSichtFeldLines
                 AddPLine.AddVertexAt(0, New Point2d(tmpItem.CloneStartPoint.X, tmpItem.CloneStartPoint.Y), 0, 0, 0)
                 AddPLine.AddVertexAt(AddPLine.NumberOfVertices, New Point2d(tmpItem.CloneEndPoint.X, tmpItem.CloneEndPoint.Y), 0, 0, 0)
             Next
-            createHatch(TrAct, Space, LayerID, AddPLine)
+            createHatch(TrAct, Space, GroupLayerID, AddPLine)
             For Each tmpItem As HMapSKSichtFeldLineItem In dictTyp2.Values
                 tmpItem.myFinalize()
             Next
@@ -750,7 +761,7 @@ Public Class HMapSKSichtFeldLines
                     ' Finally.
                     NewHatch.Associative = False
                     NewHatch.AppendLoop(HatchLoopTypes.Outermost, HatchBndry)
-                    NewHatch.SetHatchPattern(HatchPatternType.CustomDefined, "SOLID")
+                    NewHatch.SetHatchPattern(HatchPatternType.PreDefined, "SOLID")
                     NewHatch.EvaluateHatch(False)
                     NewHatch.LayerId = LayerID
                     Space.AppendEntity(NewHatch)
