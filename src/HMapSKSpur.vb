@@ -74,7 +74,7 @@ Public Class HMapSKSpur
                         Dim SpurPoints As Autodesk.AutoCAD.Geometry.Point3dCollection
                         SpurPoints = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.CurveToPoints(TrAct, ObjectID, HMapSKProject.SharedInstance.AchseSegDist, False, True)
                         If Not SpurPoints Is Nothing Then
-                            ReDim Spur(SpurPoints.Count)
+                            ReDim Spur(SpurPoints.Count - 1)
                             Dim i As Integer = -1
                             For Each SpurPoint In SpurPoints
                                 Dim SpurPoint3d As Autodesk.AutoCAD.Geometry.Point3d = CType(SpurPoint, Autodesk.AutoCAD.Geometry.Point3d)
@@ -152,7 +152,7 @@ Public Class HMapSKSpur
                 If SaveToEnt Then
                     If newLwChanged Then
                         If getLWxInfoPos_ToMeter(HMapSKFzg.FzSp) Then
-                            saveLWxInfo()
+                            setNewPosLW = saveLWxInfo()
                         End If
                     End If
                 End If
@@ -182,7 +182,7 @@ Public Class HMapSKSpur
                         Dim LwDist As Double = 0.0
                         For Each LWxInfoItem In LWxInfoMeter
                             If LWxInfoItem.LWID = i Then
-                                If LWxInfoItem.Dist <= FzSp.GetUpperBound(1) Then
+                                If LWxInfoItem.Dist <= FzSp.GetUpperBound(1) * HMapSKProject.SharedInstance.AchseSegDist Then
                                     ' Later matching entries overwrite earlier ones, so for each
                                     ' axle the list must be in ascending distance, as
                                     ' getLWxInfoPos_ToMeter builds it. An axle with no entry at or
@@ -365,7 +365,7 @@ Public Class HMapSKSpur
             Dim EntXDictID As Autodesk.AutoCAD.DatabaseServices.ObjectId = Ent.ExtensionDictionary
             Dim EntsDic As Autodesk.AutoCAD.DatabaseServices.DBDictionary = CType(TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, EntXDictID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.DBDictionary)
 
-            Dim xRW As New Autodesk.AutoCAD.DatabaseServices.Xrecord
+            Dim xRW As Autodesk.AutoCAD.DatabaseServices.Xrecord
             If Not EntsDic.Contains(XDicKey) Then
                 xRW = New Autodesk.AutoCAD.DatabaseServices.Xrecord
             Else
@@ -419,8 +419,9 @@ Public Class HMapSKSpur
                 If Not ModEnt.IsWriteEnabled Then
                     ModEnt = CType(TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, DestEnt.ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.Entity)
                 End If
-                ' The source triplets are appended to whatever LWxInfoMeter already holds, and the
-                ' whole list is then written to the destination.
+                ' LWxInfoMeter is cleared, filled with the source triplets, and the whole list is
+                ' then written to the destination.
+                ReDim LWxInfoMeter(-1)
                 If readLWxInfo(TrAct, SourceEnt) Then
                     transferLWxInfo = saveLWxInfo(TrAct, ModEnt)
                 End If
