@@ -181,7 +181,7 @@ Partial Public Class HMapSkProject
                         End If
 
                         If FzgHasWx Then
-                            If aTFzg(aTFzg_c + 1).Nr = aTFzg(1 + aTFzg_c - 1).Nr AndAlso aTFzg(aTFzg_c + 1).Dl < aTFzg(1 + aTFzg_c - 1).Dl Then
+                            If FzgInfo.PMBlDefAP IsNot Nothing AndAlso aTFzg(aTFzg_c + 1).AcadHandle = aTFzg(1 + aTFzg_c - 1).AcadHandle AndAlso aTFzg(aTFzg_c + 1).Dl < aTFzg(1 + aTFzg_c - 1).Dl Then
                                 'Position ändern
                                 Dim swapFzg As TFzg
                                 swapFzg = aTFzg(aTFzg_c)
@@ -346,9 +346,11 @@ Partial Public Class HMapSkProject
 
             Else
                 'Zugpunkt auf anfangspunkt 1. fahrzeug setzen
-                aTFzgPkt(1, 0).Lvv = 1
-                aTFzgPkt(1, 0).Br = 0.0
-                aTFzgPkt(1, 0).Typ = "LP"
+                If aTFzgPkt.GetUpperBound(0) >= 1 Then
+                    aTFzgPkt(1, 0).Lvv = 1
+                    aTFzgPkt(1, 0).Br = 0.0
+                    aTFzgPkt(1, 0).Typ = "LP"
+                End If
 
                 LpFzg = 1
                 LpNr = 0
@@ -430,7 +432,7 @@ Partial Public Class HMapSkProject
                         ' i = 1 and 2 and 0.2 from i = 3, for an FzSp with at least two positions.
                         For Each lwx As LWxInfo In LWxInfoMeter
                             If lwx.LWID = Fzgnr Then
-                                If lwx.Dist <= FzSp.GetUpperBound(1) AndAlso lwx.Dist <= nextUpperBroundPos Then
+                                If lwx.Dist <= FzSp.GetUpperBound(1) * HMapSkProjectCurrentShared.pProjGlobalInfo.AchseSegDist AndAlso lwx.Dist <= nextUpperBroundPos Then
                                     LastPos = lwx.Dist
                                     CurLw = lwx.LW
                                 End If
@@ -660,7 +662,7 @@ Partial Public Class HMapSkProject
                 Next
                 If SaveToEnt AndAlso FoundLW Then
                     If getLWxInfoPos_ToMeter(FzSp) Then
-                        saveLWxInfo()
+                        Result = saveLWxInfo()
                     End If
                 End If
             End If
