@@ -130,10 +130,11 @@ Partial Public Class HMapSkProject
             Dim pProjectInfoBlRefIDHex = Hex(HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value)
             ' One buffer tags every curve with the project's info-block handle, which delCurves
             ' compares against. Any exception makes the function return False.
-            Dim Rescards As Autodesk.AutoCAD.DatabaseServices.ResultBuffer = New Autodesk.AutoCAD.DatabaseServices.ResultBuffer(New Autodesk.AutoCAD.DatabaseServices.TypedValue(1001, EEDAppName_Curve), New Autodesk.AutoCAD.DatabaseServices.TypedValue(1005, pProjectInfoBlRefIDHex))
-            For Each dbObj As Autodesk.AutoCAD.DatabaseServices.DBObject In DbObjs
-                dbObj.XData = Rescards
-            Next
+            Using Rescards As Autodesk.AutoCAD.DatabaseServices.ResultBuffer = New Autodesk.AutoCAD.DatabaseServices.ResultBuffer(New Autodesk.AutoCAD.DatabaseServices.TypedValue(1001, EEDAppName_Curve), New Autodesk.AutoCAD.DatabaseServices.TypedValue(1005, pProjectInfoBlRefIDHex))
+                For Each dbObj As Autodesk.AutoCAD.DatabaseServices.DBObject In DbObjs
+                    dbObj.XData = Rescards
+                Next
+            End Using
             pSuccess = True
         Catch ex As Exception
             pSuccess = False
@@ -248,7 +249,7 @@ Partial Public Class HMapSkProject
                                 If IsctPoint IsNot Nothing Then
                                     RotAngle = TORTERIOAcTools2.TORTERIOMath.getAngle(FzgPoint, IsctPoint) - FzSp(FzgInt, SpNr).Ri + Math.PI * 0.5 'aus aW im Prg. ltz. -neu Form.palpnt.cls
                                 Else
-                                    RotAngle = FzSp(FzgInt, SpNr).Ri 'Return back to Ri
+                                    RotAngle = 0 'Return back to Ri
                                 End If
 
                                 ' Folds the angle into (-π/2, π/2], so a wheel pointing backwards
