@@ -154,7 +154,7 @@ Partial Public Class HMapSkProject
         ' block and the call time to the second; handle 10815 gives "2A3F". It reads
         ' HMapSkProjectCurrentShared, not Me, so the shared instance must be set before this
         ' call.
-        Dim FzgBlName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & Hex(HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value) & "_" & Format(Now, "yyyyMMddhhmmss") 'See HMapSKStatic.cProjekteSubs.AppendFzgBl(...)
+        Dim FzgBlName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & Hex(HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value) & "_" & Format(Now, "yyyyMMddHHmmss") 'See HMapSKStatic.cProjekteSubs.AppendFzgBl(...)
         Dim FzgBlDef As BlockTableRecord = TORTERIOAcTools2.Blocks.BlockDefCreate(TrAct, AcadDoc, FzgBlName)
         If Not FzgBlDef Is Nothing Then
             ' A step of zero never ends the loop. A step pointing away from SpNrEnd runs no
@@ -213,8 +213,8 @@ Partial Public Class HMapSkProject
                             regFzgCount += 1
                             ' The first region becomes the accumulator and is not disposed.
                             ' Every later region is united into it. After a failed union the
-                            ' accumulator is Nothing again, so a later region starts a new
-                            ' one.
+                            ' region that failed to unite becomes the new accumulator, so it
+                            ' starts a new one.
                             If regFzgHK Is Nothing Then
                                 regFzgHK = curFzgReg
                             Else
@@ -233,7 +233,7 @@ Partial Public Class HMapSkProject
                                     ModSp.AppendEntity(destReg)
                                     TrAct.AddNewlyCreatedDBObject(destReg, True)
                                     regFzgHK.Dispose()
-                                    regFzgHK = Nothing
+                                    regFzgHK = curFzgReg
                                     destReg = Nothing
                                 End Try
                                 ' On success the copy is not needed. After a failure destReg
@@ -244,7 +244,7 @@ Partial Public Class HMapSkProject
                                 End If
                                 ' Exploded regions are never added to the database, so each
                                 ' one not taken as accumulator is disposed here.
-                                curFzgReg.Dispose()
+                                If Not curFzgReg Is regFzgHK Then curFzgReg.Dispose()
                             End If
                         Next
                         ' What remains is the last accumulated union. Failures are only
@@ -260,6 +260,7 @@ Partial Public Class HMapSkProject
                     End If
                 Catch ex As Exception
                     TORTERIOMessaging.MessageAdd2("Error", ex, CType(160, TORTERIOMessaging.MsgTypes), False, Nothing)
+                    drawFzgMultiple = False
                 End Try
             Else
                 Try
@@ -320,7 +321,8 @@ Partial Public Class HMapSkProject
                                 End If
                             Catch ex As Exception
                                 TORTERIOMessaging.MessageAdd2("Vorzeitiger Abbruch bei LW-Überschreitungen-zeichnen", Nothing, True, False, Nothing)
-                                LWExists = False
+                                LWExists = True
+                                drawFzgLWUeberschreitungen = False
                             End Try
                         End If
                     End If
@@ -334,7 +336,7 @@ Partial Public Class HMapSkProject
         If drawFzgLWUeberschreitungen AndAlso Not LWExists Then
             If ObjColl.Count > 0 Then
                 Try
-                    Dim FzgBlName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & Hex(HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value) & "_" & Format(Now, "yyyyMMddhhmmss") 'See HMapSKStatic.cProjekteSubs.AppendFzgBl(...)
+                    Dim FzgBlName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & Hex(HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value) & "_" & Format(Now, "yyyyMMddHHmmss") 'See HMapSKStatic.cProjekteSubs.AppendFzgBl(...)
                     Dim FzgBlDef As BlockTableRecord = TORTERIOAcTools2.Blocks.BlockDefCreate(TrAct, AcadDoc, FzgBlName)
                     If Not FzgBlDef Is Nothing Then
                         For Each curEnt As Autodesk.AutoCAD.DatabaseServices.Entity In ObjColl
