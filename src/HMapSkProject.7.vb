@@ -204,7 +204,7 @@ Partial Public Class HMapSkProject
                     Catch ex As Exception
                         ' An exception on one attribute is caught here so that the remaining
                         ' attributes are still processed.
-                        saveValuesToProjInfoBlock = False
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.ErrorMessage, False, Nothing)
                     End Try
                 Next
                 If TrAct Is Nothing Then
@@ -366,7 +366,7 @@ Partial Public Class HMapSkProject
 
         <System.ComponentModel.Browsable(True),
         System.ComponentModel.DisplayName("Geschwindigkeit-Einheit"), System.ComponentModel.Description("Einheit der Geschwindigkeit des Fahrzeuges"),
-        System.ComponentModel.DefaultValue(0),
+        System.ComponentModel.DefaultValue(0S),
         System.ComponentModel.Category("SK - Fahrzeug"),
         System.ComponentModel.TypeConverter(GetType(SpeedUnitConverter))>
         Public Property FzgSpeedUnits() As Short
