@@ -120,7 +120,7 @@ Partial Public Class HMapSkProject
 
         <Browsable(True),
         DisplayName("Glättung-Einheit"),
-        DefaultValue(0),
+        DefaultValue(0S),
         Description("Einheit der Glättung (m..Meter, s..Spurschritte)"),
         Category("SK - Diagramm Lenkzeit"),
         TypeConverter(GetType(GlaettDistUnitConverter))>
