@@ -182,7 +182,7 @@ Partial Public Class HMapSkProject
                 End If
             End Try
         End If
-        If projectChanged Then
+        If projectChanged AndAlso retProject IsNot Nothing Then
             retProject.updateProjectMain()
         End If
         Return retProject
@@ -565,7 +565,7 @@ Partial Public Class HMapSkProject
                     RetVal = Alignment.getAlignmentPoints(tmpTrAct).Count - 1
                     TORTERIOAcTools2.CommandLine.AcSendMessage(" ........ abgeschlossen", True, False, True)
                 Catch ex As Exception
-                    TORTERIOMessaging.MessageAdd2("Unzureichende Daten für FzgSpur-Berechnung", Nothing, TORTERIOMessaging.MsgTypes.Standard, False, Nothing)
+                    TORTERIOMessaging.MessageAdd2("Fehler bei FzgSpur-Berechnung", ex, TORTERIOMessaging.MsgTypes.Standard, False, Nothing)
                 Finally
                     ' The command prompt is restored after the progress messages, on success and
                     ' on error.
