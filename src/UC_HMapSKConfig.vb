@@ -91,7 +91,7 @@ Public Class UC_HMapSKConfig
         ''' </summary>
         <Browsable(True),
          DisplayName("Koordinatensystem-Ausrichtung"),
-         DefaultValue(0),
+         DefaultValue(0S),
          Description("Angabe des Koordinatensystems, zu welchem Diagramme auszurichten sind"),
          Category("Koordinatensystem"),
          TypeConverter(GetType(CoordinateSystemConverter))> Public Property CoordinateSystemUse As Short
