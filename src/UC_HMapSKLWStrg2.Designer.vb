@@ -60,7 +60,7 @@ Partial Class UC_HMapSKLWStrg2
         'TXT_KeyRight
         '
         Me.TXT_KeyRight.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.TXT_KeyLeft.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.TXT_KeyRight.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.TXT_KeyRight.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
         Me.TXT_KeyRight.Location = New System.Drawing.Point(308, 14)
         Me.TXT_KeyRight.Name = "TXT_KeyRight"
