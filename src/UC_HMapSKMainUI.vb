@@ -17,7 +17,7 @@ Public Class UC_HMapSKMainUI
         Else
             If listVEintr.GetUpperBound(0) < 1 Then
             Else
-                For Idx = 0 To listVEintr.GetUpperBound(0) Step 2
+                For Idx = 0 To listVEintr.GetUpperBound(0) - 1 Step 2
                     COMB_AnfahrtSichtVorne.Items.Add(listVEintr(Idx) & "km/h (" & listVEintr(Idx + 1) & "m)")
                 Next
                 COMB_AnfahrtSichtVorne.SelectedIndex = 0
@@ -29,7 +29,7 @@ Public Class UC_HMapSKMainUI
         Else
             If listVEintr.GetUpperBound(0) < 1 Then
             Else
-                For Idx = 0 To listVEintr.GetUpperBound(0) Step 2
+                For Idx = 0 To listVEintr.GetUpperBound(0) - 1 Step 2
                     COMB_AnfahrtSichtHinten.Items.Add(listVEintr(Idx) & "km/h (" & listVEintr(Idx + 1) & "m)")
                 Next
                 COMB_AnfahrtSichtHinten.SelectedIndex = 0
@@ -356,24 +356,28 @@ Public Class UC_HMapSKMainUI
         ' Each toggle is stored at once, then the quick-draw vehicle is marked for update and the
         ' project redrawn.
         My.Settings.HMapSK_SichtFeldDrawOnline = CHK_QuckDrawSichtfeldlinien.Checked
+        If HMapSkProject.HMapSkProjectCurrentShared Is Nothing Then Exit Sub
         HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_QDFZG()
         HMapSkProject.HMapSkProjectCurrentShared.updateProjectMain()
     End Sub
 
     Private Sub CHK_QuckDrawSichtfeldschraffur_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CHK_QuckDrawSichtfeldschraffur.CheckedChanged
         My.Settings.HMapSK_SichtFeldDrawOnline_Hatch = CHK_QuckDrawSichtfeldschraffur.Checked
+        If HMapSkProject.HMapSkProjectCurrentShared Is Nothing Then Exit Sub
         HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_QDFZG()
         HMapSkProject.HMapSkProjectCurrentShared.updateProjectMain()
     End Sub
 
     Private Sub CHK_AnfahrtSichtDraw_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CHK_AnfahrtSichtDraw.CheckedChanged
         My.Settings.HMapSK_SichtAnfahrtDrawOnline = CHK_AnfahrtSichtDraw.Checked
+        If HMapSkProject.HMapSkProjectCurrentShared Is Nothing Then Exit Sub
         HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_QDFZG()
         HMapSkProject.HMapSkProjectCurrentShared.updateProjectMain()
     End Sub
 
     Private Sub CHK_ShowAngleOnWheels_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CHK_ShowAngleOnWheels.CheckedChanged
         My.Settings.HMapSK_FzgDrawAngleAsText = CHK_ShowAngleOnWheels.Checked
+        If HMapSkProject.HMapSkProjectCurrentShared Is Nothing Then Exit Sub
         HMapSkProject.HMapSkProjectCurrentShared.setUpdateNeeded_QDFZG()
         HMapSkProject.HMapSkProjectCurrentShared.updateProjectMain()
     End Sub
