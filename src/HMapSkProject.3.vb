@@ -60,7 +60,7 @@ Partial Public Class HMapSkProject
             End If
             Dim xDictId As ObjectId = Ent.ExtensionDictionary 'current Curve-element
             Dim xDict As DBDictionary = TrAct.GetObject(xDictId, OpenMode.ForWrite)
-            Dim xRecord As New Xrecord
+            Dim xRecord As Xrecord
 
             If Not xDict.Contains(XDicKey) Then 'xRecord for current dict. not created
                 xRecord = New Xrecord
@@ -154,8 +154,9 @@ Partial Public Class HMapSkProject
                 If Not TgtEnt.IsWriteEnabled Then
                     TgtEnt = TrAct.GetObject(DestEnt.ObjectId, OpenMode.ForWrite)
                 End If
-                ' The source record is read into LWxInfoMeter, and then the whole array is written
-                ' to the target. Any entries already in memory are written along with it.
+                ' LWxInfoMeter is cleared, the source record is read into it, and then the whole
+                ' array is written to the target.
+                ReDim LWxInfoMeter(-1)
                 If readLWxInfo(TrAct, SourceEnt) Then
                     bDone = saveLWxInfo(TrAct, TgtEnt)
                 End If
