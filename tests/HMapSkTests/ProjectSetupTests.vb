@@ -77,8 +77,9 @@ Public Class ProjectSetupTests
     End Function
 
     ''' The methods hooked to an event of the stand-in.
-    Private Shared Function Handlers(target As Object, type As Type, field As String) As String()
-        Return CType(type.GetField(field, Hidden).GetValue(target), [Delegate]).GetInvocationList().Select(Function(h) h.Method.Name).ToArray()
+    Friend Shared Function Handlers(target As Object, type As Type, field As String) As String()
+        Dim d = CType(type.GetField(field, Hidden).GetValue(target), [Delegate])
+        Return If(d Is Nothing, {}, d.GetInvocationList().Select(Function(h) h.Method.Name).ToArray())
     End Function
 
     ''' Every open drawing goes quiescent: an update the plug-in scheduled in a drawing that another test left
@@ -259,8 +260,9 @@ Public Class ProjectSetupTests
         End Try
     End Sub
 
-    ' J3 in a host session of its own (an application domain); after HMapSKUnLoad a second HMapSKLoad brings the
-    ' palette back with the drawing's project.
+    ' J3 in a host session of its own (an application domain): the plug-in's event handlers are unhooked; after
+    ' HMapSKUnLoad a second HMapSKLoad hooks them again and brings the palette back with the drawing's project, also
+    ' with online sight lines and start-up sight switched on and a trailing ";" in the front start-up sight entries.
     <Theory>
     <InlineData("HMapSKUnLoad")>
     <InlineData("BeginQuit")>
@@ -269,7 +271,8 @@ Public Class ProjectSetupTests
         Dim dom = AppDomain.CreateDomain("J3", Nothing, AppDomain.CurrentDomain.SetupInformation)
         Try
             Dim s = DirectCast(dom.CreateInstanceAndUnwrap(GetType(QuitSession).Assembly.FullName, GetType(QuitSession).FullName), QuitSession)
-            Assert.Equal("saved=True closed=True disposed=True ui disposed=True" & If(how = "HMapSKUnLoad", " reloaded HMapSKMain,Einstellungen 0.5", ""), s.Run(how))
+            Assert.Equal("saved=True closed=True disposed=True ui disposed=True handlers=0" &
+                         If(how = "HMapSKUnLoad", " reloaded HMapSKMain,Einstellungen 0.5 handlers=2 50km/h (47m)/30km/h (60m) True", ""), s.Run(how))
         Finally
             AppDomain.Unload(dom)
         End Try
@@ -289,16 +292,23 @@ Public Class QuitSession
             Case "BeginQuit" : AcadHost.Quit()
             Case "Terminate" : Call New AppLoad.AppInitialize().Terminate()
         End Select
-        Dim res = "closed=" & (Not form.Visible) & " disposed=" & form.IsDisposed & " ui disposed=" & ui.IsDisposed
+        Dim res = "closed=" & (Not form.Visible) & " disposed=" & form.IsDisposed & " ui disposed=" & ui.IsDisposed & HandlerCount()
         HostSession.Settings.Reload()
         res = "saved=" & (HostSession.Settings.HMapSK_QuickDrawAutoPAN = value) & " " & res
         HostSession.Settings.HMapSK_QuickDrawAutoPAN = Not value
         HostSession.Settings.Save()
         If how <> "HMapSKUnLoad" Then Return res
+        HostSession.Settings.HMapSK_SichtFeldDrawOnline = True
+        HostSession.Settings.HMapSK_SichtAnfahrtDrawOnline = True
+        HostSession.Settings.HMapSK_SichtAnfahrtVORNE = "50;47;70;85;"
         HostSession.Run("HMapSKLoad")
         ui = AppLoad.HMapSkMainUI
         Dim tabs = DirectCast(ui.Parent.Parent, TabControl)
         Return res & If(ui.FindForm().Visible, " reloaded ", " hidden ") & String.Join(",", tabs.TabPages.Cast(Of TabPage).Select(Function(p) p.Text)) &
-            " " & ProjectSetupTests.GridRow(ui.PG_HMapSKMain, "Segmentierung").Value.ToString()
+            " " & ProjectSetupTests.GridRow(ui.PG_HMapSKMain, "Segmentierung").Value.ToString() & HandlerCount() & " " & ui.COMB_AnfahrtSichtVorne.Text & "/" & ui.COMB_AnfahrtSichtHinten.Text & " " & ui.CHK_AnfahrtSichtDraw.Checked
+    End Function
+
+    Private Shared Function HandlerCount() As String
+        Return " handlers=" & (ProjectSetupTests.Handlers(Nothing, GetType(AcApp), "BeginQuitEvent").Length + ProjectSetupTests.Handlers(AcApp.DocumentManager, GetType(DocumentCollection), "DocumentBecameCurrentEvent").Length)
     End Function
 End Class
