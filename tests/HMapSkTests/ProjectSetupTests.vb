@@ -244,6 +244,22 @@ Public Class ProjectSetupTests
         Assert.Equal("78", UI.TXT_FzgPosEnd.Text)
     End Sub
 
+    ' Reset in the grids on the rows of type Short (speed and smoothing unit, coordinate system): back to 0, shown
+    ' as the default.
+    <Fact>
+    Public Sub GridResetPutsShortRowsBackToTheirDefault()
+        StartProject()
+        Dim cfg = DirectCast(DirectCast(UI.Parent.Parent, TabControl).TabPages(1).Controls(0), UC_HMapSKConfig)
+        cfg.COMB_HMapSKProperties.SelectedIndex = 0
+        For Each row In {GridRow(UI.PG_HMapSKMain, "Geschwindigkeit-Einheit"), GridRow(UI.PG_HMapSKMain, "Glättung-Einheit"), GridRow(cfg.PG_HMapSKProperties, "Koordinatensystem-Ausrichtung")}
+            Dim owner = If(row.Label = "Koordinatensystem-Ausrichtung", cfg.PG_HMapSKProperties.SelectedObject, UI.PG_HMapSKMain.SelectedObject)
+            row.PropertyDescriptor.SetValue(owner, 1S)
+            row.PropertyDescriptor.ResetValue(owner)
+            Assert.Equal(0S, row.PropertyDescriptor.GetValue(owner))
+            Assert.False(row.PropertyDescriptor.ShouldSerializeValue(owner))
+        Next
+    End Sub
+
     ' J28: the group "Layer" in the combo box, then "Fahrzeug Layer" in the grid.
     <Fact>
     Public Sub SettingsPageEditsMySettings()
