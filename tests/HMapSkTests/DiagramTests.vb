@@ -95,6 +95,24 @@ Public Class DiagramTests
         Assert.Contains("Diagramm Lenkwinkel", labels)
     End Sub
 
+    ''' Diagrams aligned to a UCS turned 30 degrees clockwise: the axis along the track runs at -30 degrees.
+    <Fact>
+    Public Sub DiagramTurnsWithAClockwiseUcs()
+        Dim doc = HostSession.Start("samples/Sample.dwg")
+        doc.Database.Ucsxdir = New Vector3d(Math.Cos(-Math.PI / 6), Math.Sin(-Math.PI / 6), 0)
+        HostSession.Settings.HMapSK_CoordinateSystemUse = 1
+        Try
+            HostSession.Run("HMapSKLoad")
+            HostSession.Run("HMapSK_ProjInfoBlockInsert", "-20,20")
+            HostSession.Run("HMapSK_ProjInfoSetAchseVerweis", "62")
+            HostSession.Run("HMapSK_ProjInfoSetFzgVerweis", "64")
+            Dim axis = OnLayer(SavedDiagram(doc, LwApp), "$DiagrammAchse$HMapSK_QD").Cast(Of Line).First()
+            Assert.Equal(-30.0, Math.Atan2(axis.EndPoint.Y - axis.StartPoint.Y, axis.EndPoint.X - axis.StartPoint.X) * 180 / Math.PI, 6)
+        Finally
+            HostSession.Settings.HMapSK_CoordinateSystemUse = 0
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SteeringTimeProfileIsSmoothedOverGlaettDist()
         ' DIAGLZ_GLAETTDIST 2 m at ACHSE_SEGDIST 0.5: each vertex is the mean over 4 stations either side.
