@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.HMapSkNET
 
-' Steering-angle (LW) and steering-time (LZ) diagrams (issue 11), drawn by the recalculation and read back
+' Steering-angle (LW) and steering-time (LZ) diagrams, drawn by the recalculation and read back
 ' from the saved drawing. Sample project: info block at (-20,20), so the anchors DIAGLW_VERWEIS (10.5,-5) and
 ' DIAGLZ_VERWEIS (10.5,-6) of the block lie at (-9.5,15) and (-9.5,14); alignment 79.27 long, 159 stations at
 ' 0.5; LW grid 10/10, LZ grid 10/5, text size 1, smoothing 2 m; vehicle LP "<45/30>".

@@ -2,7 +2,7 @@ Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports TORTERIO.HMapSkNET
 
-' J15-J18, J24, J25 on the sample project (StartProject: alignment (0,0)->(40,0) then R25 left, track positions every
+' Drawing commands on the sample project (StartProject: alignment (0,0)->(40,0) then R25 left, track positions every
 ' 0.5 m; the towing vehicle's LP runs on the alignment, the trailer's drawbar eye 6.2 m behind it, its wheels 4.5 m further).
 ' Results are read back from the saved drawing.
 Public Class DrawingCommandTests

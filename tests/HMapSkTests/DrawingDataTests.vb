@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.HMapSkNET
 
-' Geometry (issue 3) and drawing data (issue 4) through the plug-in's own routines; every expected value
+' Geometry and drawing data through the plug-in's own routines; every expected value
 ' is worked out by hand in the comment beside it.
 Public Class DrawingDataTests
     Private Const Tol As Double = 0.000001
@@ -71,7 +71,7 @@ Public Class DrawingDataTests
         Return proj
     End Function
 
-    ' ---------------------------------------------------------------- geometry (issue 3)
+    ' ---------------------------------------------------------------- geometry
 
     <Fact>
     Public Sub IntersectLineAcrossUpperHalfArc()
@@ -141,7 +141,7 @@ Public Class DrawingDataTests
         End Try
     End Sub
 
-    ' ---------------------------------------------------------------- drawing data (issue 4)
+    ' ---------------------------------------------------------------- drawing data
 
     <Fact>
     Public Sub BlockRefInsertCopiesAttributesThroughTheBlockTransform()

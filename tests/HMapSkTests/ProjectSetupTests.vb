@@ -4,7 +4,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.HMapSkNET
 Imports AcApp = Autodesk.AutoCAD.ApplicationServices.Core.Application
 
-' Issue 7 (jobs J2-J11, J28 from the host behind the licence check) and the test of issue 5 (HMapSK_ProjInfoBlockSelect).
+' Project set-up from the host behind the licence check: palette, project-info block, references, grids.
 Public Class ProjectSetupTests
     Private Const Hidden = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
 
@@ -98,7 +98,7 @@ Public Class ProjectSetupTests
         Return doc
     End Function
 
-    ' J2: a drawing saved with a project (block 8B, alignment 62, vehicles 64+67), loaded on the Idle after HMapSKLoad.
+    ' A drawing saved with a project (block 8B, alignment 62, vehicles 64+67), loaded on the Idle after HMapSKLoad.
     <Fact>
     Public Sub HMapSKLoadShowsThePaletteAndLoadsTheProjectOnIdle()
         Dim doc = Start(AcadHost.Save(StartProject(), TempDwg()))
@@ -116,7 +116,7 @@ Public Class ProjectSetupTests
         Assert.Equal({"Zugfahrzeug", "Anhaenger"}, TreeTexts())
     End Sub
 
-    ' J4: from the Einstellungen tab, docked: afterwards floating at the main window with the HMapSKMain tab.
+    ' From the Einstellungen tab, docked: afterwards floating at the main window with the HMapSKMain tab.
     <Fact>
     Public Sub HMapSKUnDockFloatsThePaletteWithTheMainTab()
         Start("samples/Sample.dwg")
@@ -131,7 +131,7 @@ Public Class ProjectSetupTests
         Assert.True(pal.Visible AndAlso UI.Visible)
     End Sub
 
-    ' J5: A has the project; its copy B is opened (OPEN), then A is made current again (SWITCHDOC).
+    ' A has the project; its copy B is opened (OPEN), then A is made current again (SWITCHDOC).
     <Fact>
     Public Sub SwitchingTheDrawingLoadsItsProject()
         Dim a = StartProject()
@@ -145,7 +145,7 @@ Public Class ProjectSetupTests
         Assert.Same(a.Database, Project.pProjectInfoBlRefID.Database)
     End Sub
 
-    ' J6: the alignment gets a straight end (65,25)->(65,35): 79.27 + 10 = 89.27 m, / 0.5 -> stations 0..178, last
+    ' The alignment gets a straight end (65,25)->(65,35): 79.27 + 10 = 89.27 m, / 0.5 -> stations 0..178, last
     ' position 177 (was 157), after EnteringQuiescentState. Erasing the trailer 67 leaves the towing vehicle alone.
     <Fact>
     Public Sub EditingTheAlignmentOrErasingAVehicleRecalculatesWhenQuiescent()
@@ -166,7 +166,7 @@ Public Class ProjectSetupTests
         Assert.Equal({"Zugfahrzeug"}, TreeTexts())
     End Sub
 
-    ' J7 by the palette button: <apps>/Symbols/HMapSK/HMapSK_Project.dwg inserted by the host's -INSERT becomes the
+    ' By the palette button: <apps>/Symbols/HMapSK/HMapSK_Project.dwg inserted by the host's -INSERT becomes the
     ' active project; ATTDIA/ATTREQ/INSUNITS/FILEDIA are back at 0/1/6/1.
     <Fact>
     Public Sub InsertButtonInsertsTheProjectBlockAsActiveProject()
@@ -185,7 +185,7 @@ Public Class ProjectSetupTests
         Assert.Equal({0, 1, 6, 1}, {"ATTDIA", "ATTREQ", "INSUNITS", "FILEDIA"}.Select(Function(v) CInt(AcApp.GetSystemVariable(v))).ToArray())
     End Sub
 
-    ' J8 / issue 5: a second block inserted at (80,20) is active; the answer (a handle, or Enter) picks the project.
+    ' A second block inserted at (80,20) is active; the answer (a handle, or Enter) picks the project.
     <Theory>
     <InlineData(True)>
     <InlineData(False)>
@@ -202,7 +202,7 @@ Public Class ProjectSetupTests
         Next
     End Sub
 
-    ' J9: the polyline 62 starts at (0,0); the alignment is then found there.
+    ' The polyline 62 starts at (0,0); the alignment is then found there.
     <Fact>
     Public Sub SetAchseVerweisMovesTheReferenceOntoTheCurveStart()
         Dim doc = StartWithProjectBlock()
@@ -211,7 +211,7 @@ Public Class ProjectSetupTests
         Assert.Equal("62", Hx(Project.Alignment_getCurrent.ObjID))
     End Sub
 
-    ' J9 error path: a session with no project yet, a drawing without project block; Enter at the block prompt.
+    ' Error path: a session with no project yet, a drawing without project block; Enter at the block prompt.
     <Fact>
     Public Sub SetAchseVerweisWithoutProjectBlockReportsAndChangesNothing()
         Dim doc = Start("samples/Sample.dwg")
@@ -223,7 +223,7 @@ Public Class ProjectSetupTests
         Assert.Null(Project)
     End Sub
 
-    ' J10: FZG_VERWEIS onto the towing vehicle's insertion point (10,-15); the trailer 67 hangs at its AH.
+    ' FZG_VERWEIS onto the towing vehicle's insertion point (10,-15); the trailer 67 hangs at its AH.
     <Fact>
     Public Sub SetFzgVerweisTakesTheVehicleAndItsTrailer()
         Dim doc = StartWithProjectBlock()
@@ -234,7 +234,7 @@ Public Class ProjectSetupTests
         Assert.Equal({"Zugfahrzeug", "Anhaenger"}, TreeTexts())
     End Sub
 
-    ' J11: Segmentierung 0.5 -> 1 in the grid: 79.27 / 1 -> stations 0..79, last position 78.
+    ' Segmentierung 0.5 -> 1 in the grid: 79.27 / 1 -> stations 0..79, last position 78.
     <Fact>
     Public Sub PropertyGridEditWritesTheAttributeAndRecalculates()
         Dim doc = StartProject()
@@ -260,7 +260,7 @@ Public Class ProjectSetupTests
         Next
     End Sub
 
-    ' J28: the group "Layer" in the combo box, then "Fahrzeug Layer" in the grid.
+    ' The group "Layer" in the combo box, then "Fahrzeug Layer" in the grid.
     <Fact>
     Public Sub SettingsPageEditsMySettings()
         Start()
@@ -269,22 +269,23 @@ Public Class ProjectSetupTests
         Try
             cfg.COMB_HMapSKProperties.SelectedIndex = 1
             Assert.IsType(Of UC_HMapSKConfig.HMapSKSettings_Layer)(cfg.PG_HMapSKProperties.SelectedObject)
-            GridRow(cfg.PG_HMapSKProperties, "Fahrzeug Layer").PropertyDescriptor.SetValue(cfg.PG_HMapSKProperties.SelectedObject, "FZG_J28")
-            Assert.Equal("FZG_J28", HostSession.Settings.HMapSK_FzgLayerName)
+            GridRow(cfg.PG_HMapSKProperties, "Fahrzeug Layer").PropertyDescriptor.SetValue(cfg.PG_HMapSKProperties.SelectedObject, "FZG_NEU")
+            Assert.Equal("FZG_NEU", HostSession.Settings.HMapSK_FzgLayerName)
         Finally
             HostSession.Settings.HMapSK_FzgLayerName = old
         End Try
     End Sub
 
-    ' J3 in a host session of its own (an application domain): the plug-in's event handlers are unhooked; after
-    ' HMapSKUnLoad a second HMapSKLoad hooks them again and brings the palette back with the drawing's project, also
-    ' with online sight lines and start-up sight switched on and a trailing ";" in the front start-up sight entries.
+    ' Unload, quit or terminate in a host session of its own (an application domain): the plug-in's event handlers are
+    ' unhooked; after HMapSKUnLoad a second HMapSKLoad hooks them again and brings the palette back with the drawing's
+    ' project, also with online sight lines and start-up sight switched on and a trailing ";" in the front start-up
+    ' sight entries.
     <Theory>
     <InlineData("HMapSKUnLoad")>
     <InlineData("BeginQuit")>
     <InlineData("Terminate")>
     Public Sub UnLoadQuitOrTerminateSavesSettingsAndDisposesThePalette(how As String)
-        Dim dom = AppDomain.CreateDomain("J3", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Dim dom = AppDomain.CreateDomain("QuitSession", Nothing, AppDomain.CurrentDomain.SetupInformation)
         Try
             Dim s = DirectCast(dom.CreateInstanceAndUnwrap(GetType(QuitSession).Assembly.FullName, GetType(QuitSession).FullName), QuitSession)
             Assert.Equal("saved=True closed=True disposed=True ui disposed=True handlers=0" &

@@ -2,7 +2,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.HMapSkNET
 
-' J12-J14 on samples/Sample.dwg: straight 0..40 on the X axis, then R25 left (centre (40,25)); stations every 0.5 m
+' Recalculation on samples/Sample.dwg: straight 0..40 on the X axis, then R25 left (centre (40,25)); stations every 0.5 m
 ' (159 points). Rows of FzSp: 1 = tow point bar (1 m, ZUGPKT_LAENGE 1), 2 = towing vehicle LP -> AH (6.2),
 ' 3 = trailer eye -> axle (4.5).
 Public Class RecalculationTests

@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.HMapSkNET
 
-' Issue 10: sight field (J19 HMapSK_SichtfeldDraw, J20 HMapSK_SichtfeldErase) and start-up sight (J21) on the sample
+' Sight field (HMapSK_SichtfeldDraw, HMapSK_SichtfeldErase) and start-up sight on the sample
 ' drawing. The QuickDraw towing vehicle SK_FZG_ZUG stands at station pos * 0.5 on the straight, rotation pi, so a block
 ' point (x,y) lies at (pos*0.5 - x, -y); its day sight lines start at block (-0.5,-0.6). Boundary 63: (20,6)-(42,6)-(50,14).
 Public Class SightFieldTests
@@ -40,7 +40,7 @@ Public Class SightFieldTests
         Return Math.Round(p.X, 4).ToString(Globalization.CultureInfo.InvariantCulture) & "," & Math.Round(p.Y, 4).ToString(Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    ''' J19: at position 30 the vehicle stands at (15,0); the sight lines start at (15.5,0.6). The line towards (43,10)
+    ''' At position 30 the vehicle stands at (15,0); the sight lines start at (15.5,0.6). The line towards (43,10)
     ''' meets y=6 at x = 15.5 + 27.5*5.4/9.4 = 31.2979, the one towards (37,20) at 15.5 + 21.5*5.4/19.4 = 21.4845;
     ''' the lines towards (45,0.6) and (43,-8) do not reach the boundary and stay whole.
     <Fact>
@@ -57,7 +57,7 @@ Public Class SightFieldTests
         End Try
     End Sub
 
-    ''' J20 from the palette: the buttons draw the four sight lines, then erase them; the boundary stays.
+    ''' From the palette: the buttons draw the four sight lines, then erase them; the boundary stays.
     <Fact>
     Public Sub SichtfeldEraseEmptiesTheResultLayer()
         Dim doc = HostSession.StartProject()
@@ -73,7 +73,7 @@ Public Class SightFieldTests
         End Try
     End Sub
 
-    ''' J21: front entry "50km/h (85m)", rear typed over with 0: only the front circle, radius 85, around the front of
+    ''' Start-up sight: front entry "50km/h (85m)", rear typed over with 0: only the front circle, radius 85, around the front of
     ''' the body (block x -1.2) at position 40: (20 + 1.2, 0).
     <Fact>
     Public Sub AnfahrtSichtCircleFollowsTheChosenEntry()
@@ -96,7 +96,7 @@ Public Class SightFieldTests
         End Try
     End Sub
 
-    ''' J19 with no project loaded (own host process: in this one a project of an earlier test stays shared).
+    ''' Sight field with no project loaded (own host process: in this one a project of an earlier test stays shared).
     <Fact>
     Public Sub SichtfeldDrawWithoutProjectIsRefused()
         Dim bin = AppDomain.CurrentDomain.BaseDirectory

@@ -2,7 +2,7 @@ Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports TORTERIO.HMapSkNET
 
-' J26/J27 on the sample project (alignment (0,0)->(40,0), then R25 left to (65,25); stations every 0.5 m).
+' Test drive on the sample project (alignment (0,0)->(40,0), then R25 left to (65,25); stations every 0.5 m).
 ' The test drive is opened from the palette (a modal dialog); the test drives it from a timer inside its message loop.
 Public Class TestDriveTests
 
