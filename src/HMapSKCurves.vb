@@ -89,7 +89,7 @@ Public Class HMapSKCurves
     Private Shared Function setEEDs(ByRef TrAct As Transaction, ByRef AcadDoc As Document, ByRef DbObjs As DBObjectCollection, ByVal EEDAppStr As String) As Boolean
         setEEDs = False
         Try
-            Using newBuf As New ResultBuffer(New TypedValue(1001, EEDAppStr), New TypedValue(1005, HMapSKProject.ProjBlRefCOMHandle))
+            Using newBuf As New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, EEDAppStr), New TypedValue(DxfCode.ExtendedDataHandle, HMapSKProject.ProjBlRefCOMHandle))
                 For Each DbObj As DBObject In DbObjs
                     DbObj.XData = newBuf
                 Next

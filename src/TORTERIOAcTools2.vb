@@ -1542,7 +1542,7 @@ Public Class TORTERIOAcTools2
                 ReDim Preserve filList(filList.GetUpperBound(0) + 1)
                 ' Group code 1001 is the XData application name, so only objects that carry XData
                 ' of EEDAppName are selected.
-                filList(filList.GetUpperBound(0)) = New TypedValue(1001, EEDAppName)
+                filList(filList.GetUpperBound(0)) = New TypedValue(DxfCode.ExtendedDataRegAppName, EEDAppName)
 
                 Dim selList As New Autodesk.AutoCAD.EditorInput.SelectionFilter(filList)
                 Dim Prompt As Autodesk.AutoCAD.EditorInput.PromptSelectionResult = Nothing
