@@ -285,7 +285,7 @@ Partial Public Class HMapSkProject
                                     ByVal Alignment As cAlignment, ByVal SpNrStart As Integer, ByVal SpNrEnd As Integer, ByVal SpNrStep As Integer, _
                                     ByVal SpurSegDist As Double) As Boolean
         drawFzgLWUeberschreitungen = False
-        Dim LWExists As Boolean = False
+        Dim BreakErr As Boolean = False
         Dim ObjColl As New DBObjectCollection()
 
         'draw Warning-Ciecles
@@ -321,19 +321,19 @@ Partial Public Class HMapSkProject
                                 End If
                             Catch ex As Exception
                                 TORTERIOMessaging.MessageAdd2("Vorzeitiger Abbruch bei LW-Überschreitungen-zeichnen", Nothing, True, False, Nothing)
-                                LWExists = True
+                                BreakErr = True
                                 drawFzgLWUeberschreitungen = False
                             End Try
                         End If
                     End If
-                    If LWExists Then Exit Do
+                    If BreakErr Then Exit Do
                     FzgPktNr += 1 'LW-Ecke am Mulden- und Wendekreis
                 Loop While FzgPktNr <= FpMax
-                If LWExists Then Exit For
+                If BreakErr Then Exit For
             Next
-            If LWExists Then Exit For
+            If BreakErr Then Exit For
         Next
-        If drawFzgLWUeberschreitungen AndAlso Not LWExists Then
+        If drawFzgLWUeberschreitungen AndAlso Not BreakErr Then
             If ObjColl.Count > 0 Then
                 Try
                     Dim FzgBlName As String = My.Settings.HMapSK_BlockZusammenStellungPrefix & Hex(HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value) & "_" & Format(Now, "yyyyMMddHHmmss") 'See HMapSKStatic.cProjekteSubs.AppendFzgBl(...)
