@@ -156,11 +156,11 @@ Public Class AppLoad
 
 			Try
 				' Both controls are created once and reused until myFinalize disposes them with the
-				' palette set, which is built while pAppPaletteSet is Nothing or disposed.
+				' palette set, which is built while pAppPaletteSet is Nothing.
 				If pHMapSKMainUI Is Nothing OrElse pHMapSKMainUI.IsDisposed Then pHMapSKMainUI = New UC_HMapSKMainUI
 				If pHMapSKConfigUI Is Nothing OrElse pHMapSKConfigUI.IsDisposed Then pHMapSKConfigUI = New UC_HMapSKConfig
 
-				If pAppPaletteSet Is Nothing OrElse pAppPaletteSet.IsDisposed Then
+				If pAppPaletteSet Is Nothing Then
 					'---Init UI
 					Try
 						' The fixed GUID lets AutoCAD keep the palette set's position and size
@@ -641,7 +641,7 @@ Public Class AppLoad
 		Public Shared Sub AppLoad()
 			Dim msgCount As Int64 = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
 			If isRegistered Then
-				If pAppPaletteSet Is Nothing OrElse pAppPaletteSet.IsDisposed Then
+				If pAppPaletteSet Is Nothing Then
 					'---try to reinitialize
 					AppInitialize.InitializeValues_UserInterface()
 				End If
@@ -658,7 +658,7 @@ Public Class AppLoad
 						End If
 
 						' The BeginQuit and DocumentBecameCurrent handlers are attached once
-						' per session. The flag covers both.
+						' per load; myFinalize detaches them. The flag covers both.
 						If Not AppInitialize.pEventHandlerActive_BeginQuit Then
 							AddHandler Application.BeginQuit, AddressOf AppInitialize.BeginQuit
 							AddHandler Application.DocumentManager.DocumentBecameCurrent, AddressOf AppInitialize.DocumentBecameCurrent

@@ -130,7 +130,7 @@ Partial Public Class HMapSkProject
             Dim pProjectInfoBlRefIDHex = Hex(HMapSkProjectCurrentShared.pProjectInfoBlRefID.Handle.Value)
             ' One buffer tags every curve with the project's info-block handle, which delCurves
             ' compares against. Any exception makes the function return False.
-            Using Rescards As Autodesk.AutoCAD.DatabaseServices.ResultBuffer = New Autodesk.AutoCAD.DatabaseServices.ResultBuffer(New Autodesk.AutoCAD.DatabaseServices.TypedValue(DatabaseServices.DxfCode.ExtendedDataRegAppName, EEDAppName_Curve), New Autodesk.AutoCAD.DatabaseServices.TypedValue(DatabaseServices.DxfCode.ExtendedDataHandle, pProjectInfoBlRefIDHex))
+            Using Rescards As Autodesk.AutoCAD.DatabaseServices.ResultBuffer = New Autodesk.AutoCAD.DatabaseServices.ResultBuffer(New Autodesk.AutoCAD.DatabaseServices.TypedValue(Autodesk.AutoCAD.DatabaseServices.DxfCode.ExtendedDataRegAppName, EEDAppName_Curve), New Autodesk.AutoCAD.DatabaseServices.TypedValue(Autodesk.AutoCAD.DatabaseServices.DxfCode.ExtendedDataHandle, pProjectInfoBlRefIDHex))
                 For Each dbObj As Autodesk.AutoCAD.DatabaseServices.DBObject In DbObjs
                     dbObj.XData = Rescards
                 Next
