@@ -315,10 +315,10 @@ Public Class AppGlobal
                         ' then measured in the block's own orientation.
                         Dim pVec As Vector3d = pAbstand.TransformBy(pBlRef.BlockTransform).GetVectorTo(pAchsepStart).TransformBy(pBlRef.BlockTransform.Inverse)
 
-                        ' The block-space length is multiplied by the reference scale, so the
-                        ' stored value equals the world distance. Example: at scale 2, a world
-                        ' distance of 10 becomes 5 in block space, and 5 × 2 gives 10.
-                        pDynProps(pVisiIdx).Value = pVec.Length * pBlRef.BlockTransform.GetScale
+                        ' The block-space length is stored, as the reference scale already
+                        ' applies to it. Example: at scale 2, a world distance of 10 becomes 5 in
+                        ' block space, and 5 is stored.
+                        pDynProps(pVisiIdx).Value = pVec.Length
                         ' For main version "16" the stored angle is turned by π; all other
                         ' versions store the angle unchanged.
                         If AcadApp_VersionMain = "16" Then
@@ -405,7 +405,7 @@ Public Class AppGlobal
 
                         Dim pVec As Vector3d = pAbstand.TransformBy(BlRef.BlockTransform).GetVectorTo(pFzgPnt).TransformBy(BlRef.BlockTransform.Inverse)
 
-                        pDynProps(pVisiIdx).Value = pVec.Length * BlRef.BlockTransform.GetScale
+                        pDynProps(pVisiIdx).Value = pVec.Length
 
                         If AcadApp_VersionMain = "16" Then
                             pDynProps(pVisiIdx + 1).Value = pVec.AngleOnPlane(New Plane) + Math.PI

@@ -43,10 +43,11 @@ Public Class HMapSkTools
                     Dim VecWcs As Vector3d = RefPntWcs.GetVectorTo(Pos)
                     Dim VecBlock As Vector3d = VecWcs.TransformBy(BlRef.BlockTransform.Inverse)
 
-                    ' The length in block units is multiplied by the reference's scale. Example:
-                    ' for an unrotated, unscaled reference whose reference point maps to (10,0)
-                    ' and Pos (10,5), the vector is (0,5), the distance 5 and the angle PI/2.
-                    DynProps(FoundIdx).Value = VecBlock.Length * BlRef.BlockTransform.GetScale
+                    ' The length stays in block units, as the reference's scale already applies
+                    ' to it. Example: for an unrotated, unscaled reference whose reference point
+                    ' maps to (10,0) and Pos (10,5), the vector is (0,5), the distance 5 and the
+                    ' angle PI/2.
+                    DynProps(FoundIdx).Value = VecBlock.Length
                     ' When the helper reports main version 16, PI is added, which turns the
                     ' direction by half a turn.
                     If TORTERIOAcTools2.Application.VersionMain = 16 Then

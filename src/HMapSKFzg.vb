@@ -1074,6 +1074,7 @@ Partial Public Class HMapSKFzg
             'Glättung (Mittelwertbildung) nach GlättungsDistanz
             Dim istStart As Integer = 0
             Dim istEnd As Integer = 0
+            Dim RawLz As Point3d() = getLzProfilePoints.Cast(Of Point3d).ToArray()
             ' Same index range as the first loop, so item p belongs to track point p.
             For p As Integer = LBound(Spur) To UBound(Spur) - 3     '-3  geht von 0 bis x.GetUpper-2 und das ist wiederum die Grenze (oder weniger) vom Point-Array
                 istStart = p - GlaettDistPos
@@ -1081,10 +1082,9 @@ Partial Public Class HMapSKFzg
                 istEnd = p + GlaettDistPos
                 If istEnd > UBound(Spur) - 3 Then istEnd = UBound(Spur) - 3
                 For z As Integer = istStart To istEnd
-                    ' Averaging is done in place. Neighbours with a lower index are already
-                    ' smoothed when point p is averaged, while higher ones are still raw. Example:
+                    ' The neighbours are taken from RawLz, the values before smoothing. Example:
                     ' GlaettDistPos 2 at p = 0 averages items 0, 1 and 2.
-                    If z <> p Then getLzProfilePoints.Item(p) = New Point3d(getLzProfilePoints.Item(p).X, getLzProfilePoints.Item(p).Y + getLzProfilePoints.Item(z).Y, 0)
+                    If z <> p Then getLzProfilePoints.Item(p) = New Point3d(getLzProfilePoints.Item(p).X, getLzProfilePoints.Item(p).Y + RawLz(z).Y, 0)
                 Next
                 ' BasePnt.Y is part of every summed Y, so dividing by the count keeps the offset.
                 getLzProfilePoints.Item(p) = New Point3d(getLzProfilePoints.Item(p).X, getLzProfilePoints.Item(p).Y / (istEnd - istStart + 1), 0)

@@ -1720,11 +1720,11 @@ Partial Public Class HMapSKProject
             Dim splineCurve2 As DB.Spline = CType(Curve2, DB.Spline)
             Dim tmpNewSpline As DB.Spline = SplineCurve1
 
-            ' With fit data, the fit points of the second part are appended to the end of the
-            ' first spline. The first spline object itself is changed and returned, and the second
-            ' is disposed.
+            ' With fit data, the fit points of the second part after its first, the split point,
+            ' are appended to the end of the first spline. The first spline object itself is
+            ' changed and returned, and the second is disposed.
             If splineCurve2.HasFitData Then
-                For i As Integer = 0 To splineCurve2.NumFitPoints - 1
+                For i As Integer = 1 To splineCurve2.NumFitPoints - 1
                     tmpNewSpline.InsertFitPointAt(SplineCurve1.NumFitPoints, splineCurve2.GetFitPointAt(i))
                 Next
                 pReturn = tmpNewSpline

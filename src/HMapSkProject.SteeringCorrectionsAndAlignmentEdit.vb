@@ -478,10 +478,11 @@ Partial Public Class HMapSkProject
 
             Dim spl As Spline = spl1
             ' With fit data, the fit points of the second spline are appended to the first spline,
-            ' and that same object is returned.
+            ' and that same object is returned. Fit point 0 of the second spline is skipped because
+            ' it is the split point, which the first spline already ends with.
             If spl2.HasFitData Then
                 'copy fitData of curve 2 to the end of spline 1
-                For i As Integer = 0 To spl2.NumFitPoints - 1
+                For i As Integer = 1 To spl2.NumFitPoints - 1
                     spl.InsertFitPointAt(spl1.NumFitPoints, spl2.GetFitPointAt(i))
                 Next i
 

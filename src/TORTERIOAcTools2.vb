@@ -43,129 +43,133 @@ Public Class TORTERIOAcTools2
                 TransAct = TrAct
             End If
             If Not TransAct Is Nothing Then
-                Dim BlockTable As BlockTable = CType(TransAct.GetObject(AcadDoc.Database.BlockTableId, OpenMode.ForRead, False, True), BlockTable)
-                Dim BlTabRecID As ObjectId = BlockRecTableID(TransAct, AcadDoc.Database, BlockName)
-                If Not BlTabRecID.IsValid Then
-                    ' Versuch, Block in die Blocktable einzufügen:
-                    If My.Computer.FileSystem.FileExists(FullFileName) Then
-                        ' This is an empty side database with no document (buildDefaultDrawing
-                        ' False, noDocument True). It is filled only by ReadDwgFile and exists
-                        ' only long enough to copy its model space into the target drawing as a
-                        ' block definition.
-                        Dim TmpDb As Database = New Database(False, True)
-                        Try
-                            ' The file is opened shared for reading, with code-page conversion
-                            ' allowed and an empty password. Files that need a password fail here
-                            ' and land in the Catch.
-                            TmpDb.ReadDwgFile(FullFileName, FileOpenMode.OpenForReadAndAllShare, True, "")
-                            ' Insert with preserveSourceDatabase False creates a block definition
-                            ' named BlockName from the file's model space. It returns that
-                            ' record's ObjectId.
-                            BlTabRecID = AcadDoc.Database.Insert(BlockName, TmpDb, False)
-                        Catch ex As System.Exception
-                            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error opening BlockFile ('" & FullFileName & "')", ex)
-                        End Try
-                        If Not TmpDb Is Nothing Then
-                            ' CloseInput releases the file on disk. It runs whether or not the
-                            ' insert succeeded, before the COM fallback tries to open the same
-                            ' file again.
-                            TmpDb.CloseInput(True)
-                            TmpDb.Dispose()
-                            TmpDb = Nothing
-                        End If
-                        ' COM fallback: a reference is inserted through the COM model space at the
-                        ' origin with scale 1 and rotation 0. That makes AutoCAD load the
-                        ' definition. The definition is then looked up by name and the temporary
-                        ' reference is deleted.
-                        If Not BlTabRecID.IsValid Then
-                            'Zusätzlicher Vesuch, Block über AcadDocCOM.InsertBlock zu öffnen und zu importieren
-                            'Anschliessend wieder löschen, daher optisch kaum erkennbar
-                            Dim AcApp As Autodesk.AutoCAD.Interop.AcadDocument = Nothing
-                            Dim BRef As Autodesk.AutoCAD.Interop.Common.AcadBlockReference = Nothing
+                Try
+                    Dim BlockTable As BlockTable = CType(TransAct.GetObject(AcadDoc.Database.BlockTableId, OpenMode.ForRead, False, True), BlockTable)
+                    Dim BlTabRecID As ObjectId = BlockRecTableID(TransAct, AcadDoc.Database, BlockName)
+                    If Not BlTabRecID.IsValid Then
+                        ' Versuch, Block in die Blocktable einzufügen:
+                        If My.Computer.FileSystem.FileExists(FullFileName) Then
+                            ' This is an empty side database with no document (buildDefaultDrawing
+                            ' False, noDocument True). It is filled only by ReadDwgFile and exists
+                            ' only long enough to copy its model space into the target drawing as a
+                            ' block definition.
+                            Dim TmpDb As Database = New Database(False, True)
                             Try
-                                AcApp = CType(AcadDoc.GetAcadDocument, Autodesk.AutoCAD.Interop.AcadDocument)
-                                Dim InsPntVal(0 To 2) As Double
-                                BRef = AcApp.Database.ModelSpace.InsertBlock(InsPntVal, FullFileName, 1, 1, 1, 0, Reflection.Missing.Value)
+                                ' The file is opened shared for reading, with code-page conversion
+                                ' allowed and an empty password. Files that need a password fail here
+                                ' and land in the Catch.
+                                TmpDb.ReadDwgFile(FullFileName, FileOpenMode.OpenForReadAndAllShare, True, "")
+                                ' Insert with preserveSourceDatabase False creates a block definition
+                                ' named BlockName from the file's model space. It returns that
+                                ' record's ObjectId.
+                                BlTabRecID = AcadDoc.Database.Insert(BlockName, TmpDb, False)
                             Catch ex As System.Exception
-                                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error opening BlockFile ('" & FullFileName & "') into AcadDocCOM", ex, CriticalErrMsgType)
+                                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error opening BlockFile ('" & FullFileName & "')", ex)
                             End Try
-                            If Not BRef Is Nothing Then
-                                BlTabRecID = BlockTable(BlockName)
-                                ' If the name resolves to an erased record, the definition is
-                                ' taken from the temporary COM reference itself. COM handles are
-                                ' hex strings without a prefix, which is the form
-                                ' getObjectByHandle expects.
-                                If BlTabRecID.IsErased Then
-                                    BlTabRecID = CType(General.getObjectByHandle(TransAct, AcadDoc.Database, BRef.Handle, OpenMode.ForRead), BlockReference).BlockTableRecord
+                            If Not TmpDb Is Nothing Then
+                                ' CloseInput releases the file on disk. It runs whether or not the
+                                ' insert succeeded, before the COM fallback tries to open the same
+                                ' file again.
+                                TmpDb.CloseInput(True)
+                                TmpDb.Dispose()
+                                TmpDb = Nothing
+                            End If
+                            ' COM fallback: a reference is inserted through the COM model space at the
+                            ' origin with scale 1 and rotation 0. That makes AutoCAD load the
+                            ' definition. The definition is then looked up by name and the temporary
+                            ' reference is deleted.
+                            If Not BlTabRecID.IsValid Then
+                                'Zusätzlicher Vesuch, Block über AcadDocCOM.InsertBlock zu öffnen und zu importieren
+                                'Anschliessend wieder löschen, daher optisch kaum erkennbar
+                                Dim AcApp As Autodesk.AutoCAD.Interop.AcadDocument = Nothing
+                                Dim BRef As Autodesk.AutoCAD.Interop.Common.AcadBlockReference = Nothing
+                                Try
+                                    AcApp = CType(AcadDoc.GetAcadDocument, Autodesk.AutoCAD.Interop.AcadDocument)
+                                    Dim InsPntVal(0 To 2) As Double
+                                    BRef = AcApp.Database.ModelSpace.InsertBlock(InsPntVal, FullFileName, 1, 1, 1, 0, Reflection.Missing.Value)
+                                Catch ex As System.Exception
+                                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error opening BlockFile ('" & FullFileName & "') into AcadDocCOM", ex, CriticalErrMsgType)
+                                End Try
+                                If Not BRef Is Nothing Then
+                                    BlTabRecID = BlockTable(BlockName)
+                                    ' If the name resolves to an erased record, the definition is
+                                    ' taken from the temporary COM reference itself. COM handles are
+                                    ' hex strings without a prefix, which is the form
+                                    ' getObjectByHandle expects.
+                                    If BlTabRecID.IsErased Then
+                                        BlTabRecID = CType(General.getObjectByHandle(TransAct, AcadDoc.Database, BRef.Handle, OpenMode.ForRead), BlockReference).BlockTableRecord
+                                    End If
+                                    ' The temporary reference is deleted only after the definition ID
+                                    ' has been captured. The definition itself stays in the block
+                                    ' table.
+                                    BRef.Delete()
                                 End If
-                                ' The temporary reference is deleted only after the definition ID
-                                ' has been captured. The definition itself stays in the block
-                                ' table.
-                                BRef.Delete()
                             End If
+                        Else
+                            TORTERIOTools.TORTERIOMessaging.MessageAdd2("File does not exist ('" & FullFileName & "')", , CriticalErrMsgType)
                         End If
-                    Else
-                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("File does not exist ('" & FullFileName & "')", , CriticalErrMsgType)
                     End If
-                End If
-                If BlTabRecID.IsValid AndAlso Not BlTabRecID.IsErased Then
-                    Dim BlRef As New BlockReference(InsPnt, BlTabRecID)
-                    BlRef.ScaleFactors = ScaleXYZ
-                    BlRef.Rotation = Rotation
-                    If LayerObjID.IsValid AndAlso Not LayerObjID.IsErased Then
-                        BlRef.LayerId = LayerObjID
-                    Else
-                        ' An invalid or erased layer ID falls back to the drawing's current layer
-                        ' (CLAYER).
-                        BlRef.LayerId = AcadDoc.Database.Clayer
+                    If BlTabRecID.IsValid AndAlso Not BlTabRecID.IsErased Then
+                        Dim BlRef As New BlockReference(InsPnt, BlTabRecID)
+                        BlRef.ScaleFactors = ScaleXYZ
+                        BlRef.Rotation = Rotation
+                        If LayerObjID.IsValid AndAlso Not LayerObjID.IsErased Then
+                            BlRef.LayerId = LayerObjID
+                        Else
+                            ' An invalid or erased layer ID falls back to the drawing's current layer
+                            ' (CLAYER).
+                            BlRef.LayerId = AcadDoc.Database.Clayer
+                        End If
+                        ' With no target space given, the block goes into model space, opened for
+                        ' write in the same transaction.
+                        If Space Is Nothing Then Space = getModelSpace(TransAct, AcadDoc.Database, OpenMode.ForWrite)
+                        'Block in Modelspace einfügen:
+                        NewBRefID = Space.AppendEntity(BlRef)
+                        If IncludeAttRefs Then
+                            'hier auch AttRefs einfügen (aus Attdefs uebernehmen):
+                            Dim BlTabRec As BlockTableRecord = CType(TransAct.GetObject(BlTabRecID, OpenMode.ForRead, True, True), BlockTableRecord)
+                            For Each vObjId As ObjectId In BlTabRec
+                                Dim vObj As Entity = CType(TransAct.GetObject(vObjId, OpenMode.ForRead, True, True), Entity)
+                                ' The type is compared by its full name. Only exact
+                                ' AttributeDefinition entries produce attributes; subclasses and all
+                                ' other geometry in the definition are skipped.
+                                If (vObj.GetType.ToString = GetType(AttributeDefinition).ToString) Then
+                                    Dim vAttDef As AttributeDefinition = CType(vObj, AttributeDefinition)
+                                    Dim vAttRef As New AttributeReference
+                                    ' SetAttributeFromBlock places the attribute through
+                                    ' BlockTransform, which includes the insertion point, scale and
+                                    ' rotation. ScaleFactors and Rotation must therefore be set before
+                                    ' this loop, or the attributes come out unscaled and unrotated.
+                                    vAttRef.SetAttributeFromBlock(vAttDef, BlRef.BlockTransform)
+                                    BlRef.AttributeCollection.AppendAttribute(vAttRef)
+                                    TransAct.AddNewlyCreatedDBObject(vAttRef, True)
+                                End If
+                            Next
+                        End If
+                        ' The reference is registered with the transaction after its attributes, so
+                        ' undo and commit cover the reference and all of its attributes together.
+                        TransAct.AddNewlyCreatedDBObject(BlRef, True)
+                        ' Commit only when this method started the transaction. With a caller
+                        ' transaction, the insert becomes permanent only when the caller commits.
+                        If TrAct Is Nothing Then
+                            TransAct.Commit()
+                        End If
                     End If
-                    ' With no target space given, the block goes into model space, opened for
-                    ' write in the same transaction.
-                    If Space Is Nothing Then Space = getModelSpace(TransAct, AcadDoc.Database, OpenMode.ForWrite)
-                    'Block in Modelspace einfügen:
-                    NewBRefID = Space.AppendEntity(BlRef)
-                    If IncludeAttRefs Then
-                        'hier auch AttRefs einfügen (aus Attdefs uebernehmen):
-                        Dim BlTabRec As BlockTableRecord = CType(TransAct.GetObject(BlTabRecID, OpenMode.ForRead, True, True), BlockTableRecord)
-                        For Each vObjId As ObjectId In BlTabRec
-                            Dim vObj As Entity = CType(TransAct.GetObject(vObjId, OpenMode.ForRead, True, True), Entity)
-                            ' The type is compared by its full name. Only exact
-                            ' AttributeDefinition entries produce attributes; subclasses and all
-                            ' other geometry in the definition are skipped.
-                            If (vObj.GetType.ToString = GetType(AttributeDefinition).ToString) Then
-                                Dim vAttDef As AttributeDefinition = CType(vObj, AttributeDefinition)
-                                Dim vAttRef As New AttributeReference
-                                ' SetAttributeFromBlock places the attribute through
-                                ' BlockTransform, which includes the insertion point, scale and
-                                ' rotation. ScaleFactors and Rotation must therefore be set before
-                                ' this loop, or the attributes come out unscaled and unrotated.
-                                vAttRef.SetAttributeFromBlock(vAttDef, BlRef.BlockTransform)
-                                BlRef.AttributeCollection.AppendAttribute(vAttRef)
-                                TransAct.AddNewlyCreatedDBObject(vAttRef, True)
-                            End If
-                        Next
+                Finally
+                    ' An owned transaction is disposed even when nothing was inserted or the
+                    ' insert threw. Disposing without a commit aborts it, so a failed insert leaves
+                    ' no partial objects.
+                    If TrAct Is Nothing AndAlso Not TransAct Is Nothing Then
+                        TransAct.Dispose()
+                        TransAct = Nothing
                     End If
-                    ' The reference is registered with the transaction after its attributes, so
-                    ' undo and commit cover the reference and all of its attributes together.
-                    TransAct.AddNewlyCreatedDBObject(BlRef, True)
-                    ' Commit only when this method started the transaction. With a caller
-                    ' transaction, the insert becomes permanent only when the caller commits.
-                    If TrAct Is Nothing Then
-                        TransAct.Commit()
+                    ' The document lock is released only after the owned transaction is disposed.
+                    ' Reversing these two steps would end the transaction outside the lock.
+                    If Not AcDocLock Is Nothing Then
+                        AcDocLock.Dispose()
+                        AcDocLock = Nothing
                     End If
-                End If
-                ' An owned transaction is disposed even when nothing was inserted. Disposing
-                ' without a commit aborts it, so a failed insert leaves no partial objects.
-                If TrAct Is Nothing AndAlso Not TransAct Is Nothing Then
-                    TransAct.Dispose()
-                    TransAct = Nothing
-                End If
-                ' The document lock is released only after the owned transaction is disposed.
-                ' Reversing these two steps would end the transaction outside the lock.
-                If Not AcDocLock Is Nothing Then
-                    AcDocLock.Dispose()
-                    AcDocLock = Nothing
-                End If
+                End Try
             Else
                 TORTERIOTools.TORTERIOMessaging.MessageAdd2("Could not initiate TransAction", , CriticalErrMsgType)
             End If
@@ -944,7 +948,7 @@ Public Class TORTERIOAcTools2
     ''' </summary>
     Public Class Text
 
-        Public Shared Function getTextPositionPoint(ByVal TrAct As Transaction, ByVal ObjID As ObjectId, ByVal RetPoint As Point3d) As Boolean
+        Public Shared Function getTextPositionPoint(ByVal TrAct As Transaction, ByVal ObjID As ObjectId, ByRef RetPoint As Point3d) As Boolean
             'gibt den textposition-punkt eines Textobjektes zurück. funktioniert auch bei attributreferenzen
 
             getTextPositionPoint = False
@@ -1482,7 +1486,7 @@ Public Class TORTERIOAcTools2
 
         Public Shared Function selectSingle_byGeomName(ByVal TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction, ByVal AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document,
                                                        ByVal MsgText As String, ByVal TypeString As String, ByVal OpenMode As Autodesk.AutoCAD.DatabaseServices.OpenMode,
-                                                       ByVal SnapMode As Integer, ByVal RetPoint As Geometry.Point3d) As Autodesk.AutoCAD.DatabaseServices.DBObject
+                                                       ByVal SnapMode As Integer, ByRef RetPoint As Geometry.Point3d) As Autodesk.AutoCAD.DatabaseServices.DBObject
             ' waehlt ein dbobjekt jeglicher art aus und retourniert dieses
             ' falls das falsch ausgewählte objekt nicht dem Typename entspricht, wird die auswahl als ungueltig abgewiesen
 

@@ -249,6 +249,23 @@ Public Class DrawingDataTests
     End Sub
 
     <Fact>
+    Public Sub TextPositionAndPickedPointReachTheCaller()
+        Dim doc = HostSession.Start()
+        Dim id = InsertProjectBlock(doc)
+        Dim lineId = AddToModelSpace(doc, New Line(New Point3d(0, 0, 0), New Point3d(20, 0, 0)))
+        Dim attPos = TORTERIOAcTools2.Text.getTextPositionPoint(AttRef(doc, id, "ACHSE_VERWEIS"))
+        Dim pt As Point3d
+        Using tr = doc.Database.TransactionManager.StartTransaction()
+            Assert.True(TORTERIOAcTools2.Text.getTextPositionPoint(tr, AttRef(doc, id, "ACHSE_VERWEIS").ObjectId, pt))
+        End Using
+        AssertPoint(attPos.X, attPos.Y, pt)
+        ' The line picked at (5,0.1): the picked point comes back, not the line's start.
+        AcadHost.Feed("5,0.1")
+        Assert.Equal(lineId, TORTERIOAcTools2.Selection.selectSingle_byGeomName(Nothing, doc, "Linie wählen: ", GetType(Line).ToString, OpenMode.ForRead, -1, pt).ObjectId)
+        AssertPoint(5, 0.1, pt)
+    End Sub
+
+    <Fact>
     Public Sub LWxInfoSurvivesSaveAsAndReadDwgFile()
         Dim doc = HostSession.Start()
         ' The document the plug-in follows (set on Idle after DocumentBecameCurrent in the program).

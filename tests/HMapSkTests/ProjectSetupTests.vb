@@ -202,13 +202,20 @@ Public Class ProjectSetupTests
         Next
     End Sub
 
-    ' The polyline 62 starts at (0,0); the alignment is then found there.
+    ' The polyline 62 starts at (0,0); the alignment is then found there, also with the block at scale 2.
     <Fact>
     Public Sub SetAchseVerweisMovesTheReferenceOntoTheCurveStart()
-        Dim doc = StartWithProjectBlock()
-        Run("HMapSK_ProjInfoSetAchseVerweis", "62")
-        AssertPoint(0, 0, SavedAttribute(doc, "ACHSE_VERWEIS").Position)
-        Assert.Equal("62", Hx(Project.Alignment_getCurrent.ObjID))
+        Try
+            For Each sc In {1.0, 2.0}
+                HostSession.Settings.HMapSK_ProjInfoBlockScale = sc
+                Dim doc = StartWithProjectBlock()
+                Run("HMapSK_ProjInfoSetAchseVerweis", "62")
+                AssertPoint(0, 0, SavedAttribute(doc, "ACHSE_VERWEIS").Position)
+                Assert.Equal("62", Hx(Project.Alignment_getCurrent.ObjID))
+            Next
+        Finally
+            HostSession.Settings.HMapSK_ProjInfoBlockScale = 1
+        End Try
     End Sub
 
     ' Error path: a session with no project yet, a drawing without project block; Enter at the block prompt.
